@@ -159,7 +159,7 @@ Public Class RG900_API
                 'safer to sleep
                 If (mRG900Ctrl.IsRunning) Then
                     ' If it is still running, wait another 2 s and then force Shutdown.
-                    Threading.Thread.Sleep(2000)
+                    System.Threading.Thread.Sleep(2000)
                     mRG900Ctrl.Shutdown()
                 End If
                 mRG900Ctrl = Nothing

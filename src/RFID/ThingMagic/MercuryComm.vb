@@ -292,7 +292,7 @@ Namespace RFID.ThingMagic
             ' Connects to reader
             If mMe.IsConnected Then
                 ' Get current running program 
-                Threading.Thread.Sleep(100)
+                System.Threading.Thread.Sleep(100)
 
                 '**************************************************
                 ' The following will perform a baud rate change if
