@@ -845,6 +845,31 @@ UriRegexPatternSerializationSection & "$"
 #End Region
 
 #Region "Construction"
+    Public Sub New(FilterValue As FilterValues, TagType As String, ItemType As String, ReferenceNumber As String, LineNumber As String, SequenceNbr As String)
+        MyBase.New
+        ValidateFilterValue(FilterValue)
+        MyBase.InitMelleLioTag(Alvinix128.NumBits, FilterValueToGen2PC(FilterValue), New UInt16(WordsForNumBits(Alvinix128.NumBits) - 1) {})
+        Me.TagType = TagType
+        Me.Reserved_1 = 0
+        Me.ItemType = ItemType
+        Me.ReferenceNumber = ReferenceNumber
+        Me.LineNumber = LineNumber
+        Me.SequenceNbr = SequenceNbr
+    End Sub
+
+    ''' <summary>
+    ''' SerialNbr is the 11 characters that follow the tag type: ItemType (1), ReferenceNumber (6),
+    ''' LineNumber (2) and SequenceNbr (2).
+    ''' </summary>
+    Public Sub New(FilterValue As FilterValues, TagType As String, SerialNbr As String)
+        Me.New(FilterValue, TagType, CheckedSerialNbr(SerialNbr).Substring(0, 1), SerialNbr.Substring(1, 6), SerialNbr.Substring(7, 2), SerialNbr.Substring(9, 2))
+    End Sub
+
+    Private Shared Function CheckedSerialNbr(SerialNbr As String) As String
+        If SerialNbr Is Nothing OrElse SerialNbr.Length <> 11 Then Throw New EPCFieldInvalidException(EncodingScheme, NameOf(SerialNbr), SerialNbr)
+        Return SerialNbr
+    End Function
+
     Protected Friend Sub New(Gen2PC As UInt16, EPCData As UInt16())
         MyBase.New
         Dim AFI = GetAFIFromPC(Gen2PC)

@@ -33,6 +33,10 @@ Namespace RFID.EPCglobal.TDS
             Me.New(EncodingScheme, FieldName, Nothing, Nothing)
         End Sub
 
+        Public Sub New(EncodingScheme As String, FieldName As String, ActualValue As Object)
+            Me.New(EncodingScheme, FieldName, ActualValue, Nothing)
+        End Sub
+
         Public Sub New(EncodingScheme As String, FieldName As String, ActualValue As Object, ReasonClause As String)
             MyBase.New()
             mEncodingScheme = EncodingScheme
@@ -113,6 +117,12 @@ Namespace RFID.EPCglobal.TDS
 
         Protected mMinValue As Object
         Protected mMaxValue As Object
+
+        Public Sub New(EncodingScheme As String, FieldName As String, ActualValue As Object, MinValue As Object, MaxValue As Object)
+            MyBase.New(EncodingScheme, FieldName, ActualValue, Nothing)
+            mMinValue = MinValue
+            mMaxValue = MaxValue
+        End Sub
 
         ''' <summary>
         ''' The "(min..max)" range is appended only when both bounds are set.

@@ -121,6 +121,10 @@ Namespace RFID.EPCglobal.TDS
             Me.New(Gen2PC, EPCData, CType(Nothing, Exception))
         End Sub
 
+        Protected Friend Sub New(Gen2PC As UShort, EPCData As UShort(), ex As Exception)
+            Me.New(Functions.GetNumWordsFromPC(Gen2PC) * 16, Gen2PC, EPCData, ex)
+        End Sub
+
         ''' <summary>
         ''' INTERNAL Constructor!
         ''' If "EPCData" is provided, this constructor will digest the bits in the EPCData parameter
