@@ -214,6 +214,20 @@ Public Class MXeControl
 #End Region
 
 
+    Public Sub New()
+        mEventQueue = New Utility.BlockingQueue(Of CtrlEvent)
+        mKillTagEvent = New System.Threading.ManualResetEvent(False)
+        mWriteTagEvent = New System.Threading.ManualResetEvent(False)
+        mPollReaderEvent = New System.Threading.ManualResetEvent(False)
+        mReadTagStopped = New System.Threading.AutoResetEvent(False)
+        mKillTagStopped = New System.Threading.AutoResetEvent(False)
+        mWriteTagStopped = New System.Threading.AutoResetEvent(False)
+        mProcessTimeOutTimer = New System.Threading.Timer(AddressOf ProcessKillTagTimeOut, Nothing, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+        ' 9600 is the module's power-up rate; 115200 is the rate it is moved to once connected.
+        BaudRateList = New List(Of Integer) From {9600, 115200}
+        mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
+    End Sub
+
 #Region "Properties"
 
     ''' <summary>
@@ -534,7 +548,7 @@ Public Class MXeControl
             ' Configuration is pushed before polling starts so TxPower, Antenna and Gen2 changes
             ' take effect. Its return value is not checked, so polling starts even if a step
             ' fails.
-            Case CtrlEventId.ReadTagStart
+            Case CtrlEventId.ReadTagStart, CtrlEventId.ReadTagWithTID
                 SetReaderConfiguration()
                 mPollReaderEvent.Set()
                 mIsIdle = False
@@ -656,6 +670,7 @@ Public Class MXeControl
                 RaiseEvent ConnectionStatusChanged(True)
                 RaiseEvent ReaderInformationChange(Me, mMercuryComm.ReaderInfo)
                 mIsIdle = True
+                SetState(CtrlState.Idle)
             Else
                 DisconnectReader()
             End If
@@ -667,7 +682,7 @@ Public Class MXeControl
         If mMercuryComm Is Nothing Then
             mMercuryComm = New MercuryComm
         Else
-            mMercuryComm.Disconnect()
+            mMercuryComm.Disconnect() : mMercuryComm = New MercuryComm
         End If
         If Not String.IsNullOrEmpty(ComPort) Then
             ' Rates are tried in list order and the first one that connects is kept. If none
@@ -699,7 +714,7 @@ Public Class MXeControl
         If mMercuryComm Is Nothing Then
             mMercuryComm = New MercuryComm
         Else
-            mMercuryComm.Disconnect()
+            mMercuryComm.Disconnect() : mMercuryComm = New MercuryComm
         End If
 
         If Not String.IsNullOrEmpty(SerialNumber) Then
@@ -994,7 +1009,7 @@ Public Class MXeControl
 
             ' The filter selects on this tag's EPC, so the password write and the kill go only to
             ' a tag matching it.
-            killFilter = New SelectFilter(SelectContents.EPC, False, False, 16, CUShort(CByte(&H70)), tagToKill2.FullEPCBytes)
+            killFilter = New SelectFilter(SelectContents.EPC, False, False, 16, CUShort(tagToKill2.FullEPCBytes.Length * 8), tagToKill2.FullEPCBytes)
 
             'set kill password to &HDEADC0DE
             If Not mMercuryComm.C1G2WriteMemoryBank(0, C1G2.MemoryBank.Reserved, 0, killFilter, KILL_PASSWORD_ARRAY, DEFAULT_READ_TIMEOUT) Then

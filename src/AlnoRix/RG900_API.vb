@@ -20,6 +20,14 @@ Namespace Global.AlnoRix
 ''' </summary>
 Public Class RG900_API
 
+    ' The state texts that StateChange delivers (ReaderState), and display texts RG9Test also handles.
+    Public Const CONNECTED As String = "Idle"
+    Public Const READER_ERROR As String = "Faulted"
+    Public Const DISCONNECTED As String = "Disconnected"
+    Public Const ILLEGAL_READ As String = "Illegal Read"
+    Public Const GOOD_READ As String = "Good Read"
+    Public Const BAD_TAGS As String = "Bad Tags"
+
     Public mRG900Ctrl As MXeControl = Nothing
     Public RdrState As String = "Faulted"
     Private crApexRG900State As MXeControl.CtrlState = MXeControl.CtrlState.Faulted
@@ -175,6 +183,8 @@ Public Class RG900_API
             AddHandler mRG900Ctrl.StatusChange, AddressOf Me_StatusChange
             AddHandler mRG900Ctrl.ConnectionStatusChanged, AddressOf Me_ConnectionStatusChanged
             AddHandler mRG900Ctrl.WriteDataResponse, AddressOf Me_WriteDataResponse
+            AddHandler mRG900Ctrl.RFIDProcessTimeout, AddressOf Me_RFIDProcessTimeout
+            AddHandler mRG900Ctrl.ReaderInformationChange, AddressOf Me_ReaderInformationChange
 
             ' --------------------------------------------------
             ' Set our initial operational configs 
@@ -231,6 +241,8 @@ Public Class RG900_API
                 RemoveHandler mRG900Ctrl.StatusChange, AddressOf Me_StatusChange
                 RemoveHandler mRG900Ctrl.ConnectionStatusChanged, AddressOf Me_ConnectionStatusChanged
                 RemoveHandler mRG900Ctrl.WriteDataResponse, AddressOf Me_WriteDataResponse
+                RemoveHandler mRG900Ctrl.RFIDProcessTimeout, AddressOf Me_RFIDProcessTimeout
+                RemoveHandler mRG900Ctrl.ReaderInformationChange, AddressOf Me_ReaderInformationChange
 
                 mRG900Ctrl.ShutdownWithWait(200)
                 mRG900Ctrl = Nothing
@@ -475,8 +487,8 @@ Public Class RG900_API
             ' The string to send needs to be filled out in a 16-char string:
             '       pData = UTF8 data passed in
             ' ------------------------------------------------------------------------------------------
-            If b.Length > 16 Then           '  If string is longer than 16 chars - use only the first chars
-                pData = b.Substring(0, (b_ToWrite * 2) - 1)
+            If AsciiStrLen > 16 Then           '  If string is longer than 16 chars - use only the first chars
+                pData = AsciiStr.Substring(0, b_ToWrite * 2)
             Else
                 pData = b.Trim()
             End If
@@ -701,6 +713,14 @@ Public Class RG900_API
 
     End Sub
 
+    Private Sub Me_RFIDProcessTimeout(ByVal ctrl As MXeControl)
+        ProcessTimeOut()
+    End Sub
+
+    Private Sub Me_ReaderInformationChange(ByVal ctrl As MXeControl, ByVal ReaderInfo As ReaderInformation)
+        On_ReaderInformationChange(Me, ReaderInfo)
+    End Sub
+
     '=========================================================================================================
     '  ProcessTimeOut
     '=========================================================================================================
@@ -710,12 +730,13 @@ Public Class RG900_API
         Try
             RaiseEvent RFIDProcessTimeout(Me)
             ' RFIDProcessTimeout is raised first, so subscribers learn of the timeout even when
-            ' the write check then throws.
-            If wait_AutoScan_UntilIdleAndStop Then
+            ' the write check then throws. The flag is cleared first, so later batches go back to
+            ' TagRead reporting.
+            Dim WasWaiting As Boolean = wait_AutoScan_UntilIdleAndStop
+            wait_AutoScan_UntilIdleAndStop = False
+            If WasWaiting Then
                 Throw New Exception("No tag found.")
             End If
-
-            wait_AutoScan_UntilIdleAndStop = False
         Catch ex As Exception
             Throw New Exception("Signal Time-out errors.", ex)
         End Try
