@@ -2,7 +2,6 @@ Option Strict On : Option Explicit On : Option Infer Off
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports RenleTro.ExceptionEx
 Imports RenleTro.Utility
 
 Namespace RFID.EPCglobal.TDS
@@ -158,14 +157,13 @@ Public Class DoD96
     End Property
 
     Public Overrides Function GetEncodingString() As String
-        Return Me.GetGS1IdString()
+        ' The dotted form is filter.code.serial, for example 0.1A2B3.5678. This is the same body
+        ' the URI pattern accepts.
+        Return Me.FilterValue.ToString() + "." + Me.GetGS1IdString()
     End Function
 
     Public Overrides Function GetGS1IdString() As String
-        ' The dotted form is filter.code.serial, for example 0.1A2B3.5678. This is the same body
-        ' the URI pattern accepts.
-        Return (Me.FilterValue.ToString() + "." +
-            Me.GovtManagedIdentifier + "." +
+        Return (Me.GovtManagedIdentifier + "." +
             Me.SerialNumber.ToString())
     End Function
 
@@ -234,8 +232,8 @@ Public Class DoD96
                 "usdod-96", "Govt_Managed_Identifier", CAGECode)
         End If
 
-        ' Adding one pad character gives six ASCII bytes, for example 1A2B3 becomes 01A2B3.
-        Return Encoding.ASCII.GetBytes("0" + CAGECode)
+        ' Adding one pad character gives six ASCII bytes, for example 1A2B3 becomes " 1A2B3".
+        Return Encoding.ASCII.GetBytes(" " + CAGECode)
     End Function
 
     Public Shared Function DecodeGovtManagedIdentifier(ByVal CAGECodeEncoding As Byte()) As String
@@ -299,7 +297,7 @@ Public Class DoD96
 
     Protected Overrides ReadOnly Property _EncodingScheme As String
         Get
-            Return "EPC"
+            Return EncodingScheme
         End Get
     End Property
     Protected Overrides ReadOnly Property _UriEPCTagType As String

@@ -30,7 +30,7 @@ Namespace RFID.EPCglobal.TDS
         ''' digits.
         ''' </summary>
         Public Shared ReadOnly BinRegexPattern As String = "^[01]{1," & MaxEPCDataBits & "}$"
-        Public Shared ReadOnly HexRegexPatternLong As String = "^[0-9A-Fa-f]{4}\.[0-9A-Fa-f]{1," & (MaxEPCDataBits \ 4) & "}$"
+        Public Shared ReadOnly HexRegexPatternLong As String = "^[0-9A-Fa-f]{4}[\. \-][0-9A-Fa-f]{1," & (MaxEPCDataBits \ 4) & "}$"
         Public Shared ReadOnly HexRegexPatternShort As String = "^[0-9A-Fa-f]{1," & (MaxEPCDataBits \ 4) & "}$"
 
         ''' <summary> pg. 15. </summary>
@@ -160,7 +160,7 @@ Namespace RFID.EPCglobal.TDS
 
         ''' <summary> Includes the Protocol-Control word. </summary>
         Public Overridable Function GetHexStringFull() As String
-            Return ProtocolControl.ToString(" ") & "." & GetHexString()
+            Return ProtocolControl.ToString("X4") & "." & GetHexString()
         End Function
 
         ''' <summary> Compares two EPC Memory sets. </summary>
@@ -213,7 +213,7 @@ Namespace RFID.EPCglobal.TDS
         End Function
 
         Public Overrides Function ToString() As String
-            Dim strEPCData As String = ArrayEx.AsString(mEPCData, " ", "X4")
+            Dim strEPCData As String = ArrayEx.AsString(mEPCData, "X4", " ")
             ' This applies past 16 words. The 80 characters are 16 × 5, that is four hex digits
             ' plus a one-character separator per word, and the string is longer than that because
             ' more than 16 words are present.
@@ -248,16 +248,16 @@ Namespace RFID.EPCglobal.TDS
         End Function
 
         Public Shared Function ParseHex(HexString As String) As EPCMemory
-            ' The short pattern has no dot, so it is tried first and any dotted string falls
-            ' through to the long form.
+            ' The short pattern has no separator, so it is tried first and any string with one
+            ' falls through to the long form.
             If Regex.IsMatch(HexString, HexRegexPatternShort) Then
                 Dim epcEncoding As EPCBitSet = EPCBitSet.ParseHex(HexString)
                 Dim gen2PC As UInt16 = Functions.EncodeProtocolControl(epcEncoding.NumWords, False, 0)
                 Return New EPCMemory(gen2PC, epcEncoding.GetWords)
             ElseIf Regex.IsMatch(HexString, HexRegexPatternLong) Then
-                ' The long pattern allows exactly one dot, so the split always yields the PC part
-                ' and the data part.
-                Dim arrHexStr As String() = HexString.Split("."c)
+                ' The long pattern allows exactly one separator (a dot, the space of GetHexStringFull
+                ' or a dash), so the split always yields the PC part and the data part.
+                Dim arrHexStr As String() = HexString.Split("."c, " "c, "-"c)
                 ' NumBitsPerWord equals 16 and is passed here as the base, so the four PC
                 ' characters are read as hex.
                 Dim pc As UInt16 = Convert.ToUInt16(arrHexStr(0), NumBitsPerWord)
@@ -372,6 +372,15 @@ Namespace RFID.EPCglobal.TDS
             End Get
         End Property
 
+        ''' <summary> The pure-identity URI, e.g. urn:epc:id:sgtin:0614141.812345.6789; Nothing when either part is. </summary>
+        Public Overrides Function GetPureIdUriString() As String
+            Dim prefix As String = UriPureIdPrefix
+            If prefix Is Nothing Then Return Nothing
+            Dim id As String = GetGS1IdString()
+            If id Is Nothing Then Return Nothing
+            Return prefix & id
+        End Function
+
         ''' <summary> Creates an EPC Tag from EPC data/memory bank [DataEPCMemory]. </summary>
         Public Shared Function Create(EPCMem As EPCMemory) As EPCTag
             Return EPCTag.Create(EPCMem.ProtocolControl, EPCMem.GetEPCData())
@@ -379,7 +388,7 @@ Namespace RFID.EPCglobal.TDS
 
         ''' <summary> Creates an EPC Tag from EPC data/memory bank [DataEPCMemory]. </summary>
         Public Shared Function Create(Gen2PC As UInt16, EPCData As UInt16()) As EPCTag
-            Return New EPCTag(Gen2PC, EPCData)
+            Return EPCTagFactory.Create(Gen2PC, EPCData)
         End Function
 
         ''' <summary> Tries to create an EPC Tag from EPC data/memory bank [DataEPCMemory]. </summary>
@@ -395,7 +404,7 @@ Namespace RFID.EPCglobal.TDS
 
         ''' <summary> Creates an EPC Tag from EPC data/memory bank [DataEPCMemory]. </summary>
         Public Shared Function Create(NumBits As Integer, Gen2PC As UInt16, EPCData As UInt16()) As EPCTag
-            Return New EPCTag(NumBits, Gen2PC, EPCData)
+            Return EPCTagFactory.Create(NumBits, Gen2PC, EPCData)
         End Function
 
         ''' <summary> Tries to create an EPC Tag from EPC data/memory bank [DataEPCMemory]. </summary>

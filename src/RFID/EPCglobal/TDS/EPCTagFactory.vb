@@ -45,7 +45,7 @@ Namespace RFID.EPCglobal.TDS
     ''' <remarks>This method allows you to do things more easily without
     ''' throwing or catching exceptions, which some programmers consider
     ''' to be bad practice.</remarks>
-    Public Overloads Shared Function TryCreate(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16(), ByVal Tag As EPCTag) As Boolean
+    Public Overloads Shared Function TryCreate(ByVal Gen2PC As UInt16, ByVal EPCData As UInt16(), ByRef Tag As EPCTag) As Boolean
       ' Create turns decoding failures into tag objects, so False here comes from errors outside
       ' its Select, such as an empty or missing data array.
       Try
@@ -140,7 +140,7 @@ Namespace RFID.EPCglobal.TDS
     ''' <remarks>This method allows you to do things more easily without
     ''' throwing or catching exceptions, which some programmers consider
     ''' to be bad practice.</remarks>
-    Public Overloads Shared Function TryCreate(ByVal NumBits As Integer, ByVal Gen2PC As UInt16, ByVal EPCData As UInt16(), ByVal Tag As EPCTag) As Boolean
+    Public Overloads Shared Function TryCreate(ByVal NumBits As Integer, ByVal Gen2PC As UInt16, ByVal EPCData As UInt16(), ByRef Tag As EPCTag) As Boolean
       Try
         Tag = Create(NumBits, Gen2PC, EPCData)
         Return (Tag IsNot Nothing)

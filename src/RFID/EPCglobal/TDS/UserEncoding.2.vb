@@ -86,7 +86,7 @@ Namespace RFID.EPCglobal.TDS
         ''' <remarks></remarks>
         Protected Overrides ReadOnly Property _EncodingScheme() As String
             Get
-                Return "UrserMemory"
+                Return TagEncodingName
             End Get
         End Property
 
