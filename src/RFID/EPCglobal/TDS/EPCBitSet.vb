@@ -98,10 +98,10 @@ Namespace RFID.EPCglobal.TDS
     Public ReadOnly Property Count As Integer
       Get
         Dim Result As Integer = 0
-        For I = mBitData.Length - 1 To 1 Step -1
+        For I = mBitData.Length - 2 To 0 Step -1
           Result += Count2(mBitData(I))
         Next
-        Return Result + Count2(CUShort(mBitData(0) And mLastWordMask))
+        Return Result + Count2(CUShort(mBitData(mBitData.Length - 1) And mLastWordMask))
       End Get
     End Property
 
@@ -215,10 +215,10 @@ Namespace RFID.EPCglobal.TDS
 
 
     Public Sub Flip()
-      For I = mBitData.Length - 1 To 1 Step -1
+      For I = mBitData.Length - 2 To 0 Step -1
         mBitData(I) = CUShort(mBitData(I) Xor &HFFFFUS)
       Next
-      mBitData(0) = CUShort(mBitData(0) Xor mLastWordMask)
+      mBitData(mBitData.Length - 1) = CUShort(mBitData(mBitData.Length - 1) Xor mLastWordMask)
     End Sub
 
 
@@ -263,10 +263,10 @@ Namespace RFID.EPCglobal.TDS
     ''' Set fills the bitset with true bits.
     ''' </summary>
     Public Sub [Set]()
-      For I = mBitData.Length - 1 To 1 Step -1
+      For I = mBitData.Length - 2 To 0 Step -1
         mBitData(I) = &HFFFFUS
       Next
-      mBitData(0) = mLastWordMask
+      mBitData(mBitData.Length - 1) = mLastWordMask
     End Sub
 
 

@@ -467,7 +467,7 @@ Namespace RFID.EPCglobal.TDS
 			Me.PartitionValue = PartitionValue
 			Me.CompanyPrefix = CompanyPrefix
 			Me.LocationReference = LocationReference
-			Me.ExtensionComponent = ""
+			Me.ExtensionComponent = "0"
 		End Sub
 
 		Public Sub New(ByVal FilterValue As Byte, ByVal PartitionValue As Byte, ByVal CompanyPrefix As ULong, ByVal LocationReference As ULong, ByVal ExtensionComponent As String)
@@ -643,7 +643,8 @@ Namespace RFID.EPCglobal.TDS
 			If Match.Success Then
 				' In urn:epc:tag:sgln-195:body the body is element 4 after splitting on colons.
 				' Splitting it on dots gives filter, prefix, reference and extension.
-				UriValues = Uri.Split(":"c)(4).Split("."c)
+				' Both are capped because the extension may hold ':' and '.'.
+				UriValues = Uri.Split(New Char() {":"c}, 5)(4).Split(New Char() {"."c}, 4)
 			Else
 				Throw New EPCUriInvalidException(EncodingScheme, Uri)
 			End If

@@ -92,7 +92,7 @@ Public Class GIAI202
             ' from the old boundary is left behind.
             If value <> PartitionValue Then
                 Me.CompanyPrefix = 0          ' Invalidate CompanyPrefix
-                Me.IndividualAssetReference = ""  ' Invalidate IndividualAssetReference
+                SetEPCField("IndividualAssetReference", 187 - CompanyPrefixNumBits, 0, 0UL)  ' Invalidate IndividualAssetReference
                 SetEPCField("PartitionValue", 190, TotalDataBits, MinPartitionValue, MaxPartitionValue, value)
             End If
         End Set
@@ -100,11 +100,11 @@ Public Class GIAI202
 
     Public Property CompanyPrefix As ULong
         Get
-            Return GetEPCField("CompanyPrefix", 187, TotalDataBits - 2 - CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix)
+            Return GetEPCField("CompanyPrefix", 187, TotalDataBits - CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix)
         End Get
         Set(ByVal value As ULong)
             ' MinCompanyPrefix is always zero, so only have to check value range, regardless of PartitionValue.
-            SetEPCField("CompanyPrefix", 187, TotalDataBits - 2 - CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix, value)
+            SetEPCField("CompanyPrefix", 187, TotalDataBits - CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix, value)
         End Set
     End Property
 
@@ -191,8 +191,8 @@ Public Class GIAI202
     Public Shared Shadows Function ParseEPCTagUri(ByVal Uri As String) As EPCTag
         If Regex.Match(Uri, UriEPCTagEncodingRegexPattern).Success Then
             ' Index 4 of the colon split is the body after urn:epc:tag:giai-202. The dot split
-            ' gives filter, prefix and reference.
-            Dim params() As String = Uri.Split(":"c)(4).Split("."c)
+            ' gives filter, prefix and reference. Both are capped because the reference may hold ':' and '.'.
+            Dim params() As String = Uri.Split(New Char() {":"c}, 5)(4).Split(New Char() {"."c}, 3)
             Dim Filter As Byte = params(0)
             ' The partition comes from the prefix's digit count before conversion to ULong,
             ' because leading zeros are lost in the numeric value.

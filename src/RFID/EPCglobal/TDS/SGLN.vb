@@ -47,7 +47,7 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
     Public Const MinCompanyPrefix As ULong = 0
     Public Const MinLocationReference As ULong = 0
     Public Const MinExtensionComponent As ULong = 0
-    Public Const MaxExtensionComponent As ULong = 999999999999UL
+    Public Const MaxExtensionComponent As ULong = 2199023255551UL
 
 #Region " Enumerations "
 
@@ -776,7 +776,8 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If
 
-        Dim tokens() As String = Uri.Split(":"c)(4).Split("."c), _
+        ' Both splits are capped because the serial may hold ':' and '.'.
+        Dim tokens() As String = Uri.Split(New Char() {":"c}, 5)(4).Split(New Char() {"."c}, 4), _
             parsedFilterValue As Byte = CByte(tokens(0)), _
             parsedPartitionValue As Byte = LookupPartitionValue(tokens(1).Length), _
             parsedCompanyPrefix As ULong = CULng(tokens(1)), _

@@ -355,9 +355,9 @@ Namespace RFID.EPCglobal.TDS
 
             UserMem = Nothing
             ' Parsing and factory selection are separate steps, so a valid binary string can still
-            ' come back as a plain UserMemoryTag.
+            ' come back as a plain UserMemoryTag. The string's length is its bit count.
             If (UserMemory.TryParseBinary(Str, UserMem)) Then
-                Tag = Create(UserMem)
+                Tag = Create(Str.Length, UserMem.GetUserData())
                 Return Tag
             Else
                 Throw New System.ArgumentException(String.Format("String [{0}] is not a valid binary string.", Str))
