@@ -21,7 +21,7 @@ Namespace CabineTRACK.Alvinix
      "[0-3]"
 
     Private Const UriRegexPatternPartitionSection As String =
-    "!|@|#|$"
+    "(!|@|#|\$)"
 
     Private Const UriRegexPatternSchemeSection As String =
     "([0-9a-zA-Z])"
@@ -302,7 +302,8 @@ UriRegexPatternSerializationSection & "$"
     End Property
 
     Public Overrides Function GetEncodingString() As String
-        Return String.Format("Filter={0},[{1}]", Me.FilterValue, Me.UniqueData)
+        ' The tag URI body that ParseTagEncodingURI reads back, e.g. 0.@.a.417305.01.02.
+        Return CByte(Me.FilterValue) & "." & Me.TagType & "." & Me.ItemType & "." & Me.ReferenceNumber & "." & Me.LineNumber & "." & Me.SequenceNbr
     End Function
 
     Public Function GetDisplayString() As String
@@ -340,14 +341,16 @@ UriRegexPatternSerializationSection & "$"
 
         res = True
         res = res AndAlso IsEPCFieldInRange(NameOf(TagType), NumBits - 1, NumBits - 8, MinTagTypeValue, MaxTagTypeValue)
-        res = res AndAlso IsEPCFieldInRange(NameOf(Reserved_1), NumBits - 11, NumBits - 40, 0, 0)
+        res = res AndAlso IsEPCFieldInRange(NameOf(Reserved_1), NumBits - 9, NumBits - 40, 0, 0)
         res = res AndAlso IsEPCFieldInRange(NameOf(ItemType), NumBits - 41, NumBits - 48, MinChar, MaxChar)
-        res = res AndAlso IsEPCFieldInRange(NameOf(ReferenceNumber), NumBits - 49, NumBits - 96, MinReferenceNumber, MaxReferenceNumber)
-        res = res AndAlso IsEPCFieldInRange(NameOf(Year), NumBits - 49, NumBits - 56, MinYear, MaxYear)
-        res = res AndAlso IsEPCFieldInRange(NameOf(Week), NumBits - 57, NumBits - 72, MinWeek, MaxWeek)
-        res = res AndAlso IsEPCFieldInRange(NameOf(ReferenceSeqNbr), NumBits - 73, NumBits - 96, MinReferenceSeqNbr, MaxReferenceSeqNbr)
-        res = res AndAlso IsEPCFieldInRange(NameOf(LineNumber), NumBits - 97, NumBits - 112, MinChar, MaxChar)
-        res = res AndAlso IsEPCFieldInRange(NameOf(SequenceNbr), NumBits - 113, NumBits - 128, MinChar, MaxChar)
+        ' These four fields hold ASCII digits, so their decoded values are range-checked.
+        res = res AndAlso Not IsFieldValueOutOfRange(NameOf(ReferenceNumber), CULng(Me.ReferenceNumber), MinReferenceNumber, MaxReferenceNumber)
+        res = res AndAlso Not IsFieldValueOutOfRange(NameOf(Year), CULng(Me.Year), MinYear, MaxYear)
+        res = res AndAlso Not IsFieldValueOutOfRange(NameOf(Week), CULng(Me.Week), MinWeek, MaxWeek)
+        res = res AndAlso Not IsFieldValueOutOfRange(NameOf(ReferenceSeqNbr), CULng(Me.ReferenceSeqNbr), MinReferenceSeqNbr, MaxReferenceSeqNbr)
+        ' One or two characters, right-aligned: the last byte always holds a character.
+        res = res AndAlso IsEPCFieldInRange(NameOf(LineNumber), NumBits - 105, NumBits - 112, MinChar, MaxChar)
+        res = res AndAlso IsEPCFieldInRange(NameOf(SequenceNbr), NumBits - 121, NumBits - 128, MinChar, MaxChar)
         Return res
     End Function
 
@@ -361,7 +364,7 @@ UriRegexPatternSerializationSection & "$"
         result = True
         result = Regex.IsMatch(CustomerTag.TagType, "([!-@#-\$])")
         If result Then
-            result = IsEPCFieldInRange(NameOf(Reserved_1), NumBits - 11, NumBits - 40, 0, 0)
+            result = IsEPCFieldInRange(NameOf(Reserved_1), NumBits - 9, NumBits - 40, 0, 0)
         End If
         If result Then
             result = Regex.IsMatch(CustomerTag.ItemType, "([a-z0-9])")
@@ -419,17 +422,21 @@ UriRegexPatternSerializationSection & "$"
         End If
         encoding = TryConvertTagHexToEPCEncoding(HexString)
 
-        If encoding IsNot Nothing Then
-            ' The constructor throws ArgumentException for an AFI outside &H08 to &H0A. This call
-            ' is not inside a Try, so that exception reaches the caller instead of Nothing.
-            Tag = New Alvinix128(encoding.ProtocolControl, encoding.GetEPCData())
-        End If
-        ' The tag is checked against its own fields, and any failed check returns Nothing.
-        If Tag IsNot Nothing AndAlso Tag.isTagValid(Tag) Then
-            Return Tag
-        Else
+        Try
+            If encoding IsNot Nothing Then
+                Tag = New Alvinix128(encoding.ProtocolControl, encoding.GetEPCData())
+            End If
+            ' The tag is checked against its own fields, and any failed check returns Nothing.
+            If Tag IsNot Nothing AndAlso Tag.isTagValid(Tag) Then
+                Return Tag
+            Else
+                Return Nothing
+            End If
+        Catch
+            ' The constructor throws ArgumentException for an AFI outside &H08 to &H0A, and the
+            ' fields throw when they do not decode; both give Nothing.
             Return Nothing
-        End If
+        End Try
 
     End Function
 
@@ -476,18 +483,18 @@ UriRegexPatternSerializationSection & "$"
     End Function
 
     Public Shared Function ParseTagEncodingURI(Uri As String) As Alvinix128
-        ' Input containing "alvinix-128:" gets the URN prefix put in front before the full pattern
-        ' is matched.
-        If Regex.IsMatch(Uri, UriTagType & ":.*") Then
-            Uri = UriRegexPatternPrefix & Uri
+        ' The short form, starting at "alvinix-128:", gets the URN prefix put in front before the
+        ' full pattern is matched.
+        If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
+            Uri = "urn:mellelio:tag:" & Uri
         End If
         If Regex.Match(Uri, UriRegexPatternTag).Success Then
             Dim UriTopLevelParts() As String = Uri.Split(New Char() {":"})
-            Dim UriParts() As String = UriTopLevelParts(5).Split(New Char() {"."})
+            Dim UriParts() As String = UriTopLevelParts(4).Split(New Char() {"."})
             Dim FilterValue As FilterValues = CType(UriParts(0), FilterValues)
-            Dim TagType As String = UriTopLevelParts(1)
+            Dim TagType As String = UriParts(1)
             Dim ItemType = UriParts(2)
-            Dim ReferenceNumber As UInt32 = UriParts(3)
+            Dim ReferenceNumber As String = UriParts(3)
             Dim ItemReferenceNbrSequence = UriParts(4)
             Dim SerialNbr = UriParts(5)
 
@@ -604,9 +611,9 @@ UriRegexPatternSerializationSection & "$"
         Dim res As String = String.Empty
         Try
             For Each b As Byte In EncodedTagType
-                ' Bytes outside MinChar to MaxChar are skipped rather than rejected. The regex
-                ' below decides whether what remains is acceptable.
-                If (b >= MinChar And b <= MaxChar) Then
+                ' Bytes outside MinTagTypeValue to MaxTagTypeValue are skipped rather than rejected.
+                ' The regex below decides whether what remains is acceptable.
+                If (b >= MinTagTypeValue And b <= MaxTagTypeValue) Then
                     res += ChrW(b)
                 End If
             Next
