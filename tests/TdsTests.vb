@@ -1,0 +1,77 @@
+Imports RenleTro.CabineTRACK.Alvinix
+Imports RenleTro.RFID.EPCglobal.TDS
+
+Public Class TdsTests
+
+    <Fact>
+    Public Sub DecodesSgtin96FromHex()
+        Dim Tag = Assert.IsType(Of SGTIN96)(EPCEncodingFactory.ParseHex("3074257BF7194E4000001A85"))
+        Assert.Equal({3UL, 5UL, 614141UL, 812345UL, 6789UL}, {Tag.FilterValue, Tag.PartitionValue, Tag.CompanyPrefix, Tag.ItemReference, Tag.SerialNumber})
+        Assert.Equal("urn:epc:tag:sgtin-96:3.0614141.812345.6789", Tag.GetTagUriString())
+    End Sub
+
+    <Fact>
+    Public Sub EncodesSgtin96FromFields()
+        Dim Tag As New SGTIN96(3, 5, 614141, 812345, 6789)
+        Assert.Equal("3074257BF7194E4000001A85", Tag.GetHexString())
+        Assert.Equal("urn:epc:tag:sgtin-96:3.0614141.812345.6789", Tag.GetTagUriString())
+        Assert.Equal("urn:epc:id:sgtin:0614141.812345.6789", Tag.GetPureIdUriString())
+    End Sub
+
+    <Fact>
+    Public Sub EachSchemeTagUriRoundTripsThroughHex()
+        Dim Table As (Parse As Func(Of String, EPCTag), Uri As String, Hex As String)() = {
+            (AddressOf SGTIN96.ParseEPCTagUri, "urn:epc:tag:sgtin-96:3.0614141.812345.6789", "3074257BF7194E4000001A85"),
+            (AddressOf SSCC96.ParseEPCTagUri, "urn:epc:tag:sscc-96:3.0614141.1234567890", "3174257BF4499602D2000000"),
+            (AddressOf SGLN96.ParseEPCTagUri, "urn:epc:tag:sgln-96:3.0614141.12345.400", "3274257BF460720000000190"),
+            (AddressOf GIAI96.ParseEPCTagUri, "urn:epc:tag:giai-96:3.0614141.5678", "3474257BF40000000000162E"),
+            (AddressOf GID96.ParseEPCTagUri, "urn:epc:tag:gid-96:95100000.12345.400", "355AB1C60003039000000190"),
+            (AddressOf GDTI96.ParseEPCTagUri, "urn:epc:tag:gdti-96:3.0614141.12345.400", "2C74257BF460720000000190"),
+            (AddressOf DoD96.ParseEPCTagUri, "urn:epc:tag:usdod-96:3.1A2B3.5678", "2F320314132423300000162E"),
+            (AddressOf SGTIN198.ParseEPCTagUri, "urn:epc:tag:sgtin-198:3.0614141.812345.32a/b", "3674257BF7194E59B2C2BF1000000000000000000000000000"),
+            (AddressOf GRAI170.ParseEPCTagUri, "urn:epc:tag:grai-170:3.0614141.12345.32a/b", "3774257BF40C0E59B2C2BF100000000000000000000"),
+            (AddressOf GIAI202.ParseEPCTagUri, "urn:epc:tag:giai-202:3.0614141.32a/b", "3874257BF59B2C2BF1000000000000000000000000000000000"),
+            (AddressOf GIAI202.ParseEPCTagUri, "urn:epc:tag:giai-202:0.061414123456.32a/b", "38003932449F019B2C2BF100000000000000000000000000000"),
+            (AddressOf SGLN195.ParseEPCTagUri, "urn:epc:tag:sgln-195:3.0614141.12345.32a/b", "3974257BF46072CD9615F8800000000000000000000000000"),
+            (AddressOf GDTI113.ParseEPCTagUri, "urn:epc:tag:gdti-113:3.0614141.12345.0400", "3A74257BF46072000000000014500")}
+        For Each Row In Table
+            Assert.Equal(Row.Hex, Row.Parse(Row.Uri).GetHexString())
+            Assert.Equal(Row.Uri, EPCEncodingFactory.ParseHex(Row.Hex).GetTagUriString())
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub Alvinix128FromFieldsReadsBackFromHexFactoryAndUri()
+        Dim Tag As New Alvinix128(Alvinix128.FilterValues.SingleItem, "@", "a", "417305", "01", "02")
+        Assert.Equal("4108 40000000006134313733303530313032", Tag.GetHexStringFull())
+        ' RG9Test reads back the reader's "PC EPC" hex text.
+        Dim Back = Alvinix128.TryConvertTagHexToAlvinix128(Tag.GetHexStringFull())
+        Assert.Equal({"@", "a", "417305", "4", "17", "305", "01", "02"}, {Back.TagType, Back.ItemType, Back.ReferenceNumber, Back.Year, Back.Week, Back.ReferenceSeqNbr, Back.LineNumber, Back.SequenceNbr})
+        Assert.Equal("!", Alvinix128.TryConvertTagHexToAlvinix128(New Alvinix128(0, "!", "a", "417305", "01", "02").GetHexStringFull()).TagType)
+        Alvinix128Factory.Register()
+        Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Create(128, &H4108US, Tag.GetEPCData())))
+        Assert.Equal("urn:mellelio:tag:alvinix-128:0.@.a.417305.01.02", Tag.ToString())
+        Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Parse("alvinix-128:0.@.a.417305.01.02")))
+    End Sub
+
+    <Fact>
+    Public Sub ParsesUserMemoryFromHexAndBinary()
+        Dim Tag = Assert.IsType(Of UserMemoryTag)(UserEncodingFactory.Parse("DEADBEEF"))
+        Assert.Equal({"32", "DEADBEEF", "UserMemory"}, {Tag.NumBits.ToString(), Tag.ToString(), Tag.Name})
+        Dim Bits = UserEncodingFactory.Parse("1010")
+        Assert.Equal({"4", "A"}, {Bits.NumBits.ToString(), Bits.ToString()})
+    End Sub
+
+    <Fact>
+    Public Sub OutOfRangeFieldThrows()
+        Dim Ex = Assert.Throws(Of EPCFieldOutOfRangeException)(Function() New SGTIN96(8, 5, 614141, 812345, 6789))
+        Assert.EndsWith("= 8 is invalid (0..7).", Ex.Message)
+    End Sub
+
+    <Fact>
+    Public Sub UnknownHeaderGivesUndefinedTag()
+        Dim Tag = Assert.IsType(Of UndefinedEPCTag)(EPCEncodingFactory.ParseHex("20000000000000000000000000000000"))
+        Assert.Equal("urn:epc:raw:128.x20000000000000000000000000000000", Tag.ToString())
+    End Sub
+
+End Class
