@@ -74,4 +74,15 @@ Public Class TdsTests
         Assert.Equal("urn:epc:raw:128.x20000000000000000000000000000000", Tag.ToString())
     End Sub
 
+    <Fact>
+    Public Sub PcWordTidHelpersAndBitSetFields()
+        Assert.Equal(&H31A2US, Functions.EncodeProtocolControl(6, True, &HA2))
+        Assert.Equal({6, &HA2}, {Functions.GetNumWordsFromPC(&H31A2), CInt(Functions.GetAFIFromPC(&H31A2))})
+        Assert.True(Functions.VerifySerializedTID(New UShort() {&HE280, &H1160, 1, 2, 3, 4}))
+        Dim Bits = EPCBitSet.ParseHex("3074257BF7194E4000001A85")
+        Assert.Equal({3UL, 5UL}, {Bits.GetBits(87, 85), Bits.GetBits(84, 82)})
+        ' A size that is not a whole number of words keeps its padding out of the count.
+        Assert.Equal(17, EPCBitSet.ParseBinary("11111111111111110001").Count)
+    End Sub
+
 End Class
