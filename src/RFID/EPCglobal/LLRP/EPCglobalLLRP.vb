@@ -501,6 +501,10 @@ Public Module Misc
     '/////////////////////////////////////////////////////////////////////////
     '/////////////////////////////////////////////////////////////////////////
     Public Const UNBOUNDED As Integer = &H7FFFFFFF
+    ''' <summary>Byte lengths of the fixed-size fields, for the SizeOf functions.</summary>
+    Public Const LenUInt8 As UInt16 = 1
+    Public Const LenUInt16 As UInt16 = 2
+    Public Const LenUInt32 As UInt16 = 4
 
     '/////////////////////////////////////////////////////////////////////////
     Public Function MicrosecondsToTimestamp(

@@ -283,7 +283,7 @@ Public Class LLRPComm
     ''' <param name="ROSpec"></param>
     ''' <returns>Boolean success or failure of the response</returns>
     ''' <remarks></remarks>
-    Public Function AddROSpec(ROSpec As Parameters.ROSpec) As Boolean
+    Public Function AddROSpec(ROSpec As ROSpec) As Boolean
         Dim cmd As New ADD_ROSPEC(0, ROSpec)
         Dim rsp As ADD_ROSPEC_RESPONSE = Nothing
         Dim errRsp As ERROR_MESSAGE = Nothing
