@@ -370,6 +370,7 @@ Public Class UNKNOWN_MESSAGE : Inherits Message
         ' Starts as an empty array rather than Nothing. BinaryWriter.Write throws on a null array,
         ' and DataSize is 0 until parsing fills it.
         ReDim Data(-1)
+        EncodedType = Message.PeekMessageType(br)
         ParseFrom(br)
     End Sub
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader,
@@ -600,11 +601,11 @@ Public Module Misc
         Return CType((LenUInt16 + (GetCountOf(List) * LenUInt32)), UInt16)
     End Function
     Public Function SizeOf(ByVal Str As String) As UInt16
-        ' One byte is counted per character. For example, "abc" gives LenUInt16 + 3, and Nothing
-        ' or "" gives LenUInt16 alone.
+        ' The UTF-8 bytes are counted, as utf8v sends them. For example, "abc" gives LenUInt16 + 3,
+        ' "café" LenUInt16 + 5, and Nothing or "" gives LenUInt16 alone.
         Dim Len As UInt16 = LenUInt16    ' At least a length byte.
         If Not (String.IsNullOrEmpty(Str)) Then
-            Len += CType(Str.Length, UInt16)
+            Len += CType(System.Text.Encoding.UTF8.GetByteCount(Str), UInt16)
         End If
         Return Len
     End Function
@@ -799,9 +800,9 @@ Public Module Misc
             Throw New Exception(
                 String.Format("Minimum {0} parameters not found.",
                               GetType(T).ToString()))
-        ElseIf ((DestList.Count > Max) AndAlso
-            (CurrentIndex < SrcList.Count)) Then
-            Dim Param As T = TryCast(SrcList(CurrentIndex), T)
+        ElseIf ((DestList.Count >= Max) AndAlso
+            (CurrentIndex + 1 < SrcList.Count)) Then
+            Dim Param As T = TryCast(SrcList(CurrentIndex + 1), T)
             If (Param IsNot Nothing) Then
                 Throw New Exception(
                     String.Format("Maximum {0} parameters exceeded.",

@@ -456,8 +456,7 @@ Namespace RFID.EPCglobal.LLRP
 			Call Misc.WriteFieldTo(xw, "AccessPassword", Me.AccessPassword)
 			Call Misc.WriteFieldTo(xw, "MemoryBank", CType(Me.MemoryBank, Byte))
 			Call Misc.WriteFieldTo(xw, "WordPointer", Me.WordPointer)
-			' Each word is written as its own "Word" element.
-			Call Misc.WriteFieldTo(xw, "WriteData", Me.WriteData, "Word")
+			Call Misc.WriteFieldTo(xw, "WriteData", Me.WriteData, "")
 		End Sub
 	End Class
 	''' <summary>

@@ -137,6 +137,7 @@ Public Class LLRPComm
             End Try
 
             mRdr.Disconnect()
+            RaiseEvent ConnectionStatusChanged(Me, False)
         Catch ex As Exception
 
         End Try
@@ -528,7 +529,7 @@ Public Class LLRPComm
                     ProcessReaderEventNtf(DirectCast(NtfFrame, READER_EVENT_NOTIFICATION))
                 Case MessageType.KEEPALIVE
                     RaiseEvent OnKeepAlive(Me)
-                    SendMessageNoReply(New KEEPALIVE_ACK(NtfFrame.MessageID))
+                    SendMessageEstablished(New KEEPALIVE_ACK(NtfFrame.MessageID))
             End Select
         Catch ex As Exception
 
@@ -541,9 +542,11 @@ Public Class LLRPComm
                 Case ParameterType.ConnectionAttemptEvent
                     mConnectionStatus = DirectCast(P, ConnectionAttemptEvent).Status
                     mEvevntMsg.Set()
+                    RaiseEvent ConnectionStatusChanged(Me, mConnectionStatus = ConnectionAttemptStatusType.Success)
                 Case ParameterType.ConnectionCloseEvent
                     'signal disconnect
                     mConnectionStatus = ConnectionAttemptStatusType.Failed_Reason_Other_Than_A_Connection_Already_Exists
+                    RaiseEvent ConnectionStatusChanged(Me, False)
                 Case ParameterType.ReaderExceptionEvent
                 Case ParameterType.RFSurveyEvent
                 Case ParameterType.AISpecEvent

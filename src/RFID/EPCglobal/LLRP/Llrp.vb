@@ -25,7 +25,7 @@ Public MustInherit Class AirProtocolTagData
   End Sub
 End Class
 Public MustInherit Class AirProtocolSingulationDetails
-  Inherits TLVParameter
+  Inherits TVParameter
   Protected Sub New()
   End Sub
   Protected Sub New(br As BinaryReader)
@@ -89,7 +89,7 @@ Public Class C1G2BlockWrite
   End Property
   Public Overrides ReadOnly Property DataSize As UInt16
     Get
-      Return CType(11 + Misc.SizeOf(WriteData), UInt16)
+      Return CType(9 + Misc.SizeOf(WriteData), UInt16)
     End Get
   End Property
   ''' <summary>
@@ -274,9 +274,9 @@ Public Class C1G2SingulationDetails
   Inherits AirProtocolSingulationDetails
   Protected Friend Const _Name As String = "C1G2SingulationDetails"
   Protected Friend Const _Type As UInt16 = 18
-  Public CollisionSlots As List(Of UInt16)
+  Public NumCollisionSlots As UInt16
+  Public NumEmptySlots As UInt16
   Public Sub New()
-    CollisionSlots = New List(Of UInt16)
   End Sub
   Public Overrides ReadOnly Property Name As String
     Get
@@ -290,26 +290,23 @@ Public Class C1G2SingulationDetails
   End Property
   Public Overrides ReadOnly Property DataSize As UInt16
     Get
-      ' The size is only the list's encoded size, because this parameter has no fixed fields.
-      Return Misc.SizeOf(CollisionSlots)
+      Return 4
     End Get
   End Property
   Protected Friend Sub New(br As BinaryReader)
     ParseFrom(br)
   End Sub
-  ''' <summary>
-  ''' The DataSize argument is not used here. The list length comes from the stream itself.
-  ''' </summary>
   Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-    CollisionSlots = br.ReadListOfUInt16()
+    NumCollisionSlots = br.ReadUInt16()
+    NumEmptySlots = br.ReadUInt16()
   End Sub
   Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
-    bw.Write(CollisionSlots)
+    bw.Write(NumCollisionSlots)
+    bw.Write(NumEmptySlots)
   End Sub
   Protected Overrides Sub WriteFieldsTo(xw As Xml.XmlWriter)
-    ' The String-typed Nothing makes the call bind to the same overload as the "" calls. An
-    ' untyped Nothing could leave the choice ambiguous.
-    Misc.WriteFieldTo(xw, "CollisionSlots", CollisionSlots, CType(Nothing, String))
+    Misc.WriteFieldTo(xw, "NumCollisionSlots", CObj(NumCollisionSlots))
+    Misc.WriteFieldTo(xw, "NumEmptySlots", CObj(NumEmptySlots))
   End Sub
 End Class
 
@@ -621,6 +618,7 @@ Public Class UnknownTLVParameter
     Me.EncodedType = EncodedType
   End Sub
   Protected Friend Sub New(br As BinaryReader)
+    EncodedType = TLVParameter.PeekParameterType(br)
     ParseFrom(br)
   End Sub
   Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)

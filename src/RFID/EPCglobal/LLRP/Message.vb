@@ -88,6 +88,8 @@ Public NotInheritable Class MessageFactory
             Case 72 : LookupTypeName = KEEPALIVE_ACK._Name
             Case 64 : LookupTypeName = ENABLE_EVENTS_AND_REPORTS._Name
             Case 100 : LookupTypeName = ERROR_MESSAGE._Name
+            Case 46 : LookupTypeName = GET_SUPPORTED_VERSION._Name
+            Case 56 : LookupTypeName = GET_SUPPORTED_VERSION_RESPONSE._Name
             Case Else : LookupTypeName = Nothing
         End Select
     End Function
@@ -145,8 +147,10 @@ Public NotInheritable Class MessageFactory
             Case ENABLE_EVENTS_AND_REPORTS._Type : m = New ENABLE_EVENTS_AND_REPORTS(b)
             Case CUSTOM_MESSAGE._Type : m = ParseCustomMessage(b)
             Case ERROR_MESSAGE._Type : m = New ERROR_MESSAGE(b)
-            ' Any type without a case here throws, including GET_SUPPORTED_VERSION's 46 and 56.
-            Case Else : Throw New Exception(String.Format("Unknown message (type {0})", t))
+            Case GET_SUPPORTED_VERSION._Type : m = New GET_SUPPORTED_VERSION(b)
+            Case GET_SUPPORTED_VERSION_RESPONSE._Type : m = New GET_SUPPORTED_VERSION_RESPONSE(b)
+            ' Any other type is kept whole, with its type, as UNKNOWN_MESSAGE.
+            Case Else : m = New UNKNOWN_MESSAGE(b)
         End Select
 
         Return m
@@ -435,8 +439,8 @@ End Class
 Public Class GET_SUPPORTED_VERSION_RESPONSE : Inherits Message
     Protected Friend Const _Name As String = "GET_SUPPORTED_VERSION_RESPONSE"
     Protected Friend Const _Type As UInt16 = 56
-    Public CurrentVersion As UInt16
-    Public SupportedVersion As UInt16
+    Public CurrentVersion As Byte
+    Public SupportedVersion As Byte
     Public LLRPStatus As LLRPStatus
     Public Sub New(ByVal MessageID As UInt32)
         MyBase.New(MessageID)
@@ -453,7 +457,7 @@ Public Class GET_SUPPORTED_VERSION_RESPONSE : Inherits Message
     End Property
     Public Overrides ReadOnly Property DataSize() As UInt32
         Get
-            DataSize = CType(2 + 2 + Misc.SizeOf(LLRPStatus), UInt16)
+            DataSize = CType(1 + 1 + Misc.SizeOf(LLRPStatus), UInt16)
         End Get
     End Property
     Protected Friend Sub New(ByVal br As BinaryReader)
@@ -465,8 +469,8 @@ Public Class GET_SUPPORTED_VERSION_RESPONSE : Inherits Message
     ''' </summary>
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt32)
         'parse fixed fields enumeration
-        CurrentVersion = br.ReadUInt16
-        SupportedVersion = br.ReadUInt16
+        CurrentVersion = br.ReadByte
+        SupportedVersion = br.ReadByte
         LLRPStatus = New LLRPStatus(br)
     End Sub
     Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)

@@ -133,6 +133,7 @@ Namespace RFID.EPCglobal.LLRP
         Case 352 : Return NameOf(C1G2LockOpSpecResult)
         Case 353 : Return NameOf(C1G2BlockEraseOpSpecResult)
         Case 354 : Return NameOf(C1G2BlockWriteOpSpecResult)
+        Case 355 : Return NameOf(LoopSpec)
 
         'non-standard but used
         Case 128 : Return NameOf(UTCTimestamp)
@@ -332,11 +333,14 @@ Namespace RFID.EPCglobal.LLRP
         Case 352 : Return New C1G2LockOpSpecResult(b)
         Case 353 : Return New C1G2BlockEraseOpSpecResult(b)
         Case 354 : Return New C1G2BlockWriteOpSpecResult(b)
+        Case 355 : Return New LoopSpec(b)
 
         Case Else
-          ' An unknown code, including the unlisted 340, stops parsing. Inside ParseAll this
+          ' An unknown TLV code, such as the unlisted 340, is kept whole as UnknownTLVParameter. An
+          ' unknown TV code has no length to skip by, so it stops parsing; inside ParseAll this
           ' exception discards every parameter already read in that call.
-          Throw New Exception($"Unknown Parameter type: {(Type)}")
+          If TVParameter.IsTVParameter(b) Then Throw New Exception($"Unknown Parameter type: {(Type)}")
+          Return New UnknownTLVParameter(b)
       End Select
     End Function
 

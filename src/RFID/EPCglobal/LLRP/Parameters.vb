@@ -28,7 +28,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -73,8 +73,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", EventType)
-            Misc.WriteFieldTo(xw, "", NotificationState)
+            Misc.WriteFieldTo(xw, "EventType", EventType)
+            Misc.WriteFieldTo(xw, "NotificationState", NotificationState)
         End Sub
 
     End Class
@@ -97,7 +97,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -141,8 +141,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Timestamp)
-            Misc.WriteFieldTo(xw, "", SubParameters)
+            Misc.WriteFieldTo(xw, "Timestamp", Timestamp)
+            Misc.WriteFieldTo(xw, "SubParameters", SubParameters)
         End Sub
 
     End Class
@@ -162,7 +162,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -194,8 +194,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", HopTableID)
-            Misc.WriteFieldTo(xw, "", NextChannelIndex)
+            Misc.WriteFieldTo(xw, "HopTableID", HopTableID)
+            Misc.WriteFieldTo(xw, "NextChannelIndex", NextChannelIndex)
         End Sub
 
     End Class
@@ -216,7 +216,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -257,8 +257,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", GPIPortNumber)
-            Misc.WriteFieldTo(xw, "", State)
+            Misc.WriteFieldTo(xw, "GPIPortNumber", GPIPortNumber)
+            Misc.WriteFieldTo(xw, "State", State)
         End Sub
 
     End Class
@@ -279,7 +279,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -315,9 +315,9 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", EventType)
-            Misc.WriteFieldTo(xw, "", Me.ROSpecID)
-            Misc.WriteFieldTo(xw, "", PreemptingROSpecID)
+            Misc.WriteFieldTo(xw, "EventType", EventType)
+            Misc.WriteFieldTo(xw, "ROSpecID", Me.ROSpecID)
+            Misc.WriteFieldTo(xw, "PreemptingROSpecID", PreemptingROSpecID)
         End Sub
 
     End Class
@@ -340,7 +340,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -369,7 +369,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", ReportBufferPercentageFull)
+            Misc.WriteFieldTo(xw, "ReportBufferPercentageFull", ReportBufferPercentageFull)
         End Sub
 
     End Class
@@ -386,7 +386,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -436,7 +436,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -476,8 +476,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Me.Message)
-            Misc.WriteFieldTo(xw, "", SubParameters)
+            Misc.WriteFieldTo(xw, "Message", Me.Message)
+            Misc.WriteFieldTo(xw, "SubParameters", SubParameters)
         End Sub
 
     End Class
@@ -500,7 +500,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -530,7 +530,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Value)
+            Misc.WriteFieldTo(xw, "Value", Value)
         End Sub
 
     End Class
@@ -551,7 +551,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -586,9 +586,9 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", EventType)
-            Misc.WriteFieldTo(xw, "", Me.ROSpecID)
-            Misc.WriteFieldTo(xw, "", Me.SpecIndex)
+            Misc.WriteFieldTo(xw, "EventType", EventType)
+            Misc.WriteFieldTo(xw, "ROSpecID", Me.ROSpecID)
+            Misc.WriteFieldTo(xw, "SpecIndex", Me.SpecIndex)
         End Sub
 
     End Class
@@ -612,7 +612,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -655,10 +655,10 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", EventType)
-            Misc.WriteFieldTo(xw, "", Me.ROSpecID)
-            Misc.WriteFieldTo(xw, "", Me.SpecIndex)
-            Misc.WriteFieldTo(xw, "", SubParameters)
+            Misc.WriteFieldTo(xw, "EventType", EventType)
+            Misc.WriteFieldTo(xw, "ROSpecID", Me.ROSpecID)
+            Misc.WriteFieldTo(xw, "SpecIndex", Me.SpecIndex)
+            Misc.WriteFieldTo(xw, "SubParameters", SubParameters)
         End Sub
 
     End Class
@@ -678,7 +678,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -710,8 +710,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", EventType)
-            Misc.WriteFieldTo(xw, "", Me.AntennaID)
+            Misc.WriteFieldTo(xw, "EventType", EventType)
+            Misc.WriteFieldTo(xw, "AntennaID", Me.AntennaID)
         End Sub
 
     End Class
@@ -730,7 +730,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -761,7 +761,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Status)
+            Misc.WriteFieldTo(xw, "Status", Status)
         End Sub
 
     End Class
@@ -778,7 +778,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -828,7 +828,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -851,7 +851,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Public Overrides Function ToString() As String
-            Return String.Format("", MyBase.ToString(), Me.StatusCode, ErrorDescription)
+            Return String.Format("{0} StatusCode={1} ErrorDescription={2}", MyBase.ToString(), Me.StatusCode, ErrorDescription)
         End Function
 
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
@@ -874,9 +874,9 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Me.StatusCode)
-            Misc.WriteFieldTo(xw, "", ErrorDescription)
-            Misc.WriteFieldTo(xw, "", SubParameters)
+            Misc.WriteFieldTo(xw, "StatusCode", Me.StatusCode)
+            Misc.WriteFieldTo(xw, "ErrorDescription", ErrorDescription)
+            Misc.WriteFieldTo(xw, "SubParameters", SubParameters)
         End Sub
 
     End Class
@@ -896,7 +896,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -930,8 +930,8 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", FieldNum)
-            Misc.WriteFieldTo(xw, "", ErrorCode)
+            Misc.WriteFieldTo(xw, "FieldNum", FieldNum)
+            Misc.WriteFieldTo(xw, "ErrorCode", ErrorCode)
         End Sub
 
     End Class
@@ -954,7 +954,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Name As String
             Get
-                Return ""
+                Return _Name
             End Get
         End Property
 
@@ -996,9 +996,9 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub WriteFieldsTo(xw As XmlWriter)
-            Misc.WriteFieldTo(xw, "", Me.ParameterType)
-            Misc.WriteFieldTo(xw, "", ErrorCode)
-            Misc.WriteFieldTo(xw, "", SubParameters)
+            Misc.WriteFieldTo(xw, "ParameterType", Me.ParameterType)
+            Misc.WriteFieldTo(xw, "ErrorCode", ErrorCode)
+            Misc.WriteFieldTo(xw, "SubParameters", SubParameters)
         End Sub
 
     End Class
