@@ -57,6 +57,20 @@ Namespace RFID.ThingMagic
         ''' one arrives.
         ''' </summary>
         Protected mLastStatus As StatusCode
+        ''' <summary>
+        ''' The 2-byte status of a reply. Nested here so it does not collide with the FTDI
+        ''' StatusCode where both namespaces are imported.
+        ''' </summary>
+        Public Enum StatusCode As UShort
+            Success = &H0
+            WrongNumberOfData = &H100
+            InvalidOpcode = &H101
+            InvalidParameterValue = &H105
+            ReadTagNoTagsFound = &H400
+            InvalidAddress = &H409
+            InvalidKillPassword = &H40C
+            UnknownError = &H7F00
+        End Enum
         Protected mLastErrorCode As Byte
 
         '*************************************************
@@ -368,7 +382,7 @@ Namespace RFID.ThingMagic
 
             If IsConnected Then Throw New InvalidOperationException("Connection is already established.")
 
-            mMe.ConnectSerial(mPortName, mBaudRate, IO.Ports.Parity.None, 8, IO.Ports.StopBits.One)
+            mMe.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
             OpenMercuryConnection()
         End Sub
         ''' <summary>
@@ -683,6 +697,12 @@ Namespace RFID.ThingMagic
                     Sector <> FlashMemorySector.UserMemory Then
                 Throw New ArgumentException("Only Application and UserMemory sectors may be written to", "Sector")
             End If
+            Dim lWriter As New ByteWriter(False)
+            lWriter.Write(Password)
+            lWriter.Write(StartAddress)
+            lWriter.Write(CType(Sector, Byte))
+            lWriter.Write(Data)
+            Cmd.SetData(lWriter.Data)
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
                 RetVal = (Rsp.Status = StatusCode.Success)
             End If
@@ -1030,6 +1050,7 @@ Namespace RFID.ThingMagic
                             Tag.SetLogicalAntenna(lReader.ReadByte)
                         End If
 
+                        If (Flags And MetaDataFlags.Frequency) = MetaDataFlags.Frequency Then lReader.ReadBytes(3) 'Discard Frequency
                         If (Flags And MetaDataFlags.TimeStamp) = MetaDataFlags.TimeStamp Then Tag.TimeStamp = lReader.ReadUInt32
                         If (Flags And MetaDataFlags.PHASE) = MetaDataFlags.PHASE Then Tag.Phase = lReader.ReadUInt16
 
@@ -1346,14 +1367,19 @@ Done:
         Public Function GetUserGPOutputs(ByRef Outputs() As Boolean) As Boolean
             Dim RetVal As Boolean
             RetVal = False
-            Dim Cmd As New MercuryCmdFrame(CommandOpcode.SetUserGPOutputs)
+            Dim Cmd As New MercuryCmdFrame(CommandOpcode.GetUserGPIOInputs)
             Dim Rsp As MercuryRspFrame = Nothing
+            ' Option 1 reads every pin: option echo, then pin ID, direction and level per pin.
+            Cmd.SetData(New Byte() {1})
             If TxCmdRxRsp(Cmd, Rsp) Then
-                If Not Rsp Is Nothing AndAlso Rsp.Data.Length = 2 Then
+                If Not Rsp Is Nothing AndAlso Rsp.Data.Length = 7 Then
                     Dim Reader As New ByteReader(Rsp.Data)
+                    Reader.ReadByte()
                     ReDim Outputs(1)
-                    Outputs(0) = Reader.ReadBoolean
-                    Outputs(1) = Reader.ReadBoolean
+                    For Pin As Integer = 0 To 1
+                        Reader.ReadBytes(2)
+                        Outputs(Pin) = Reader.ReadBoolean
+                    Next
                 End If
                 RetVal = Rsp.Status = StatusCode.Success
             End If
@@ -1484,17 +1510,16 @@ Done:
             End If
             Return RetVal
         End Function
-        Public Function GetAntennaConfiguration(TxPort As Antennas, RxPort As Antennas) As Boolean
+        Public Function GetAntennaConfiguration(ByRef TxPort As Antennas, ByRef RxPort As Antennas) As Boolean
             Dim RetVal As Boolean
             RetVal = False
             Dim Cmd As New MercuryCmdFrame(CommandOpcode.GetAntennaPort)
             Dim Rsp As MercuryRspFrame = Nothing
-            Dim Writer As New ByteWriter(False)
-            Writer.Write(CType(0, Byte))
-            Writer.Write(CType(TxPort, Byte))
-            Writer.Write(CType(RxPort, Byte))
-            Cmd.SetData(Writer.Data)
             If TxCmdRxRsp(Cmd, Rsp) Then
+                If Rsp.Data.Length = 2 Then
+                    TxPort = Rsp.Data(0)
+                    RxPort = Rsp.Data(1)
+                End If
                 RetVal = Rsp.Status = StatusCode.Success
             End If
             Return RetVal
@@ -1718,6 +1743,8 @@ Done:
             Writer.Write(CType(RequestedStatFlag, Byte))
             Cmd.SetData(Writer.Data)
             If TxCmdRxRsp(Cmd, Rsp) Then
+                ' The reply echoes the option and flag bytes before the value.
+                If Rsp.Data.Length = 3 Then Value = Rsp.Data(2)
                 RetVal = Rsp.Status = StatusCode.Success
             End If
             Return RetVal

@@ -143,7 +143,7 @@ Namespace RFID.ThingMagic.C1G2
 #Region "Serialization"
 
         Public Overrides Function ToString() As String
-            Return String.Format("[EPC=<{0}>,CRC=0x{1},RSSI={2},Data=<{3}>", Me.EPCData, Me.EPCCRC, Me.RSSI, Me.TagDataHexString)
+            Return String.Format("[EPC=<{0}>,CRC=0x{1:X4},RSSI={2},Data=<{3}>", Me.EPCData, Me.EPCCRC, Me.RSSI, Me.TagDataHexString)
         End Function
 
 #End Region
