@@ -1,0 +1,335 @@
+' STAND-IN: the Mercury M5e-type module on the RG900's board, simulated for the FTDI driver
+' stand-in (stubs/FTDI.vb). It reads command frames at its link rate (9600 baud 8N1 at power-up;
+' bytes sent at another rate are lost) and answers each from its own state: the running program
+' (bootloader or application), the link rate, the tag buffer with its read and write indices, and
+' the tags in the field with their EPC bank, TID and reserved bank. It never sends unsolicited bytes.
+' The tags come from the file that RG900_TAGS names; stubs/rg900-tags.txt gives the line format.
+Imports RenleTro.RFID.ThingMagic
+Imports RenleTro.RFID.ThingMagic.C1G2
+Imports RenleTro.Utility
+
+Namespace FTDI
+    Friend Class M5eModule
+
+        ''' <summary>
+        ''' One tag in the field.
+        ''' </summary>
+        Private Class Tag
+            ''' <summary>Word 1 of the EPC bank (the PC) onward; the PC tells how many EPC words are read.</summary>
+            Public EPCBank As List(Of UShort)
+            Public TID As UShort()
+            ''' <summary>Kill password (words 0-1), access password (words 2-3).</summary>
+            Public Reserved As UShort() = New UShort(3) {}
+            Public Dead As Boolean
+
+            Public Function PC() As UShort
+                Return EPCBank(0)
+            End Function
+
+            Public Function EPC() As UShort()
+                Return EPCBank.Skip(1).Take(PC() >> 11).ToArray
+            End Function
+
+            ''' <summary>The Gen2 CRC-16 of PC and EPC (polynomial 1021, start FFFF, inverted).</summary>
+            Public Function CRC() As UShort
+                Dim Value As Integer = &HFFFF
+                For Each Word As UShort In {PC()}.Concat(EPC())
+                    For Bit As Integer = 15 To 0 Step -1
+                        Dim Carry As Integer = ((Value >> 15) Xor (Word >> Bit)) And 1
+                        Value = ((Value << 1) And &HFFFF) Xor (Carry * &H1021)
+                    Next
+                Next
+                Return Value Xor &HFFFF
+            End Function
+
+            Public Function Bank(Which As MemoryBank) As UShort()
+                Select Case Which
+                    Case MemoryBank.Reserved : Return Reserved
+                    Case MemoryBank.EPC : Return {CRC(), PC()}.Concat(EPC()).ToArray
+                    Case MemoryBank.TID : Return TID
+                    Case Else : Return {}
+                End Select
+            End Function
+
+            ''' <summary>Whether Length bits of the bank from bit Pointer on equal the mask.</summary>
+            Public Function Matches(Which As MemoryBank, Pointer As UInteger, Length As Integer, Mask As Byte()) As Boolean
+                Dim Words As UShort() = Bank(Which)
+                If Pointer + Length > Words.Length * 16 Then Return False
+                For i As Integer = 0 To Length - 1
+                    Dim Bit As Integer = Pointer + i
+                    If ((Words(Bit \ 16) >> (15 - Bit Mod 16)) And 1) <> ((Mask(i \ 8) >> (7 - i Mod 8)) And 1) Then Return False
+                Next
+                Return True
+            End Function
+
+            ''' <summary>The reserved bank and the EPC bank from word 1 (the PC) on take writes.</summary>
+            Public Function Write(Which As MemoryBank, Pointer As UInteger, Words As UShort()) As MercuryComm.StatusCode
+                If Which = MemoryBank.Reserved AndAlso Pointer + Words.Length <= 4 Then
+                    Words.CopyTo(Reserved, Pointer)
+                ElseIf Which = MemoryBank.EPC AndAlso Pointer >= 1 AndAlso Pointer + Words.Length <= 33 Then
+                    For i As Integer = 0 To Words.Length - 1
+                        If Pointer - 1 + i < EPCBank.Count Then EPCBank(Pointer - 1 + i) = Words(i) Else EPCBank.Add(Words(i))
+                    Next
+                Else
+                    Return MercuryComm.StatusCode.InvalidAddress
+                End If
+                Return MercuryComm.StatusCode.Success
+            End Function
+        End Class
+
+        ''' <summary>
+        ''' One record of the tag buffer: the tag's EPC as read, and the data of an embedded read.
+        ''' </summary>
+        Private Class Record
+            Public PC As UShort
+            Public EPC As UShort()
+            Public CRC As UShort
+            Public Data As UShort()
+        End Class
+
+        ''' <summary>Bootloader version, hardware version, firmware date (YYYYMMDD), firmware version, protocols (Gen2).</summary>
+        Private Shared ReadOnly VERSION_RECORD As UInteger() = {&H9030200UI, &H0UI, &H20090315UI, &H1030100UI, &H10UI}
+        Private Const SERIAL_NUMBER As String = "M5E-0001"
+        Private Const RSSI_DBM As SByte = -56
+        Private Const TEMPERATURE_C As Byte = 31
+
+        Private mProgram As ProgramCodes = ProgramCodes.Bootloader_M5e
+        Private mBaudRate As Integer = 9600
+        Private ReadOnly mInput As New List(Of Byte)
+        Private ReadOnly mField As New List(Of Tag)
+        Private mFieldFile As String
+        Private ReadOnly mBuffer As New List(Of Record)
+        Private mReadIndex As Integer
+
+        ''' <summary>
+        ''' Loads the tags from Path when it is another file than the one loaded; no path or no
+        ''' file gives an empty field.
+        ''' </summary>
+        Public Sub LoadField(Path As String)
+            If Path = mFieldFile Then Return
+            mFieldFile = Path
+            mField.Clear()
+            If String.IsNullOrEmpty(Path) OrElse Not IO.File.Exists(Path) Then Return
+            For Each Line As String In IO.File.ReadAllLines(Path)
+                Dim Words As UShort() = Line.Split("#"c)(0).Split(New Char() {" "c, ControlChars.Tab}, StringSplitOptions.RemoveEmptyEntries) _
+                                            .Select(Function(Word) Convert.ToUInt16(Word, 16)).ToArray
+                If Words.Length = 0 Then Continue For
+                Dim EPCWords As Integer = Words(0) >> 11
+                mField.Add(New Tag With {.EPCBank = Words.Take(1 + EPCWords).ToList, .TID = Words.Skip(1 + EPCWords).ToArray})
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Takes the bytes the host sent at its line settings and returns the replies to the whole
+        ''' frames among them. A frame with a bad CRC gets no reply.
+        ''' </summary>
+        Public Function Receive(Data As Byte(), BaudRate As Integer, LineIs8N1 As Boolean) As Byte()
+            Dim Replies As New List(Of Byte)
+            If BaudRate <> mBaudRate OrElse Not LineIs8N1 Then
+                mInput.Clear()
+                Return Replies.ToArray
+            End If
+            mInput.AddRange(Data)
+            Do
+                Dim Start As Integer = mInput.IndexOf(MercuryFrame.HEADER)
+                mInput.RemoveRange(0, If(Start < 0, mInput.Count, Start))
+                ' Header, length, opcode, data and CRC.
+                If mInput.Count < 2 OrElse mInput.Count < mInput(1) + 5 Then Exit Do
+                Dim Frame As Byte() = mInput.GetRange(0, mInput(1) + 5).ToArray
+                mInput.RemoveRange(0, Frame.Length)
+                Dim Reader As New ByteReader(ArrayEx.GetSubset(Frame, Frame.Length - 2, 2))
+                If Reader.ReadUInt16 = MercuryFrame.CalcCRC(Frame, 1, Frame.Length - 3) Then
+                    Replies.AddRange(Answer(Frame(2), ArrayEx.GetSubset(Frame, 3, Frame(1))).ToBytes)
+                End If
+            Loop
+            Return Replies.ToArray
+        End Function
+
+        Private Function Answer(Opcode As CommandOpcode, Data As Byte()) As MercuryRspFrame
+            Dim Reader As New ByteReader(Data)
+            Dim Reply As New ByteWriter
+            Dim Status As MercuryComm.StatusCode = MercuryComm.StatusCode.Success
+            Try
+                Select Case Opcode
+                    Case CommandOpcode.GetCurrentProgram
+                        Reply.Write(CByte(mProgram))
+                    Case CommandOpcode.GetBootLoaderVersion
+                        Reply.Write(VERSION_RECORD)
+                    Case CommandOpcode.StartBootLoader
+                        mProgram = ProgramCodes.Bootloader_M5e
+                    Case CommandOpcode.BootFirwareImage
+                        mProgram = ProgramCodes.Application_M5e
+                    Case CommandOpcode.SetBaudRate
+                        ' The reply is already computed at the old rate; the next bytes come at the new one.
+                        Dim Rate As Integer = Reader.ReadUInt32
+                        If [Enum].IsDefined(GetType(BaudRateValue), Rate) Then mBaudRate = Rate Else Status = MercuryComm.StatusCode.InvalidParameterValue
+                    Case Else
+                        If mProgram = ProgramCodes.Application_M5e Then
+                            Status = AnswerApplication(Opcode, Data, Reader, Reply)
+                        Else
+                            Status = MercuryComm.StatusCode.InvalidOpcode
+                        End If
+                End Select
+            Catch ex As IO.EndOfStreamException
+                Status = MercuryComm.StatusCode.WrongNumberOfData
+                Reply = New ByteWriter
+            End Try
+            Return New MercuryRspFrame(Opcode, Status, Reply.Data)
+        End Function
+
+        ''' <summary>
+        ''' The commands of the application program. Setters check their data and accept any
+        ''' value the module has, power 0 included.
+        ''' </summary>
+        Private Function AnswerApplication(Opcode As CommandOpcode, Data As Byte(), Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
+            Select Case Opcode
+                Case CommandOpcode.GetAvailableRegions
+                    Reply.Write(CByte(RegionCodes.NA))
+                Case CommandOpcode.GetModuleInfo
+                    Reader.ReadByte()
+                    If Reader.ReadByte <> &H40 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Reply.Write(New Byte() {0, &H40, 0, SERIAL_NUMBER.Length})
+                    Reply.Write(Text.Encoding.ASCII.GetBytes(SERIAL_NUMBER))
+                Case CommandOpcode.SetCurrentRegion
+                    If Reader.ReadByte <> RegionCodes.NA Then Return MercuryComm.StatusCode.InvalidParameterValue
+                Case CommandOpcode.SetTagProtocol, CommandOpcode.SetReadTxPower, CommandOpcode.SetWriteTxPower
+                    Reader.ReadUInt16()
+                Case CommandOpcode.SetReaderConfiguration, CommandOpcode.SetAntennaPort, CommandOpcode.SetProtocolConfiguration
+                    Reader.ReadBytes(3)
+                Case CommandOpcode.GetCurrentTemperature
+                    Reply.Write(TEMPERATURE_C)
+                Case CommandOpcode.ClearTagBuffer
+                    mBuffer.Clear()
+                    mReadIndex = 0
+                Case CommandOpcode.ReadTagMultiple
+                    Return Search(Data, Reader, Reply)
+                Case CommandOpcode.GetTagBufferNumTags
+                    If Data.Length = 0 Then
+                        Reply.Write(CUShort(mReadIndex))
+                        Reply.Write(CUShort(mBuffer.Count))
+                    Else
+                        Return FetchRecords(Reader, Reply)
+                    End If
+                Case CommandOpcode.WriteCommand
+                    Reader.ReadUInt16() ' Timeout
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Pointer As UInteger = Reader.ReadUInt32
+                    Dim Bank As MemoryBank = Reader.ReadByte
+                    Reader.ReadUInt32() ' Access password: the tags are not locked
+                    Dim Tags As List(Of Tag) = Selected(Options, Reader)
+                    If Reader.BytesRemaining Mod 2 <> 0 Then Return MercuryComm.StatusCode.WrongNumberOfData
+                    Dim Words As UShort() = Reader.ReadUInt16Array(Reader.BytesRemaining \ 2)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    Return Tags(0).Write(Bank, Pointer, Words)
+                Case CommandOpcode.KillTag
+                    Reader.ReadUInt16() ' Timeout
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Password As UInteger = Reader.ReadUInt32
+                    Reader.ReadByte() ' RFU
+                    Dim Tags As List(Of Tag) = Selected(Options, Reader)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    If Password = 0 OrElse Password <> ((CUInt(Tags(0).Reserved(0)) << 16) Or Tags(0).Reserved(1)) Then Return MercuryComm.StatusCode.InvalidKillPassword
+                    Tags(0).Dead = True
+                Case Else
+                    Return MercuryComm.StatusCode.InvalidOpcode
+            End Select
+            Return MercuryComm.StatusCode.Success
+        End Function
+
+        ''' <summary>
+        ''' Read Tag Multiple: every live tag goes to the buffer. The plain search (flags, timeout)
+        ''' answers the count; with an embedded Read Tag Data (option, flags with &amp;H04, timeout,
+        ''' then the embedded command) each record also gets the words read.
+        ''' </summary>
+        Private Function Search(Data As Byte(), Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
+            Dim Tags As List(Of Tag) = mField.FindAll(Function(T) Not T.Dead)
+            Dim Options As Byte = 0
+            Dim Flags As UShort = 0
+            Dim Bank As MemoryBank
+            Dim Pointer As UInteger
+            Dim Count As Integer = 0
+            If Data.Length <> 4 Then
+                Options = Reader.ReadByte
+                Flags = Reader.ReadUInt16
+                Reader.ReadUInt16() ' Timeout
+                If (Flags And CommandFlags.ReadDataOverRide) = 0 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                Reader.ReadBytes(2) ' Embedded command count and length
+                If Reader.ReadByte <> CommandOpcode.ReadTagData Then Return MercuryComm.StatusCode.InvalidParameterValue
+                Reader.ReadBytes(3) ' Timeout and option
+                Bank = Reader.ReadByte
+                Pointer = Reader.ReadUInt32
+                Count = Reader.ReadByte
+            End If
+            Dim Read As Integer = 0
+            For Each T As Tag In Tags
+                Dim Words As UShort() = T.Bank(Bank)
+                Dim Entry As New Record With {.PC = T.PC, .EPC = T.EPC, .CRC = T.CRC, .Data = {}}
+                If Count > 0 AndAlso Pointer + Count <= Words.Length Then
+                    Entry.Data = Words.Skip(Pointer).Take(Count).ToArray
+                    Read += 1
+                End If
+                mBuffer.Add(Entry)
+            Next
+            If Data.Length = 4 Then
+                Reply.Write(CByte(Tags.Count))
+            ElseIf Tags.Count > 0 Then
+                Reply.Write(Options)
+                Reply.Write(Flags)
+                Reply.Write(New Byte() {Tags.Count, 1, CommandOpcode.ReadTagData})
+                Reply.Write(CUShort(Read))
+                Reply.Write(CUShort(Tags.Count - Read))
+            End If
+            Return If(Tags.Count = 0, MercuryComm.StatusCode.ReadTagNoTagsFound, MercuryComm.StatusCode.Success)
+        End Function
+
+        ''' <summary>
+        ''' Get Tag Buffer with metadata flags (RSSI, TagData): the records from the read index on,
+        ''' as many as fit in one reply. The read index moves past them.
+        ''' </summary>
+        Private Function FetchRecords(Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
+            Dim Flags As MetaDataFlags = Reader.ReadUInt16
+            Reader.ReadByte() ' Read option
+            If (Flags And Not (MetaDataFlags.RSSI Or MetaDataFlags.TagData)) <> 0 Then Return MercuryComm.StatusCode.InvalidParameterValue
+            Dim Records As New ByteWriter
+            Dim Count As Integer = 0
+            Do While mReadIndex < mBuffer.Count
+                Dim Entry As Record = mBuffer(mReadIndex)
+                Dim Writer As New ByteWriter
+                If (Flags And MetaDataFlags.RSSI) <> 0 Then Writer.Write(CByte(RSSI_DBM And &HFF))
+                If (Flags And MetaDataFlags.TagData) <> 0 Then
+                    Writer.Write(CUShort(Entry.Data.Length * 16))
+                    Writer.Write(Entry.Data)
+                End If
+                ' EPC bit count, PC and CRC included.
+                Writer.Write(CUShort((Entry.EPC.Length + 2) * 16))
+                Writer.Write(Entry.PC)
+                Writer.Write(Entry.EPC)
+                Writer.Write(Entry.CRC)
+                If 4 + Records.Data.Length + Writer.Data.Length > 255 Then Exit Do
+                Records.Write(Writer.Data)
+                Count += 1
+                mReadIndex += 1
+            Loop
+            Reply.Write(CUShort(Flags))
+            Reply.Write(New Byte() {0, Count})
+            Reply.Write(Records.Data)
+            Return MercuryComm.StatusCode.Success
+        End Function
+
+        ''' <summary>
+        ''' The live tags that the option byte, and the select data after it when it has any, address.
+        ''' </summary>
+        Private Function Selected(Options As Byte, Reader As ByteReader) As List(Of Tag)
+            Dim Tags As List(Of Tag) = mField.FindAll(Function(T) Not T.Dead)
+            Dim Contents As SelectContents = Options And 7
+            If Contents = SelectContents.Disabled OrElse Contents = SelectContents.AccessPassword Then Return Tags
+            Dim Bank As MemoryBank = If(Contents = SelectContents.EPC, MemoryBank.EPC, Contents)
+            Dim Pointer As UInteger = Reader.ReadUInt32
+            Dim Length As Integer = If((Options And SelectContents.ExtendedLength) <> 0, Reader.ReadUInt16, Reader.ReadByte)
+            Dim Mask As Byte() = Reader.ReadBytes((Length + 7) \ 8)
+            Dim Invert As Boolean = (Options And SelectContents.Invert) <> 0
+            Return Tags.FindAll(Function(T) T.Matches(Bank, Pointer, Length, Mask) <> Invert)
+        End Function
+
+    End Class
+End Namespace
