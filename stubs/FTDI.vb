@@ -101,12 +101,13 @@ Public Class FTDI
     End Function
 
     ''' <summary>
-    ''' Copies what has arrived, up to the buffer's length; Count is 0 when nothing has.
+    ''' Copies what has arrived, at most one USB packet (62 data bytes) and the buffer's length;
+    ''' Count is 0 when nothing has.
     ''' </summary>
     Public Function Read(ByVal Buffer As Byte(), ByRef Count As Integer) As StatusCode
         SyncLock Reader
             If OpenHandle IsNot Me Then Return StatusCode.DEVICE_NOT_OPENED
-            Count = Math.Min(Buffer.Length, mRxQueue.Count)
+            Count = Math.Min(Math.Min(Buffer.Length, 62), mRxQueue.Count)
             For i As Integer = 0 To Count - 1
                 Buffer(i) = mRxQueue.Dequeue
             Next

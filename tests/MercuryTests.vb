@@ -132,11 +132,12 @@ Public Class MercuryTests
     End Sub
 
     <Fact>
-    Public Sub SearchCountsTwoTagsOrNone()
+    Public Sub ReadsTwoTagsOrNone()
         Dim TagList As List(Of RFIDTag) = Nothing
         Using Comm As MercuryComm = Connect(ALVINIX_TAG, SGTIN_TAG)
             Assert.Equal(2, Search(Comm, TagList))
             Assert.Equal(2, TagList.Count)
+            Assert.Equal(2, ReadTags(Comm).Count)
         End Using
         Using Comm As MercuryComm = Connect()
             Assert.Equal(0, Search(Comm, TagList))
