@@ -20,8 +20,7 @@ Public Class clsIntelliLockLicense
     ''' The machine name and the first network address, hashed into 16 hex digits.
     ''' </summary>
     Private Function HardwareID() As String
-        Dim Address As String = (From nic In NetworkInterface.GetAllNetworkInterfaces()
-                                 Select nic.GetPhysicalAddress().ToString()).FirstOrDefault()
+        Dim Address As String = NetworkInterface.GetAllNetworkInterfaces().Select(Function(nic) nic.GetPhysicalAddress().ToString()).FirstOrDefault()
         Using Sha As SHA1 = SHA1.Create()
             Dim Hash As Byte() = Sha.ComputeHash(Encoding.UTF8.GetBytes(Environment.MachineName & Address))
             Return BitConverter.ToString(Hash, 0, 8).Replace("-", "")
