@@ -1,4 +1,3 @@
-Imports System.Xml.Linq
 Imports RenleTro.RFID.EPCglobal.LLRP
 Imports RenleTro.Stubs
 
