@@ -486,7 +486,7 @@ UriRegexPatternSerializationSection & "$"
         ' The short form, starting at "alvinix-128:", gets the URN prefix put in front before the
         ' full pattern is matched.
         If Regex.IsMatch(Uri, UriRegexPatternTagShort) Then
-            Uri = "urn:mellelio:tag:" & Uri
+            Uri = UriTagTypePrefix & Uri
         End If
         If Regex.Match(Uri, UriRegexPatternTag).Success Then
             Dim UriTopLevelParts() As String = Uri.Split(New Char() {":"})

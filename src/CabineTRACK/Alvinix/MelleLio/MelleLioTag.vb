@@ -8,6 +8,9 @@ Namespace CabineTRACK.Alvinix.MelleLio
 <System.CLSCompliant(False)> Public MustInherit Class MelleLioTag
     Inherits NonEPCTag
 
+    ''' <summary>What every MelleLio tag URI starts with, before the tag type.</summary>
+    Public Const UriTagTypePrefix As String = "urn:mellelio:tag:"
+
     ''' <summary>Reason clause of the exceptions for an empty field.</summary>
     Protected Const ZERO_LENGTH As String = " is empty"
 
@@ -28,7 +31,7 @@ Namespace CabineTRACK.Alvinix.MelleLio
     Public Overrides ReadOnly Property UriTagPrefix As String
         Get
             If _UriTagType Is Nothing Then Return Nothing
-            Return "urn:mellelio:tag:" & _UriTagType & ":"
+            Return UriTagTypePrefix & _UriTagType & ":"
         End Get
     End Property
 
