@@ -119,6 +119,17 @@ Public Class LlrpTests
     End Sub
 
     <Fact>
+    Public Sub KeepalivesAreAcknowledgedWithTheirID()
+        Dim Comm As LLRPComm = ConnectToStandIn()
+        ' The stand-in sends the second KEEPALIVE only once the first is acknowledged with its ID.
+        Dim Twice As New System.Threading.CountdownEvent(2)
+        AddHandler Comm.OnKeepAlive, Sub(Sender) If Not Twice.IsSet Then Twice.Signal()
+        Assert.True(Comm.SetReaderConfig(False, New KeepaliveSpec(KeepaliveTriggerType.Periodic, 100)))
+        Assert.True(Twice.Wait(4000))
+        Comm.Disconnect()
+    End Sub
+
+    <Fact>
     Public Sub ErrorMessageReplyGivesFalseWithItsStatus()
         Dim Comm As LLRPComm = ConnectToStandIn()
         Dim Rsp As GET_SUPPORTED_VERSION_RESPONSE = Nothing

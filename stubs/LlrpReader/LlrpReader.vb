@@ -1,7 +1,8 @@
 ' STAND-IN: an LLRP reader (a device not to be had here). It is no reader: it listens on 127.0.0.1,
 ' confirms each connection, answers each request with its response and M_Success (ERROR_MESSAGE for
 ' GET_SUPPORTED_VERSION and for messages it does not know), and reports the EPC-96 values of a text
-' file (one hex EPC a line) as tags seen after START_ROSPEC and GET_REPORT.
+' file (one hex EPC a line) as tags seen after START_ROSPEC and GET_REPORT. A periodic KeepaliveSpec
+' in SET_READER_CONFIG makes it send a KEEPALIVE each period, the next only once the last is acknowledged.
 ' Run: LlrpReader.exe [port, default 5084] [EPC file]
 Imports System.Net
 Imports System.Net.Sockets
@@ -16,6 +17,9 @@ Public Class LlrpReader
 
     Private ReadOnly mListener As TcpListener
     Private ReadOnly mEpcs As New List(Of Byte())
+    Private mKeepalive As System.Threading.Timer
+    Private mKeepaliveInterval As Integer
+    Private mKeepaliveID As UInt32 = 1000
 
     ''' <summary>
     ''' Port 0 takes a free port; EpcFile Nothing reports no tags.
@@ -71,6 +75,8 @@ Public Class LlrpReader
                 Catch ex As Exception
                     Console.WriteLine("Connection ended: {0}", ex.Message)
                 End Try
+                If mKeepalive IsNot Nothing Then mKeepalive.Dispose()
+                mKeepalive = Nothing
             End Using
         Loop
     End Sub
@@ -82,7 +88,9 @@ Public Class LlrpReader
     Private Function Answer(ByVal Stream As NetworkStream, ByVal Request As Message) As Boolean
         Console.WriteLine("Rx {0}", Request)
         Select Case Request.Type
-            Case 64, 72, 60 ' ENABLE_EVENTS_AND_REPORTS, KEEPALIVE_ACK, GET_REPORT: no reply
+            Case 64, 60 ' ENABLE_EVENTS_AND_REPORTS, GET_REPORT: no reply
+            Case 72 ' KEEPALIVE_ACK: no reply; the acknowledged KEEPALIVE lets the next one go
+                If Request.MessageID = mKeepaliveID AndAlso mKeepalive IsNot Nothing Then mKeepalive.Change(mKeepaliveInterval, System.Threading.Timeout.Infinite)
             Case 46 ' GET_SUPPORTED_VERSION: an LLRP 1.0.1 reader knows no other version
                 Send(Stream, ErrorMessage(Request.MessageID, StatusCode.M_UnsupportedVersion))
             Case Else
@@ -95,6 +103,7 @@ Public Class LlrpReader
                     Reply.LLRPStatus = New LLRPStatus With {.StatusCode = StatusCode.M_Success}
                     Send(Stream, Reply)
                 End If
+                If Request.Type = 3 Then StartKeepalive(Stream, DirectCast(Request, SET_READER_CONFIG))
         End Select
         If Request.Type = 22 OrElse Request.Type = 60 Then ' START_ROSPEC, GET_REPORT
             Dim Report As New RO_ACCESS_REPORT(0)
@@ -109,6 +118,23 @@ Public Class LlrpReader
         Return Request.Type <> 14 ' CLOSE_CONNECTION
     End Function
 
+    ''' <summary>
+    ''' Sends KEEPALIVEs at the interval of a periodic KeepaliveSpec; another spec stops them.
+    ''' </summary>
+    Private Sub StartKeepalive(ByVal Stream As NetworkStream, ByVal Config As SET_READER_CONFIG)
+        Dim Spec As KeepaliveSpec = Config.SubParameters.OfType(Of KeepaliveSpec)().FirstOrDefault()
+        If Spec Is Nothing Then Return
+        If mKeepalive IsNot Nothing Then mKeepalive.Dispose()
+        mKeepalive = Nothing
+        If Spec.KeepaliveTriggerType <> KeepaliveTriggerType.Periodic Then Return
+        mKeepaliveInterval = CInt(Spec.TimeInterval)
+        mKeepalive = New System.Threading.Timer(
+            Sub()
+                mKeepaliveID += 1UI
+                Send(Stream, New KEEPALIVE(mKeepaliveID))
+            End Sub, Nothing, mKeepaliveInterval, System.Threading.Timeout.Infinite)
+    End Sub
+
     Private Shared Function ErrorMessage(ByVal MessageID As UInt32, ByVal Code As StatusCode) As ERROR_MESSAGE
         Dim Reply As New ERROR_MESSAGE(MessageID)
         Reply.LLRPStatus = New LLRPStatus With {.StatusCode = Code}
@@ -118,7 +144,9 @@ Public Class LlrpReader
     Private Shared Sub Send(ByVal Stream As NetworkStream, ByVal Msg As Message)
         Console.WriteLine("Tx {0}", Msg)
         Dim Data As Byte() = Msg.Encode()
-        Stream.Write(Data, 0, Data.Length)
+        SyncLock Stream
+            Stream.Write(Data, 0, Data.Length)
+        End SyncLock
     End Sub
 
     ''' <summary>
