@@ -69,9 +69,13 @@ Public Class TdsTests
     End Sub
 
     <Fact>
-    Public Sub UnknownHeaderGivesUndefinedTag()
+    Public Sub UndecodableDataFallsBackToItsOwnTagType()
         Dim Tag = Assert.IsType(Of UndefinedEPCTag)(EPCEncodingFactory.ParseHex("20000000000000000000000000000000"))
         Assert.Equal("urn:epc:raw:128.x20000000000000000000000000000000", Tag.ToString())
+        Assert.IsType(Of UnprogrammedEPCTag)(EPCEncodingFactory.ParseHex("000000000000000000000000"))
+        Assert.NotEmpty(Assert.IsType(Of InvalidEPCTag)(EPCEncodingFactory.ParseHex("30000000000000000000000000000000")).ExMsg)
+        Dim NonEPC = Assert.IsType(Of NonEPCTag)(EPCEncodingFactory.Create(&H4100US, New UShort() {&HE200, 0, 0, 0, 0, 0, 0, 0}))
+        Assert.Equal("urn:epc:raw:128.x00.xE2000000000000000000000000000000", NonEPC.GetRawUriString())
     End Sub
 
     <Fact>
