@@ -8,7 +8,7 @@ Imports System.Text
 Public Class clsIntelliLockLicense
 
     Public Function CheckLicense(ByRef ErrMsg As String) As Boolean
-        ErrMsg = "No licence is installed for hardware ID " & HardwareID() & "."
+        ErrMsg = "No licence is installed for this machine."
         Return False
     End Function
 
@@ -17,10 +17,15 @@ Public Class clsIntelliLockLicense
     End Sub
 
     ''' <summary>
-    ''' The machine name and the first network address, hashed into 16 hex digits.
+    ''' The machine name and the first network address (none where they cannot be listed), hashed
+    ''' into 16 hex digits.
     ''' </summary>
     Private Function HardwareID() As String
-        Dim Address As String = NetworkInterface.GetAllNetworkInterfaces().Select(Function(nic) nic.GetPhysicalAddress().ToString()).FirstOrDefault()
+        Dim Address As String = ""
+        Try
+            Address = NetworkInterface.GetAllNetworkInterfaces().Select(Function(nic) nic.GetPhysicalAddress().ToString()).FirstOrDefault()
+        Catch ex As Exception
+        End Try
         Using Sha As SHA1 = SHA1.Create()
             Dim Hash As Byte() = Sha.ComputeHash(Encoding.UTF8.GetBytes(Environment.MachineName & Address))
             Return BitConverter.ToString(Hash, 0, 8).Replace("-", "")

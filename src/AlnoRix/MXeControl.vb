@@ -183,7 +183,7 @@ Public Class MXeControl
             Get
                 ' Returns Nothing, not an empty string, when there is no TID.
                 If SerializedTID Is Nothing OrElse SerializedTID.Count = 0 Then Return Nothing
-                Return Utility.ArrayEx.AsString(SerializedTID.ToArray, " ")
+                Return Utility.ArrayEx.AsString(SerializedTID.ToArray, "X4", " ")
             End Get
         End Property
 
@@ -197,7 +197,7 @@ Public Class MXeControl
                                            Antenna, _
                                            RSSI)
                     If SerializedTID IsNot Nothing Then
-                        result &= " TID=[" & Utility.ArrayEx.AsString(SerializedTID.ToArray, " ") & "]"
+                        result &= " TID=[" & Utility.ArrayEx.AsString(SerializedTID.ToArray, "X4", " ") & "]"
                     End If
                 Else
                     result = ""
