@@ -644,12 +644,7 @@ Namespace RFID.ThingMagic
                     Sector <> FlashMemorySector.UserMemory Then
                 Throw New ArgumentException("Only Application and UserMemory sectors may be written to", "Sector")
             End If
-            Dim lWriter As New ByteWriter(False)
-            lWriter.Write(Password)
-            lWriter.Write(StartAddress)
-            lWriter.Write(CType(Sector, Byte))
-            lWriter.Write(Data)
-            Cmd.SetData(lWriter.Data)
+            Cmd.SetData(FlashWriteData(Password, StartAddress, Sector, Data))
             If TxCmdRxRsp(Cmd, Rsp, 3000) Then
                 RetVal = (Rsp.Status = StatusCode.Success)
             End If
@@ -683,6 +678,17 @@ Namespace RFID.ThingMagic
             End If
             Return RetVal
         End Function
+        ''' <summary>
+        ''' The WriteFlash payload: 4-byte password, 4-byte start address, sector byte, then the raw data.
+        ''' </summary>
+        Private Function FlashWriteData(Password As UInteger, StartAddress As UInteger, Sector As FlashMemorySector, Data() As Byte) As Byte()
+            Dim lWriter As New ByteWriter(False)
+            lWriter.Write(Password)
+            lWriter.Write(StartAddress)
+            lWriter.Write(CType(Sector, Byte))
+            lWriter.Write(Data)
+            Return lWriter.Data
+        End Function
         Public Function ModifyFlashSector(Password As UInteger, StartAddress As UInteger, Sector As FlashMemorySector, Data() As Byte) As Boolean
             'Use the WriteFlash Command to replace To modify
             ' Returns True if successful
@@ -697,12 +703,7 @@ Namespace RFID.ThingMagic
                     Sector <> FlashMemorySector.UserMemory Then
                 Throw New ArgumentException("Only Application and UserMemory sectors may be written to", "Sector")
             End If
-            Dim lWriter As New ByteWriter(False)
-            lWriter.Write(Password)
-            lWriter.Write(StartAddress)
-            lWriter.Write(CType(Sector, Byte))
-            lWriter.Write(Data)
-            Cmd.SetData(lWriter.Data)
+            Cmd.SetData(FlashWriteData(Password, StartAddress, Sector, Data))
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
                 RetVal = (Rsp.Status = StatusCode.Success)
             End If
