@@ -422,22 +422,25 @@ UriRegexPatternSerializationSection & "$"
         End If
         encoding = TryConvertTagHexToEPCEncoding(HexString)
 
-        Try
-            If encoding IsNot Nothing Then
-                Tag = New Alvinix128(encoding.ProtocolControl, encoding.GetEPCData())
-            End If
-            ' The tag is checked against its own fields, and any failed check returns Nothing.
-            If Tag IsNot Nothing AndAlso Tag.isTagValid(Tag) Then
-                Return Tag
-            Else
-                Return Nothing
-            End If
-        Catch
-            ' The constructor throws ArgumentException for an AFI outside &H08 to &H0A, and the
-            ' fields throw when they do not decode; both give Nothing.
-            Return Nothing
-        End Try
+        If encoding IsNot Nothing Then
+            Tag = TryCreateValid(encoding.ProtocolControl, encoding.GetEPCData())
+        End If
+        Return Tag
 
+    End Function
+
+    ''' <summary>
+    ''' The tag for this data, checked against its own fields; Nothing when any check fails. The
+    ''' constructor throws ArgumentException for an AFI outside &H08 to &H0A, and the fields throw
+    ''' when they do not decode; both give Nothing.
+    ''' </summary>
+    Friend Shared Function TryCreateValid(Gen2PC As UInt16, EPCData As UInt16()) As Alvinix128
+        Try
+            Dim Tag As New Alvinix128(Gen2PC, EPCData)
+            If Tag.isTagValid(Tag) Then Return Tag
+        Catch
+        End Try
+        Return Nothing
     End Function
 
     Public Shared Function TryConvertRawURItoAlvinix128(RawURI As String) As Alvinix128

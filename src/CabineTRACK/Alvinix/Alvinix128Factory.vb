@@ -27,12 +27,7 @@ Namespace CabineTRACK.Alvinix
         If Not Alvinix128.IsValidGen2PC(Gen2PC) OrElse Not IsValidAFI(Functions.GetAFIFromPC(Gen2PC)) Then Return Nothing
         If EPCData Is Nothing OrElse EPCData.Length <> 8 Then Return Nothing
         ' Tag data whose fields do not decode is left to the plain NonEPCTag.
-        Try
-            Dim Tag As New Alvinix128(Gen2PC, EPCData)
-            If Tag.isTagValid(Tag) Then Return Tag
-        Catch
-        End Try
-        Return Nothing
+        Return Alvinix128.TryCreateValid(Gen2PC, EPCData)
     End Function
 
     Public Overrides Function Create(NumBits As Integer, Gen2PC As UInt16, EPCData As UInt16()) As NonEPCTag
