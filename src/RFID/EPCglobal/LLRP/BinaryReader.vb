@@ -40,12 +40,19 @@ Public Class BinaryReader
     End Property
 
     ''' <summary>
-    ''' Reads Count bytes as one big-endian number without moving Position.
+    ''' Throws unless Count bytes can be read from Position.
     ''' </summary>
-    Private Function PeekNumber(ByVal Count As Integer) As UInt64
+    Private Sub CheckRemaining(ByVal Count As Long)
         If Position < 0 OrElse BytesRemaining < Count Then
             Throw New System.IO.EndOfStreamException(String.Format("{0} bytes needed, {1} remaining", Count, BytesRemaining))
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Reads Count bytes as one big-endian number without moving Position.
+    ''' </summary>
+    Private Function PeekNumber(ByVal Count As Integer) As UInt64
+        CheckRemaining(Count)
         Dim Value As UInt64 = 0
         For i As Integer = 0 To Count - 1
             Value = (Value << 8) Or mData(CInt(Position) + i)
@@ -92,9 +99,7 @@ Public Class BinaryReader
     ''' Count raw bytes, with no length prefix. A Count of 0 gives an empty array.
     ''' </summary>
     Public Function ReadByteArray(ByVal Count As UInt32) As Byte()
-        If BytesRemaining < Count Then
-            Throw New System.IO.EndOfStreamException(String.Format("{0} bytes needed, {1} remaining", Count, BytesRemaining))
-        End If
+        CheckRemaining(Count)
         Dim Result(CInt(Count) - 1) As Byte
         Array.Copy(mData, Position, Result, 0, Count)
         Position += Count
