@@ -52,6 +52,9 @@ Public Class TdsTests
         Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Create(128, &H4108US, Tag.GetEPCData())))
         Assert.Equal("urn:mellelio:tag:alvinix-128:0.@.a.417305.01.02", Tag.ToString())
         Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Parse("alvinix-128:0.@.a.417305.01.02")))
+        ' The URI of a one-character line number reads back to the same hex.
+        Dim OneCharLine As New Alvinix128(Alvinix128.FilterValues.Grouping, "!", "z", "952999", "7", "Q9")
+        Assert.Equal(OneCharLine.GetHexString(), Alvinix128.ParseTagEncodingURI(OneCharLine.GetTagUriString()).GetHexString())
     End Sub
 
     <Fact>
@@ -66,6 +69,8 @@ Public Class TdsTests
     Public Sub OutOfRangeFieldThrows()
         Dim Ex = Assert.Throws(Of EPCFieldOutOfRangeException)(Function() New SGTIN96(8, 5, 614141, 812345, 6789))
         Assert.EndsWith("= 8 is invalid (0..7).", Ex.Message)
+        ' A DoD-96 identifier longer than the five-character CAGE code is refused, not cut.
+        Assert.Throws(Of EPCFieldInvalidException)(Function() New DoD96(2, "2S1945", 1))
     End Sub
 
     <Fact>

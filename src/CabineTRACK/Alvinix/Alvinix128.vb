@@ -43,7 +43,7 @@ Namespace CabineTRACK.Alvinix
      "[0-9](0[1-9]|[1-4][0-9]|5[0-2])(00[0-9]|0[1-9][0-9]|[0-9]{3})"
 
     Private Const UriRegexPatternSerializationSection As String =
-   "([0-9A-Z]{2})"
+   "([0-9A-Za-z]{1,2})"
 
     Public Const UriRegexPatternTagBody As String =
      UriRegexPatternFilterSection & "\." &

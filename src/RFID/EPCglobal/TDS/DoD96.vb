@@ -211,7 +211,7 @@ Public Class DoD96
     End Function
 
     Public Shared Function IsValidCAGECode(ByVal CAGECode As String) As Boolean
-        Dim pattern As String = "[0-9][A-HJ-NP-Z0-9]{3}[0-9]"
+        Dim pattern As String = "^[0-9][A-HJ-NP-Z0-9]{3}[0-9]$"
 
         Return Regex.IsMatch(CAGECode, pattern)
     End Function
