@@ -130,20 +130,36 @@ Public Class RG900Tests
         Answer.Dispose()
     End Sub
 
-    <Fact>
-    Public Sub ApiWritesAsciiAndSetsThePower()
-        PutInField(ALVINIX_TAG)
+    ''' <summary>RG900_API started as RG9Test starts it, connected.</summary>
+    Private Sub StartApi()
         Api = New RG900_API
-        Dim Results As New List(Of Boolean)
-        AddHandler Api.WriteDataResponse, Sub(s, Ok, Data, Msg) Results.Add(Ok)
         Api.Startup_RFIDReader()
         WaitFor(Function() Api.ReaderState = RG900_API.CONNECTED, "connected")
-        Api.StartWriteAsciiTag(5000, "HELLO")
-        WaitFor(Function() Results.Count > 0, "the write")
-        Assert.True(Results(0))
+    End Sub
+
+    <Fact>
+    Public Sub ApiHexAndAsciiWritesAreConfirmedByTheReadBack()
+        PutInField(ALVINIX_TAG)
+        StartApi()
+        ' Each write's response, then its read-back's with the data written.
+        Dim Results As New List(Of String)
+        AddHandler Api.WriteDataResponse, Sub(s, Ok, Data, Msg) Results.Add(Ok & " " & If(Data Is Nothing, "", String.Concat(Data.Select(Function(w) w.ToString("X4")))))
+        Api.StartWriteTag(3000, "3074257BF7194E4000001A86")
+        WaitFor(Function() Results.Count = 2, "the hex write and its read-back")
+        Api.StartWriteAsciiTag(3000, "RG9 TEST")
+        WaitFor(Function() Results.Count = 4, "the ASCII write and its read-back")
+        Assert.Equal("True 3074257BF7194E4000001A86", Results(1))
+        Assert.Equal("True 20202020202020205247392054455354", Results(3))
+    End Sub
+
+    <Fact>
+    Public Sub SetReaderPowerSavesItAndRestartsTheReaderWithIt()
+        PutInField(ALVINIX_TAG)
+        StartApi()
         Api.SetReaderPower(21.5)
         Assert.Equal(21.5, RenleTro.Utility.XmlHelper.XmlDeserialize(Of App)(IO.File.ReadAllText(App.ConfigurationFile)).RG900_TxPower_dBm)
-        WaitFor(Function() Api.ReaderState = RG900_API.CONNECTED, "restarted")
+        WaitFor(Function() Api.mRG900Ctrl.IsConnected AndAlso Api.mRG900Ctrl.IsIdle, "restarted")
+        Assert.Equal(21.5, Api.mRG900Ctrl.TxPower)
     End Sub
 
     <Fact>

@@ -271,13 +271,8 @@ Public Class MXeControl
             Return mTxPower_dBm
         End Get
         Set(ByVal value As Double)
-            ' Before a reader object exists both limits read 0, so every value is stored as 0. The
-            ' stored power reaches the reader only at the next SetReaderConfiguration.
-            If value < MinTxPower_dBm Then
-                value = MinTxPower_dBm
-            ElseIf value > MaxTxPower_dBm Then
-                value = MaxTxPower_dBm
-            End If
+            ' The stored power reaches the reader only at the next SetReaderConfiguration, which
+            ' holds it to the reader's limits.
             mTxPower_dBm = value
         End Set
     End Property
@@ -779,8 +774,13 @@ Public Class MXeControl
     Private Function SetReaderConfiguration() As Boolean
         Dim result As Boolean = False
 
-        ' Power goes to the reader as dBm times 100, e.g. 27.5 dBm -> 2750. A negative power makes
-        ' CUShort throw OverflowException.
+        ' The reader's limits are known once it exists. Power goes to the reader as dBm times 100,
+        ' e.g. 27.5 dBm -> 2750.
+        If mTxPower_dBm < MinTxPower_dBm Then
+            mTxPower_dBm = MinTxPower_dBm
+        ElseIf mTxPower_dBm > MaxTxPower_dBm Then
+            mTxPower_dBm = MaxTxPower_dBm
+        End If
         result = mMercuryComm.SetWriteTxPower(CUShort(mTxPower_dBm * 100))
         If result Then
             result = mMercuryComm.SetReadTxPower(CUShort(mTxPower_dBm * 100))

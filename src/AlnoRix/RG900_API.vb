@@ -292,6 +292,7 @@ Public Class RG900_API
 
             ' TryParseHex gives Nothing for blank or unparsable hex. The call then throws, and the
             ' error is rethrown wrapped below.
+            crApexWriteTagData = tagData
             mRG900Ctrl.StartWriteTag(TimeOut_ms, tagData.GetFullData)
 
 
@@ -310,8 +311,7 @@ Public Class RG900_API
 
         Try
             Disable_RFIDAutoScan()
-            ' No encoding is saved here, so the read-back compares against whatever the last
-            ' Alvinix128 write stored.
+            crApexWriteTagData = TDS.EPCEncodingFactory.Create(FullData(0), FullData.Skip(1).ToArray)
             mRG900Ctrl.StartWriteTag(TimeOut_ms, FullData)
         Catch ex As Exception
             Throw New Exception("Unable to Startup RFID Reader Write Tag", ex)
@@ -401,8 +401,6 @@ Public Class RG900_API
             Dim RawData = AsciiStringTo_UShortArray(AsciiString)
 
             If RawData IsNot Nothing Then
-                ' Raw words are written with no expected encoding saved, so the read-back compares
-                ' against the last Alvinix128 write.
                 mRG900Ctrl.StartWriteTag(Timeout_ms, RawData)
             Else
                 RaiseEvent WriteDataResponse(Me, False, Nothing, "Unable to decode the specified ASCII string into the proper data format.")
@@ -507,7 +505,8 @@ Public Class RG900_API
 
             ' 8 words x 16 bits = a 128-bit encoding. Its full data, including the PID header
             ' word, is what gets written.
-            crApexArray = TDS.EPCEncodingFactory.Create(b_ToWrite * 16, PID, dataArray).GetFullData()
+            crApexWriteTagData = TDS.EPCEncodingFactory.Create(b_ToWrite * 16, PID, dataArray)
+            crApexArray = crApexWriteTagData.GetFullData()
 
         Catch ex As Exception
             Throw New Exception("Unable to convert ASCII string into 16-bit word array", ex)
@@ -628,8 +627,7 @@ Public Class RG900_API
                 ' rfidTags.Count = 1 - found only one tag in range
                 Dim potTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
                 ' The match must be exact against the full hex string of the encoding saved by the
-                ' last Alvinix128 write overload. The protocol control bits count as well as the
-                ' EPC.
+                ' last write. The protocol control bits count as well as the EPC.
                 If potTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
                     RaiseEvent WriteDataResponse(Me, True, crApexWriteTagData.GetEPCData, "")
                 Else
