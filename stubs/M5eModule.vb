@@ -2,7 +2,10 @@
 ' stand-in (stubs/FTDI.vb). It reads command frames at its link rate (9600 baud 8N1 at power-up;
 ' bytes sent at another rate are lost) and answers each from its own state: the running program
 ' (bootloader or application), the link rate, the tag buffer with its read and write indices, and
-' the tags in the field with their EPC bank, TID and reserved bank. It never sends unsolicited bytes.
+' the tags in the field with their EPC bank, TID and reserved bank, and two flash sectors. It never
+' sends unsolicited bytes.
+' Verify Image CRC (and Boot Firmware) check the application sector: its last two bytes must hold
+' the Mercury CRC (MercuryFrame.CalcCRC) of all the bytes before them, high byte first.
 ' The tags come from the file that RG900_TAGS names; stubs/rg900-tags.txt gives the line format.
 Imports RenleTro.RFID.ThingMagic
 Imports RenleTro.RFID.ThingMagic.C1G2
@@ -92,6 +95,9 @@ Namespace FTDI
         Private Const SERIAL_NUMBER As String = "M5E-0001"
         Private Const RSSI_DBM As SByte = -56
         Private Const TEMPERATURE_C As Byte = 31
+        Private Const SECTOR_SIZE As Integer = &H10000
+        ''' <summary>Statuses MercuryComm has no name for.</summary>
+        Private Const INVALID_IMAGE_CRC As MercuryComm.StatusCode = CType(&H200, MercuryComm.StatusCode)
 
         Private mProgram As ProgramCodes = ProgramCodes.Bootloader_M5e
         Private mBaudRate As Integer = 9600
@@ -100,6 +106,10 @@ Namespace FTDI
         Private mFieldFile As String
         Private ReadOnly mBuffer As New List(Of Record)
         Private mReadIndex As Integer
+
+        ''' <summary>The flash sectors; at power-up erased, the application one sealed with its CRC.</summary>
+        Private ReadOnly mFlash As New Dictionary(Of FlashMemorySector, Byte()) From {
+            {FlashMemorySector.Application, Sealed(Erased())}, {FlashMemorySector.UserMemory, Erased()}}
 
         ''' <summary>
         ''' Loads the tags from Path when it is another file than the one loaded; no path or no
@@ -158,7 +168,7 @@ Namespace FTDI
                     Case CommandOpcode.StartBootLoader
                         mProgram = ProgramCodes.Bootloader_M5e
                     Case CommandOpcode.BootFirwareImage
-                        mProgram = ProgramCodes.Application_M5e
+                        If ImageVerifies() Then mProgram = ProgramCodes.Application_M5e Else Status = INVALID_IMAGE_CRC
                     Case CommandOpcode.SetBaudRate
                         ' The reply is already computed at the old rate; the next bytes come at the new one.
                         Dim Rate As Integer = Reader.ReadUInt32
@@ -167,7 +177,7 @@ Namespace FTDI
                         If mProgram = ProgramCodes.Application_M5e Then
                             Status = AnswerApplication(Opcode, Data, Reader, Reply)
                         Else
-                            Status = MercuryComm.StatusCode.InvalidOpcode
+                            Status = AnswerBootloader(Opcode, Reader, Reply)
                         End If
                 End Select
             Catch ex As IO.EndOfStreamException
@@ -175,6 +185,68 @@ Namespace FTDI
                 Reply = New ByteWriter
             End Try
             Return New MercuryRspFrame(Opcode, Status, Reply.Data)
+        End Function
+
+        ''' <summary>
+        ''' The flash commands of the bootloader. Addresses count bytes from the start of the sector;
+        ''' the passwords are not checked.
+        ''' </summary>
+        Private Function AnswerBootloader(Opcode As CommandOpcode, Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
+            Dim Address As UInteger
+            Dim Sector As Byte()
+            Select Case Opcode
+                Case CommandOpcode.ReadFlash
+                    Address = Reader.ReadUInt32
+                    Sector = FlashSector(Reader.ReadByte)
+                    Dim Count As Integer = Reader.ReadByte * 2
+                    If Sector Is Nothing OrElse Count > 255 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    If Address + Count > SECTOR_SIZE Then Return MercuryComm.StatusCode.InvalidAddress
+                    Reply.Write(ArrayEx.GetSubset(Sector, Address, Count))
+                Case CommandOpcode.EraseFlashSector
+                    Reader.ReadUInt32() ' Password
+                    Sector = FlashSector(Reader.ReadByte)
+                    If Sector Is Nothing Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Erased().CopyTo(Sector, 0)
+                Case CommandOpcode.WriteFlash
+                    Reader.ReadUInt32() ' Password
+                    Address = Reader.ReadUInt32
+                    Sector = FlashSector(Reader.ReadByte)
+                    Dim Bytes As Byte() = Reader.ReadBytes(Reader.BytesRemaining)
+                    If Sector Is Nothing Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    If Address + Bytes.Length > SECTOR_SIZE Then Return MercuryComm.StatusCode.InvalidAddress
+                    Bytes.CopyTo(Sector, Address)
+                Case CommandOpcode.GetSectorSize
+                    If FlashSector(Reader.ReadByte) Is Nothing Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Reply.Write(CUInt(SECTOR_SIZE))
+                Case CommandOpcode.VerifyImageCRC
+                    If Not ImageVerifies() Then Return INVALID_IMAGE_CRC
+                Case Else
+                    Return MercuryComm.StatusCode.InvalidOpcode
+            End Select
+            Return MercuryComm.StatusCode.Success
+        End Function
+
+        ''' <summary>The sector of that number, or Nothing when the module has none.</summary>
+        Private Function FlashSector(Which As FlashMemorySector) As Byte()
+            Return If(mFlash.ContainsKey(Which), mFlash(Which), Nothing)
+        End Function
+
+        ''' <summary>An erased sector: every byte FF.</summary>
+        Private Shared Function Erased() As Byte()
+            Return Enumerable.Repeat(CByte(&HFF), SECTOR_SIZE).ToArray
+        End Function
+
+        ''' <summary>The sector with the CRC of the bytes before its last two in those two.</summary>
+        Private Shared Function Sealed(Sector As Byte()) As Byte()
+            Dim CRC As UShort = MercuryFrame.CalcCRC(Sector, 0, SECTOR_SIZE - 2)
+            Sector(SECTOR_SIZE - 2) = CByte(CRC >> 8)
+            Sector(SECTOR_SIZE - 1) = CByte(CRC And &HFF)
+            Return Sector
+        End Function
+
+        Private Function ImageVerifies() As Boolean
+            Dim Image As Byte() = mFlash(FlashMemorySector.Application)
+            Return Image(SECTOR_SIZE - 2) * 256 + Image(SECTOR_SIZE - 1) = MercuryFrame.CalcCRC(Image, 0, SECTOR_SIZE - 2)
         End Function
 
         ''' <summary>

@@ -145,6 +145,21 @@ Public Class MercuryTests
     End Sub
 
     <Fact>
+    Public Sub ErasesWritesAndReadsAFlashSectorInTheBootloader()
+        Using Comm As MercuryComm = Connect()
+            Dim Size As UInteger? = Nothing
+            Dim Words As UShort() = Nothing
+            Assert.True(Comm.StartBootloader())
+            Assert.True(Comm.GetSectorSize(FlashMemorySector.UserMemory, Size))
+            Assert.True(Comm.EraseFlashSector(0, FlashMemorySector.UserMemory))
+            Assert.True(Comm.WriteFlashSector(0, Size.Value - 4UI, FlashMemorySector.UserMemory, {&H12, &H34}))
+            Assert.True(Comm.ReadFlash(FlashMemorySector.UserMemory, Size.Value - 4UI, 2, Words))
+            Assert.Equal(New UShort() {&H1234, &HFFFF}, Words)
+            Assert.Throws(Of ArgumentException)(Function() Comm.WriteFlashSector(0, 0, CType(1, FlashMemorySector), {0}))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub FramesCarryTheMercuryCRCAndABadCRCIsRejected()
         Assert.Equal(New Byte() {&HFF, 0, 3, &H1D, &HC}, New MercuryCmdFrame(CommandOpcode.GetBootLoaderVersion).ToBytes)
         Assert.Equal(New Byte() {&HFF, 0, &HC, &H1D, 3}, New MercuryCmdFrame(CommandOpcode.GetCurrentProgram).ToBytes)
