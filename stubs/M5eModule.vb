@@ -1,8 +1,9 @@
 ' STAND-IN: the Mercury M5e-type module on the RG900's board, simulated for the FTDI driver
 ' stand-in (stubs/FTDI.vb). It reads command frames at its link rate (9600 baud 8N1 at power-up;
 ' bytes sent at another rate are lost) and answers each from its own state: the running program
-' (bootloader or application), the link rate, the tag buffer with its read and write indices, and
-' the tags in the field with their EPC bank, TID and reserved bank, and two flash sectors. It never
+' (bootloader or application), the link rate, the settings (each getter gives back what its setter
+' was given, the power-up value until then), two flash sectors, the tag buffer with its read and
+' write indices, and the tags in the field with their EPC bank, TID and reserved bank. It never
 ' sends unsolicited bytes.
 ' Verify Image CRC (and Boot Firmware) check the application sector: its last two bytes must hold
 ' the Mercury CRC (MercuryFrame.CalcCRC) of all the bytes before them, high byte first.
@@ -95,6 +96,7 @@ Namespace FTDI
         Private Const SERIAL_NUMBER As String = "M5E-0001"
         Private Const RSSI_DBM As SByte = -56
         Private Const TEMPERATURE_C As Byte = 31
+        Private Const MAX_POWER_CDBM As UShort = 3000
         Private Const SECTOR_SIZE As Integer = &H10000
         ''' <summary>Statuses MercuryComm has no name for.</summary>
         Private Const INVALID_IMAGE_CRC As MercuryComm.StatusCode = CType(&H200, MercuryComm.StatusCode)
@@ -106,6 +108,22 @@ Namespace FTDI
         Private mFieldFile As String
         Private ReadOnly mBuffer As New List(Of Record)
         Private mReadIndex As Integer
+
+        ' Settings, at their power-up values. The hop table holds the NA channels in kHz.
+        Private mAntennaPorts As Byte() = {1, 1}
+        Private mSearchList As Byte() = {1, 1}
+        Private mReadPower As UShort = MAX_POWER_CDBM
+        Private mWritePower As UShort = MAX_POWER_CDBM
+        Private mProtocol As UShort = ApplicationProtocol.Gen2
+        Private mRegion As RegionCodes = RegionCodes.NA
+        Private mHopTable As UInteger() = Enumerable.Range(0, 50).Select(Function(i) CUInt(902750 + 500 * i)).ToArray
+        Private mHopTime_ms As UInteger = 400
+        Private ReadOnly mOutputs As Boolean() = {False, False}
+        Private mPowerMode As PowerMode = PowerMode.Full
+        Private mUserMode As Byte
+        ''' <summary>Reader configuration by key, protocol configuration by protocol and parameter; 0 when never set.</summary>
+        Private ReadOnly mReaderConfig As New Dictionary(Of Byte, Byte)
+        Private ReadOnly mProtocolConfig As New Dictionary(Of UShort, Byte)
 
         ''' <summary>The flash sectors; at power-up erased, the application one sealed with its CRC.</summary>
         Private ReadOnly mFlash As New Dictionary(Of FlashMemorySector, Byte()) From {
@@ -250,24 +268,117 @@ Namespace FTDI
         End Function
 
         ''' <summary>
-        ''' The commands of the application program. Setters check their data and accept any
-        ''' value the module has, power 0 included.
+        ''' The commands of the application program. Setters check their data; the module takes any
+        ''' power up to its maximum, 0 included.
         ''' </summary>
         Private Function AnswerApplication(Opcode As CommandOpcode, Data As Byte(), Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
             Select Case Opcode
                 Case CommandOpcode.GetAvailableRegions
                     Reply.Write(CByte(RegionCodes.NA))
+                Case CommandOpcode.GetAvailableReadProtocols
+                    Reply.Write(CUShort(ApplicationProtocol.Gen2))
                 Case CommandOpcode.GetModuleInfo
-                    Reader.ReadByte()
-                    If Reader.ReadByte <> &H40 Then Return MercuryComm.StatusCode.InvalidParameterValue
-                    Reply.Write(New Byte() {0, &H40, 0, SERIAL_NUMBER.Length})
-                    Reply.Write(Text.Encoding.ASCII.GetBytes(SERIAL_NUMBER))
+                    ' Option and flags, then the hardware version, or with flag &H40 the serial number.
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Flags As Byte = Reader.ReadByte
+                    If Flags <> 0 AndAlso Flags <> &H40 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Reply.Write(New Byte() {Options, Flags})
+                    If Flags = 0 Then
+                        Reply.Write(VERSION_RECORD(1))
+                    Else
+                        Reply.Write(New Byte() {0, SERIAL_NUMBER.Length})
+                        Reply.Write(Text.Encoding.ASCII.GetBytes(SERIAL_NUMBER))
+                    End If
                 Case CommandOpcode.SetCurrentRegion
                     If Reader.ReadByte <> RegionCodes.NA Then Return MercuryComm.StatusCode.InvalidParameterValue
-                Case CommandOpcode.SetTagProtocol, CommandOpcode.SetReadTxPower, CommandOpcode.SetWriteTxPower
-                    Reader.ReadUInt16()
-                Case CommandOpcode.SetReaderConfiguration, CommandOpcode.SetAntennaPort, CommandOpcode.SetProtocolConfiguration
-                    Reader.ReadBytes(3)
+                    mRegion = RegionCodes.NA
+                Case CommandOpcode.GetCurrentRegion
+                    Reply.Write(CByte(mRegion))
+                Case CommandOpcode.SetTagProtocol
+                    If Reader.ReadUInt16 <> ApplicationProtocol.Gen2 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    mProtocol = ApplicationProtocol.Gen2
+                Case CommandOpcode.GetTagProtocol
+                    Reply.Write(mProtocol)
+                Case CommandOpcode.SetReadTxPower, CommandOpcode.SetWriteTxPower
+                    Dim Power As UShort = Reader.ReadUInt16
+                    If Power > MAX_POWER_CDBM Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    If Opcode = CommandOpcode.SetReadTxPower Then mReadPower = Power Else mWritePower = Power
+                Case CommandOpcode.GetReadTxPower, CommandOpcode.GetWriteTxPower
+                    ' Option 1 adds the maximum and the minimum power.
+                    Dim Options As Byte = Reader.ReadByte
+                    If Options > 1 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Reply.Write(Options)
+                    Reply.Write(If(Opcode = CommandOpcode.GetReadTxPower, mReadPower, mWritePower))
+                    If Options = 1 Then Reply.Write(New UShort() {MAX_POWER_CDBM, 0})
+                Case CommandOpcode.SetAntennaPort
+                    ' Option 0: the Tx and Rx port; option 2: the search list of Tx and Rx pairs.
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Ports As Byte() = Reader.ReadBytes(Reader.BytesRemaining)
+                    If Options = 0 AndAlso Ports.Length = 2 Then
+                        mAntennaPorts = Ports
+                    ElseIf Options = 2 AndAlso Ports.Length > 0 AndAlso Ports.Length Mod 2 = 0 Then
+                        mSearchList = Ports
+                    Else
+                        Return MercuryComm.StatusCode.InvalidParameterValue
+                    End If
+                Case CommandOpcode.GetAntennaPort
+                    Reply.Write(mAntennaPorts)
+                Case CommandOpcode.HopMultipleFrequency
+                    ' A table of frequencies, or option 1 and the hop time.
+                    If Data.Length = 5 AndAlso Data(0) = 1 Then
+                        Reader.ReadByte()
+                        mHopTime_ms = Reader.ReadUInt32
+                    ElseIf Data.Length > 0 AndAlso Data.Length Mod 4 = 0 Then
+                        mHopTable = Reader.ReadUInt32Array(Data.Length \ 4)
+                    Else
+                        Return MercuryComm.StatusCode.WrongNumberOfData
+                    End If
+                Case CommandOpcode.GetFrequencyHopTable
+                    If Data.Length = 0 Then
+                        Reply.Write(mHopTable)
+                    ElseIf Reader.ReadByte = 1 Then
+                        Reply.Write(CByte(1))
+                        Reply.Write(mHopTime_ms)
+                    Else
+                        Return MercuryComm.StatusCode.InvalidParameterValue
+                    End If
+                Case CommandOpcode.SetUserGPOutputs
+                    Dim Pin As Byte = Reader.ReadByte
+                    If Pin < GPOutput.Output1 OrElse Pin > GPOutput.Output2 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    mOutputs(Pin - 1) = Reader.ReadBoolean
+                Case CommandOpcode.GetUserGPIOInputs
+                    ' Both lines are outputs and read back as driven: their levels, or after option 1
+                    ' the option, then pin, direction (1: output) and level of each line.
+                    If Data.Length > 0 AndAlso Reader.ReadByte <> 1 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    If Data.Length > 0 Then Reply.Write(CByte(1))
+                    For Pin As Byte = 1 To 2
+                        If Data.Length > 0 Then Reply.Write(New Byte() {Pin, 1})
+                        Reply.Write(mOutputs(Pin - 1))
+                    Next
+                Case CommandOpcode.SetPowerMode
+                    Dim Mode As PowerMode = Reader.ReadByte
+                    If Not [Enum].IsDefined(GetType(PowerMode), Mode) Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    mPowerMode = Mode
+                Case CommandOpcode.GetPowerMode
+                    Reply.Write(CByte(mPowerMode))
+                Case CommandOpcode.SetUserMode
+                    mUserMode = Reader.ReadByte
+                Case CommandOpcode.GetUserMode
+                    Reply.Write(mUserMode)
+                Case CommandOpcode.SetReaderConfiguration
+                    Reader.ReadByte() ' Option
+                    Dim Key As Byte = Reader.ReadByte
+                    mReaderConfig(Key) = Reader.ReadByte
+                Case CommandOpcode.GetReaderConfiguration
+                    Reader.ReadByte() ' Option
+                    Reply.Write(ConfigValue(mReaderConfig, Reader.ReadByte))
+                Case CommandOpcode.SetProtocolConfiguration
+                    ' Protocol and parameter, an option byte when four bytes came, then the value.
+                    Dim Key As UShort = Reader.ReadUInt16
+                    If Reader.BytesRemaining = 2 Then Reader.ReadByte()
+                    mProtocolConfig(Key) = Reader.ReadByte
+                Case CommandOpcode.GetProtocolConfiguration
+                    Reply.Write(ConfigValue(mProtocolConfig, Reader.ReadUInt16))
                 Case CommandOpcode.GetCurrentTemperature
                     Reply.Write(TEMPERATURE_C)
                 Case CommandOpcode.ClearTagBuffer
@@ -306,6 +417,13 @@ Namespace FTDI
                     Return MercuryComm.StatusCode.InvalidOpcode
             End Select
             Return MercuryComm.StatusCode.Success
+        End Function
+
+        ''' <summary>The value kept for the key, or 0 when none is.</summary>
+        Private Shared Function ConfigValue(Of TKey)(Values As Dictionary(Of TKey, Byte), Key As TKey) As Byte
+            Dim Value As Byte = 0
+            Values.TryGetValue(Key, Value)
+            Return Value
         End Function
 
         ''' <summary>

@@ -145,6 +145,21 @@ Public Class MercuryTests
     End Sub
 
     <Fact>
+    Public Sub KeepsThePowerAndHopTableItIsGiven()
+        Using Comm As MercuryComm = Connect()
+            Dim Power As UShort
+            Dim HopTable As UInteger() = Nothing
+            Assert.True(Comm.SetReadTxPower(2150))
+            Assert.True(Comm.GetReadTxPower(Power))
+            Assert.Equal(2150US, Power)
+            Assert.True(Comm.SetFrequencyHopTable({915250UI, 902750UI}))
+            Assert.True(Comm.GetFrequencyHopTable(HopTable))
+            Assert.Equal(New UInteger() {915250, 902750}, HopTable)
+            Assert.Throws(Of ArgumentOutOfRangeException)(Function() Comm.SetFrequencyHopTable(New UInteger(62) {}))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ErasesWritesAndReadsAFlashSectorInTheBootloader()
         Using Comm As MercuryComm = Connect()
             Dim Size As UInteger? = Nothing
