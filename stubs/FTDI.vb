@@ -2,10 +2,10 @@
 ' and no reader here. This class lists one device (ID &H0403A629, serial number RG900001) and opens
 ' it by that serial number. It hands the bytes written to it to the simulated Mercury module on the
 ' reader's board (stubs/M5eModule.vb); the module's replies are what Read returns.
-' The module keeps its state (program, link rate, tag buffer, tags) for the life of the process,
-' across every open. Rule for the tags in the field: each open loads them again when the
-' environment variable RG900_TAGS names another file than the one loaded last (no variable or no
-' file: an empty field). Changes made by writes and kills live in memory only.
+' The module keeps its state (program, link rate, settings, flash, tag buffer, tags) for the life
+' of the process, across every open. Rule for the tags in the field: each open loads them again
+' when the environment variable RG900_TAGS names another file than the one loaded last (no variable
+' or no file: an empty field). Changes made by writes, locks and kills live in memory only.
 Option Strict On
 
 Namespace FTDI

@@ -3,8 +3,8 @@
 ' bytes sent at another rate are lost) and answers each from its own state: the running program
 ' (bootloader or application), the link rate, the settings (each getter gives back what its setter
 ' was given, the power-up value until then), two flash sectors, the tag buffer with its read and
-' write indices, and the tags in the field with their EPC bank, TID and reserved bank. It never
-' sends unsolicited bytes.
+' write indices, the tags in the field with their EPC bank, TID, reserved bank and lock bits, and
+' the RF on time. It never sends unsolicited bytes.
 ' Verify Image CRC (and Boot Firmware) check the application sector: its last two bytes must hold
 ' the Mercury CRC (MercuryFrame.CalcCRC) of all the bytes before them, high byte first.
 ' The tags come from the file that RG900_TAGS names; stubs/rg900-tags.txt gives the line format.
@@ -25,6 +25,14 @@ Namespace FTDI
             ''' <summary>Kill password (words 0-1), access password (words 2-3).</summary>
             Public Reserved As UShort() = New UShort(3) {}
             Public Dead As Boolean
+            ''' <summary>
+            ''' The lock bits in force, as in the Gen2 lock payload: from bit 9 down, a write-lock and a
+            ''' permalock bit each for the kill password, access password, EPC, TID and User.
+            ''' </summary>
+            Public Locks As UShort
+
+            ''' <summary>The write-lock bits that cover each bank; both passwords cover the reserved bank.</summary>
+            Private Shared ReadOnly WRITE_LOCKS As UShort() = {&H280, &H20, &H8, &H2}
 
             Public Function PC() As UShort
                 Return EPCBank(0)
@@ -66,8 +74,12 @@ Namespace FTDI
                 Return True
             End Function
 
-            ''' <summary>The reserved bank and the EPC bank from word 1 (the PC) on take writes.</summary>
+            ''' <summary>
+            ''' The reserved bank and the EPC bank from word 1 (the PC) on take writes, unless their
+            ''' write-lock bit is set (the access password does not lift it).
+            ''' </summary>
             Public Function Write(Which As MemoryBank, Pointer As UInteger, Words As UShort()) As MercuryComm.StatusCode
+                If Which <= MemoryBank.User AndAlso (Locks And WRITE_LOCKS(Which)) <> 0 Then Return MEMORY_LOCKED
                 If Which = MemoryBank.Reserved AndAlso Pointer + Words.Length <= 4 Then
                     Words.CopyTo(Reserved, Pointer)
                 ElseIf Which = MemoryBank.EPC AndAlso Pointer >= 1 AndAlso Pointer + Words.Length <= 33 Then
@@ -96,9 +108,11 @@ Namespace FTDI
         Private Const SERIAL_NUMBER As String = "M5E-0001"
         Private Const RSSI_DBM As SByte = -56
         Private Const TEMPERATURE_C As Byte = 31
+        Private Const NOISE_FLOOR_DBM As SByte = -90
         Private Const MAX_POWER_CDBM As UShort = 3000
         Private Const SECTOR_SIZE As Integer = &H10000
         ''' <summary>Statuses MercuryComm has no name for.</summary>
+        Private Const MEMORY_LOCKED As MercuryComm.StatusCode = CType(&H424, MercuryComm.StatusCode)
         Private Const INVALID_IMAGE_CRC As MercuryComm.StatusCode = CType(&H200, MercuryComm.StatusCode)
 
         Private mProgram As ProgramCodes = ProgramCodes.Bootloader_M5e
@@ -108,6 +122,8 @@ Namespace FTDI
         Private mFieldFile As String
         Private ReadOnly mBuffer As New List(Of Record)
         Private mReadIndex As Integer
+        ''' <summary>The RF on time: the timeouts of the tag commands run.</summary>
+        Private mRFOnTime_ms As Long
 
         ' Settings, at their power-up values. The hop table holds the NA channels in kHz.
         Private mAntennaPorts As Byte() = {1, 1}
@@ -379,6 +395,13 @@ Namespace FTDI
                     mProtocolConfig(Key) = Reader.ReadByte
                 Case CommandOpcode.GetProtocolConfiguration
                     Reply.Write(ConfigValue(mProtocolConfig, Reader.ReadUInt16))
+                Case CommandOpcode.GetReaderStatistics
+                    ' Option and flag, then the RF on time in whole seconds (at most 255), or the noise floor.
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Flag As StatisticsFlag = Reader.ReadByte
+                    If Not [Enum].IsDefined(GetType(StatisticsFlag), Flag) Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Reply.Write(New Byte() {Options, Flag})
+                    Reply.Write(If(Flag = StatisticsFlag.RFOnTime, CByte(Math.Min(255, mRFOnTime_ms \ 1000)), CByte(NOISE_FLOOR_DBM And &HFF)))
                 Case CommandOpcode.GetCurrentTemperature
                     Reply.Write(TEMPERATURE_C)
                 Case CommandOpcode.ClearTagBuffer
@@ -393,19 +416,66 @@ Namespace FTDI
                     Else
                         Return FetchRecords(Reader, Reply)
                     End If
+                Case CommandOpcode.ReadTagSingle
+                    ' Antenna (Tx and Rx port), metadata flags and metadata, then the EPC and its CRC.
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Flags As MetaDataFlags = MetaDataFlags.NONE
+                    If (Options And CommandFlags.HF_ReadWrite_RSSI) <> 0 Then Flags = Reader.ReadUInt16
+                    If (Flags And Not (MetaDataFlags.RSSI Or MetaDataFlags.TagData)) <> 0 Then Return MercuryComm.StatusCode.InvalidParameterValue
+                    Dim Tags As List(Of Tag) = Selected(Options, Reader)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    Reply.Write(CByte(mAntennaPorts(0) << 4 Or mAntennaPorts(1)))
+                    Reply.Write(CUShort(Flags))
+                    WriteMetadata(Flags, {}, Reply)
+                    Reply.Write(Tags(0).EPC)
+                    Reply.Write(Tags(0).CRC)
+                Case CommandOpcode.ReadTagData
+                    ' The option, then the words.
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
+                    Dim Options As Byte = Reader.ReadByte
+                    Dim Bank As MemoryBank = Reader.ReadByte
+                    Dim Pointer As UInteger = Reader.ReadUInt32
+                    Dim Count As Integer = Reader.ReadByte
+                    Dim Tags As List(Of Tag) = Selected(Options, Reader)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    Dim Words As UShort() = Tags(0).Bank(Bank)
+                    If Pointer + Count > Words.Length OrElse Count > 127 Then Return MercuryComm.StatusCode.InvalidAddress
+                    Reply.Write(Options)
+                    Reply.Write(Words.Skip(Pointer).Take(Count).ToArray)
+                Case CommandOpcode.WriteTagEPC
+                    ' The new EPC words replace the EPC, and their count the PC's length field.
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
+                    Reader.ReadUInt16() ' RFU
+                    If Reader.BytesRemaining Mod 2 <> 0 OrElse Reader.BytesRemaining > 62 Then Return MercuryComm.StatusCode.WrongNumberOfData
+                    Dim EPC As UShort() = Reader.ReadUInt16Array(Reader.BytesRemaining \ 2)
+                    Dim Tags As List(Of Tag) = Selected(0, Reader)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    Dim PC As UShort = EPC.Length << 11 Or (Tags(0).PC And &H7FF)
+                    Return Tags(0).Write(MemoryBank.EPC, 1, {PC}.Concat(EPC).ToArray)
                 Case CommandOpcode.WriteCommand
-                    Reader.ReadUInt16() ' Timeout
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
                     Dim Options As Byte = Reader.ReadByte
                     Dim Pointer As UInteger = Reader.ReadUInt32
                     Dim Bank As MemoryBank = Reader.ReadByte
-                    Reader.ReadUInt32() ' Access password: the tags are not locked
+                    Reader.ReadUInt32() ' Access password: not checked
                     Dim Tags As List(Of Tag) = Selected(Options, Reader)
                     If Reader.BytesRemaining Mod 2 <> 0 Then Return MercuryComm.StatusCode.WrongNumberOfData
                     Dim Words As UShort() = Reader.ReadUInt16Array(Reader.BytesRemaining \ 2)
                     If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
                     Return Tags(0).Write(Bank, Pointer, Words)
+                Case CommandOpcode.LockTag
+                    ' The masked bits of the action replace the tag's lock bits.
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
+                    Dim Options As Byte = Reader.ReadByte
+                    Reader.ReadUInt32() ' Access password: not checked
+                    Dim Mask As UShort = Reader.ReadUInt16
+                    Dim Action As UShort = Reader.ReadUInt16
+                    Dim Tags As List(Of Tag) = Selected(Options, Reader)
+                    If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
+                    Tags(0).Locks = (Tags(0).Locks And Not Mask) Or (Action And Mask)
                 Case CommandOpcode.KillTag
-                    Reader.ReadUInt16() ' Timeout
+                    mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
                     Dim Options As Byte = Reader.ReadByte
                     Dim Password As UInteger = Reader.ReadUInt32
                     Reader.ReadByte() ' RFU
@@ -427,22 +497,23 @@ Namespace FTDI
         End Function
 
         ''' <summary>
-        ''' Read Tag Multiple: every live tag goes to the buffer. The plain search (flags, timeout)
-        ''' answers the count; with an embedded Read Tag Data (option, flags with &amp;H04, timeout,
-        ''' then the embedded command) each record also gets the words read.
+        ''' Read Tag Multiple: the live tags the select addresses go to the buffer. The plain search
+        ''' (flags, timeout) answers the count. With an option byte (option, flags, timeout) it answers
+        ''' option, flags and count; a select (access password, then select data) may follow, or with
+        ''' flag &amp;H04 an embedded Read Tag Data, whose words each record also gets.
         ''' </summary>
         Private Function Search(Data As Byte(), Reader As ByteReader, Reply As ByteWriter) As MercuryComm.StatusCode
-            Dim Tags As List(Of Tag) = mField.FindAll(Function(T) Not T.Dead)
             Dim Options As Byte = 0
-            Dim Flags As UShort = 0
             Dim Bank As MemoryBank
             Dim Pointer As UInteger
             Dim Count As Integer = 0
-            If Data.Length <> 4 Then
-                Options = Reader.ReadByte
-                Flags = Reader.ReadUInt16
-                Reader.ReadUInt16() ' Timeout
-                If (Flags And CommandFlags.ReadDataOverRide) = 0 Then Return MercuryComm.StatusCode.InvalidParameterValue
+            If Data.Length <> 4 Then Options = Reader.ReadByte
+            Dim Flags As UShort = Reader.ReadUInt16
+            mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
+            Dim Embedded As Boolean = (Flags And CommandFlags.ReadDataOverRide) <> 0
+            If Data.Length <> 4 AndAlso Not Embedded Then Reader.ReadUInt32() ' Access password
+            Dim Tags As List(Of Tag) = Selected(Options, Reader)
+            If Embedded Then
                 Reader.ReadBytes(2) ' Embedded command count and length
                 If Reader.ReadByte <> CommandOpcode.ReadTagData Then Return MercuryComm.StatusCode.InvalidParameterValue
                 Reader.ReadBytes(3) ' Timeout and option
@@ -465,9 +536,12 @@ Namespace FTDI
             ElseIf Tags.Count > 0 Then
                 Reply.Write(Options)
                 Reply.Write(Flags)
-                Reply.Write(New Byte() {Tags.Count, 1, CommandOpcode.ReadTagData})
-                Reply.Write(CUShort(Read))
-                Reply.Write(CUShort(Tags.Count - Read))
+                Reply.Write(CByte(Tags.Count))
+                If Embedded Then
+                    Reply.Write(New Byte() {1, CommandOpcode.ReadTagData})
+                    Reply.Write(CUShort(Read))
+                    Reply.Write(CUShort(Tags.Count - Read))
+                End If
             End If
             Return If(Tags.Count = 0, MercuryComm.StatusCode.ReadTagNoTagsFound, MercuryComm.StatusCode.Success)
         End Function
@@ -485,11 +559,7 @@ Namespace FTDI
             Do While mReadIndex < mBuffer.Count
                 Dim Entry As Record = mBuffer(mReadIndex)
                 Dim Writer As New ByteWriter
-                If (Flags And MetaDataFlags.RSSI) <> 0 Then Writer.Write(CByte(RSSI_DBM And &HFF))
-                If (Flags And MetaDataFlags.TagData) <> 0 Then
-                    Writer.Write(CUShort(Entry.Data.Length * 16))
-                    Writer.Write(Entry.Data)
-                End If
+                WriteMetadata(Flags, Entry.Data, Writer)
                 ' EPC bit count, PC and CRC included.
                 Writer.Write(CUShort((Entry.EPC.Length + 2) * 16))
                 Writer.Write(Entry.PC)
@@ -505,6 +575,15 @@ Namespace FTDI
             Reply.Write(Records.Data)
             Return MercuryComm.StatusCode.Success
         End Function
+
+        ''' <summary>The metadata of a tag read that the flags ask for: RSSI, then the data read with its bit count.</summary>
+        Private Shared Sub WriteMetadata(Flags As MetaDataFlags, Data As UShort(), Writer As ByteWriter)
+            If (Flags And MetaDataFlags.RSSI) <> 0 Then Writer.Write(CByte(RSSI_DBM And &HFF))
+            If (Flags And MetaDataFlags.TagData) <> 0 Then
+                Writer.Write(CUShort(Data.Length * 16))
+                Writer.Write(Data)
+            End If
+        End Sub
 
         ''' <summary>
         ''' The live tags that the option byte, and the select data after it when it has any, address.

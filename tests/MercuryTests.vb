@@ -102,6 +102,10 @@ Public Class MercuryTests
             Assert.Equal(New UShort() {&H4108, &H4000, 0, &H61, &H3431, &H3733, &H3035, &H3031, &H3032}, Tag.FullEPC)
             Assert.Equal(New UShort() {&HE280, &H1160, &H2000, &H1234, &H5678, &H9ABC}, Tag.TagData)
             Assert.Equal(CSByte(-56), Tag.RSSI)
+            Dim First As RFIDTag = Nothing
+            Assert.True(Comm.ReadTagSingle(First, 500))
+            Assert.Equal(Tag.EPCHexString, First.EPCHexString)
+            Assert.Equal(Tag.EPCCRC, First.EPCCRC)
         End Using
     End Sub
 
@@ -113,6 +117,10 @@ Public Class MercuryTests
             Dim NewEPC As UShort() = {&H3000, &H3074, &H257B, &HF719, &H4E40, 0, &H1A85}
             Assert.True(Comm.C1G2WriteMemoryBank(1, MemoryBank.EPC, 0, NewEPC))
             Assert.Equal(NewEPC, ReadTags(Comm).Single.FullEPC)
+            ' The EPC bank's write-lock bit: the next write is refused.
+            Assert.True(Comm.C1G2LockTag(0, &H20, &H20, New SelectFilter(SelectContents.Disabled, False, False, 0, 0, {}), 500))
+            Assert.False(Comm.C1G2WriteMemoryBank(1, MemoryBank.EPC, 0, NewEPC))
+            Assert.Equal(&H424, Comm.LastStatusCode)
         End Using
     End Sub
 
