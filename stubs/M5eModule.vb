@@ -5,7 +5,7 @@
 ' was given, the power-up value until then), two flash sectors, the tag buffer with its read and
 ' write indices, the tags in the field with their EPC bank, TID, reserved bank and lock bits, and
 ' the RF on time. It never sends unsolicited bytes.
-' Verify Image CRC (and Boot Firmware) check the application sector: its last two bytes must hold
+' Verify Image CRC checks the application sector: its last two bytes must hold
 ' the Mercury CRC (MercuryFrame.CalcCRC) of all the bytes before them, high byte first.
 ' The tags come from the file that RG900_TAGS names; stubs/rg900-tags.txt gives the line format.
 Imports RenleTro.RFID.ThingMagic
@@ -202,7 +202,7 @@ Namespace FTDI
                     Case CommandOpcode.StartBootLoader
                         mProgram = ProgramCodes.Bootloader_M5e
                     Case CommandOpcode.BootFirwareImage
-                        If ImageVerifies() Then mProgram = ProgramCodes.Application_M5e Else Status = INVALID_IMAGE_CRC
+                        mProgram = ProgramCodes.Application_M5e
                     Case CommandOpcode.SetBaudRate
                         ' The reply is already computed at the old rate; the next bytes come at the new one.
                         Dim Rate As Integer = Reader.ReadUInt32
