@@ -102,6 +102,10 @@ Public Class MercuryTests
             Assert.Equal(New UShort() {&H4108, &H4000, 0, &H61, &H3431, &H3733, &H3035, &H3031, &H3032}, Tag.FullEPC)
             Assert.Equal(New UShort() {&HE280, &H1160, &H2000, &H1234, &H5678, &H9ABC}, Tag.TagData)
             Assert.Equal(CSByte(-56), Tag.RSSI)
+            Dim First As RFIDTag = Nothing
+            Assert.True(Comm.ReadTagSingle(First, 500))
+            Assert.Equal(Tag.EPCHexString, First.EPCHexString)
+            Assert.Equal(Tag.EPCCRC, First.EPCCRC)
         End Using
     End Sub
 
@@ -113,6 +117,10 @@ Public Class MercuryTests
             Dim NewEPC As UShort() = {&H3000, &H3074, &H257B, &HF719, &H4E40, 0, &H1A85}
             Assert.True(Comm.C1G2WriteMemoryBank(1, MemoryBank.EPC, 0, NewEPC))
             Assert.Equal(NewEPC, ReadTags(Comm).Single.FullEPC)
+            ' The EPC bank's write-lock bit: the next write is refused.
+            Assert.True(Comm.C1G2LockTag(0, &H20, &H20, New SelectFilter(SelectContents.Disabled, False, False, 0, 0, {}), 500))
+            Assert.False(Comm.C1G2WriteMemoryBank(1, MemoryBank.EPC, 0, NewEPC))
+            Assert.Equal(&H424, Comm.LastStatusCode)
         End Using
     End Sub
 
@@ -141,6 +149,36 @@ Public Class MercuryTests
         End Using
         Using Comm As MercuryComm = Connect()
             Assert.Equal(0, Search(Comm, TagList))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub KeepsThePowerAndHopTableItIsGiven()
+        Using Comm As MercuryComm = Connect()
+            Dim Power As UShort
+            Dim HopTable As UInteger() = Nothing
+            Assert.True(Comm.SetReadTxPower(2150))
+            Assert.True(Comm.GetReadTxPower(Power))
+            Assert.Equal(2150US, Power)
+            Assert.True(Comm.SetFrequencyHopTable({915250UI, 902750UI}))
+            Assert.True(Comm.GetFrequencyHopTable(HopTable))
+            Assert.Equal(New UInteger() {915250, 902750}, HopTable)
+            Assert.Throws(Of ArgumentOutOfRangeException)(Function() Comm.SetFrequencyHopTable(New UInteger(62) {}))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ErasesWritesAndReadsAFlashSectorInTheBootloader()
+        Using Comm As MercuryComm = Connect()
+            Dim Size As UInteger? = Nothing
+            Dim Words As UShort() = Nothing
+            Assert.True(Comm.StartBootloader())
+            Assert.True(Comm.GetSectorSize(FlashMemorySector.UserMemory, Size))
+            Assert.True(Comm.EraseFlashSector(0, FlashMemorySector.UserMemory))
+            Assert.True(Comm.WriteFlashSector(0, Size.Value - 4UI, FlashMemorySector.UserMemory, {&H12, &H34}))
+            Assert.True(Comm.ReadFlash(FlashMemorySector.UserMemory, Size.Value - 4UI, 2, Words))
+            Assert.Equal(New UShort() {&H1234, &HFFFF}, Words)
+            Assert.Throws(Of ArgumentException)(Function() Comm.WriteFlashSector(0, 0, CType(1, FlashMemorySector), {0}))
         End Using
     End Sub
 
