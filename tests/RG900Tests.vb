@@ -160,6 +160,10 @@ Public Class RG900Tests
         Assert.Equal(21.5, RenleTro.Utility.XmlHelper.XmlDeserialize(Of App)(IO.File.ReadAllText(App.ConfigurationFile)).RG900_TxPower_dBm)
         WaitFor(Function() Api.mRG900Ctrl.IsConnected AndAlso Api.mRG900Ctrl.IsIdle, "restarted")
         Assert.Equal(21.5, Api.mRG900Ctrl.TxPower)
+        Dim Comm = DirectCast(GetType(MXeControl).GetField("mMercuryComm", Hidden).GetValue(Api.mRG900Ctrl), RenleTro.RFID.ThingMagic.MercuryComm)
+        Dim Power_cdBm As UShort
+        Assert.True(Comm.GetReadTxPower(Power_cdBm))
+        Assert.Equal(2150US, Power_cdBm)
     End Sub
 
     <Fact>
