@@ -153,6 +153,21 @@ Public Class RG900Tests
     End Sub
 
     <Fact>
+    Public Sub AReadBackThatFindsNoTagStopsTheRead()
+        ' A TID with no known header: the write finds the tag, the read-back drops it.
+        PutInField("3000 3074 257B F719 4E40 0000 1A85 E200 0000 0000 0000 0000 0001")
+        StartApi()
+        Dim Results As New List(Of Boolean), TimedOut As Boolean
+        AddHandler Api.WriteDataResponse, Sub(s, Ok, Data, Msg) Results.Add(Ok)
+        AddHandler Api.RFIDProcessTimeout, Sub(s) TimedOut = True
+        Api.StartWriteTag(3000, "3074257BF7194E4000001A86")
+        WaitFor(Function() Results.Count = 1, "the write")
+        System.Threading.Thread.Sleep(2000)
+        Assert.False(TimedOut)
+        Assert.True(Api.mRG900Ctrl.IsIdle)
+    End Sub
+
+    <Fact>
     Public Sub SetReaderPowerSavesItAndRestartsTheReaderWithIt()
         PutInField(ALVINIX_TAG)
         StartApi()

@@ -617,31 +617,34 @@ Public Class RG900_API
 
         Else
             'Done writing and now verifying with a single read
-            If rfidTags.Count = 0 Then
-                ' The write check needs exactly one tag in range. With zero or with several, it
-                ' throws out of the event handler and sends no WriteDataResponse.
-                Throw New Exception("No tag found.")
-            ElseIf rfidTags.Count > 1 Then
-                Throw New Exception("Found more than one tag in range.")
-            Else
-                ' rfidTags.Count = 1 - found only one tag in range
-                Dim potTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
-                ' The match must be exact against the full hex string of the encoding saved by the
-                ' last write. The protocol control bits count as well as the EPC.
-                If potTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
-                    RaiseEvent WriteDataResponse(Me, True, crApexWriteTagData.GetEPCData, "")
+            Try
+                If rfidTags.Count = 0 Then
+                    ' The write check needs exactly one tag in range. With zero or with several, it
+                    ' throws out of the event handler and sends no WriteDataResponse; the read is
+                    ' stopped all the same.
+                    Throw New Exception("No tag found.")
+                ElseIf rfidTags.Count > 1 Then
+                    Throw New Exception("Found more than one tag in range.")
                 Else
-                    RaiseEvent WriteDataResponse(Me, False, crApexWriteTagData.GetEPCData, "Found different TID.")
-                    Throw New Exception("EPC on the detected tag does not match expected TID.")
+                    ' rfidTags.Count = 1 - found only one tag in range
+                    Dim potTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
+                    ' The match must be exact against the full hex string of the encoding saved by the
+                    ' last write. The protocol control bits count as well as the EPC.
+                    If potTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
+                        RaiseEvent WriteDataResponse(Me, True, crApexWriteTagData.GetEPCData, "")
+                    Else
+                        RaiseEvent WriteDataResponse(Me, False, crApexWriteTagData.GetEPCData, "Found different TID.")
+                        Throw New Exception("EPC on the detected tag does not match expected TID.")
+                    End If
+
                 End If
-
-            End If
-
-            ' Hold on there big boy, before we do this again - stop auto read first.
-            mRG900Ctrl.StopReadTag()
-            ' The flag is cleared only after StopReadTag, so later batches go back to normal
-            ' TagRead reporting.
-            wait_AutoScan_UntilIdleAndStop = False
+            Finally
+                ' Hold on there big boy, before we do this again - stop auto read first.
+                mRG900Ctrl.StopReadTag()
+                ' The flag is cleared only after StopReadTag, whether the check passed or threw, so
+                ' later batches go back to normal TagRead reporting.
+                wait_AutoScan_UntilIdleAndStop = False
+            End Try
 
         End If
 

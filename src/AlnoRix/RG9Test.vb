@@ -60,7 +60,7 @@ Public Class RG9Test
             ' the controls.
             If (Me.InvokeRequired) Then Me.BeginInvoke(New RG900_API.TagReadDelegate(AddressOf TagRead), {lstData}) : Return
 
-            ' When more than one tag is read, neither list gets an entry.
+            ' When more than one tag is read, neither list gets an entry and the count is not shown.
             If lstData.Count > 1 Then
                 lblMessage.Text = "More than 1 RFID tag read."
             Else
@@ -86,9 +86,8 @@ Public Class RG9Test
                     End If
                 Next
 
+                lblMessage.Text = "RFID Tag Count: " & lstData.Count.ToString() & "."
             End If
-
-            lblMessage.Text = "RFID Tag Count: " & lstData.Count.ToString() & "."
 
         Catch ex As Exception
             MsgBox("TagRead Function: " & ex.Message, MsgBoxStyle.OkOnly, "IntelliLock")
@@ -168,6 +167,7 @@ Public Class RG9Test
                 lblRFID.Text = "Disconnected."
                 lblRFID.BackColor = Color.Red
                 lblRFID.ForeColor = Color.White
+                gbWriteTag.Enabled = False
             End If
 
         Catch ex As Exception
