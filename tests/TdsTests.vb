@@ -50,6 +50,8 @@ Public Class TdsTests
         Assert.Equal("!", Alvinix128.TryConvertTagHexToAlvinix128(New Alvinix128(0, "!", "a", "417305", "01", "02").GetHexStringFull()).TagType)
         Alvinix128Factory.Register()
         Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Create(128, &H4108US, Tag.GetEPCData())))
+        ' AFI &H0B: the header check refuses what the constructor refuses.
+        Assert.False(Alvinix128.IsValidGen2PC(&H410BUS))
         Assert.Equal("urn:mellelio:tag:alvinix-128:0.@.a.417305.01.02", Tag.ToString())
         Assert.Equal(Tag, Assert.IsType(Of Alvinix128)(EPCEncodingFactory.Parse("alvinix-128:0.@.a.417305.01.02")))
         ' The URI of a one-character line number reads back to the same hex.

@@ -557,7 +557,8 @@ UriRegexPatternSerializationSection & "$"
         Else
             Dim afi = GetAFIFromPC(Gen2PC)
             Try
-                AFIToFilterValue(afi)
+                ' Only AFI &H08 to &H0A, which the constructor takes, give filter values 0 to 2.
+                If afi < &H8 OrElse AFIToFilterValue(afi) > FilterValues.Pallet Then Return False
             Catch e As Exception
                 Return False
             End Try
