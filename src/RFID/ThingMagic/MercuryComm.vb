@@ -750,7 +750,7 @@ Namespace RFID.ThingMagic
 
             ' The wait is the reader's own search time plus one second, so the module's timeout
             ' runs out before this side gives up.
-            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000US) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 If Not Rsp Is Nothing AndAlso Rsp.Status = StatusCode.Success Then
                     lResponse = New ByteReader(Rsp.Data)
                     ' Response layout: antenna byte, 2-byte metadata flags, then each optional
@@ -874,7 +874,7 @@ Namespace RFID.ThingMagic
             lWriter.Write(WordCount)
 
             Cmd.SetData(lWriter.Data)
-            If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 If Not Rsp Is Nothing Then
                     ' NumTagsRead is written only when the reply has at least 10 bytes, with the
                     ' count at index 3. Otherwise the caller's value stays.
@@ -915,8 +915,8 @@ Namespace RFID.ThingMagic
             If TagFilter.HasFrameData Then lWriter.Write(TagFilter.GetDataForFrame()) 'Filter Data
 
             Cmd.SetData(lWriter.Data)
-            ' The reply wait is kDefaultResponseTimeout_ms whatever Timeout_ms is.
-            If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
+            ' The reply wait is the reader's own search time plus one second, as in ReadTagSingle.
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 If Not Rsp Is Nothing Then
                     ' NumTagsRead is written only when the reply has at least 4 bytes, with the
                     ' count at index 3.
@@ -960,7 +960,7 @@ Namespace RFID.ThingMagic
             lWriter.Write(WordCount)
 
             Cmd.SetData(lWriter.Data)
-            If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 ' Reply is one leading byte plus two bytes per word: 4 words need 9 bytes. With
                 ' any other length Data is left as it was, while the return value still follows
                 ' the status.
@@ -1107,7 +1107,7 @@ Done:
             If TagFilter.HasFrameData Then lWriter.Write(TagFilter.GetDataForFrame())
             lWriter.Write(Data)
             Cmd.SetData(lWriter.Data)
-            If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 RetVal = Rsp.Status = StatusCode.Success
             End If
 
@@ -1153,7 +1153,7 @@ Done:
             lWriter.Write(EPCData) '16 Bytes Including Pad bytes
             Cmd.SetData(lWriter.Data)
             ' Waits one second beyond the reader's own timeout, as in ReadTagSingle.
-            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000US) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 RetVal = Rsp.Status = StatusCode.Success
             End If
             Return RetVal
@@ -1208,7 +1208,7 @@ Done:
             If TagFilter.HasFrameData Then Writer.Write(TagFilter.GetDataForFrame())
 
             Cmd.SetData(Writer.Data)
-            If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
+            If TxCmdRxRsp(Cmd, Rsp, Timeout_ms + 1000) Then
                 RetVal = Rsp.Status = StatusCode.Success
             End If
 
