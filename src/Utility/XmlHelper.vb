@@ -26,9 +26,10 @@ Public Module XmlHelper
     ''' Returns the name of the <paramref name="Obj"/> datatype without the namespace.
     ''' </returns>
     Public Function GetClassName(ByVal Obj As Object) As String
-        ' Type.ToString uses "+" for nested types, so "A.B+C" yields "B+C". Obj must not be
-        ' Nothing, or GetType throws.
-        Dim typeName As String() = Obj.GetType.ToString.Split(CChar("."))
+        ' Type.ToString uses "+" for nested types, so "A.B+C" yields "B+C"; type arguments, from
+        ' "[" on, are dropped, so a List(Of String) yields "List`1". Obj must not be Nothing, or
+        ' GetType throws.
+        Dim typeName As String() = Obj.GetType.ToString.Split(CChar("["))(0).Split(CChar("."))
         Return typeName(typeName.Length - 1)
     End Function
     ''' <summary>
@@ -41,7 +42,7 @@ Public Module XmlHelper
     ''' Returns the name of the <paramref name="T"/> datatype without the namespace.
     ''' </returns>
     Public Function GetClassName(ByVal T As Type) As String
-        Dim typeName As String() = T.ToString.Split(CChar("."))
+        Dim typeName As String() = T.ToString.Split(CChar("["))(0).Split(CChar("."))
         Return typeName(typeName.Length - 1)
     End Function
 
