@@ -59,6 +59,17 @@ Public Class LlrpTests
     End Sub
 
     <Fact>
+    Public Sub MiscSetsBit31AndTakesOnlyTheTypesAsked()
+        Dim Value As UInteger = 0
+        Misc.SetBit(Value, 31, True)
+        Assert.Equal(&H80000000UI, Value)
+        Misc.SetBit(Value, 31, False)
+        Assert.Equal(0UI, Value)
+        Dim Subs As New List(Of Parameter) From {New RFReceiver(), New RFTransmitter()}
+        Assert.IsType(Of RFReceiver)(Misc.AddParameters(Subs, 0, 0, Integer.MaxValue, GetType(RFReceiver)).Single())
+    End Sub
+
+    <Fact>
     Public Sub SpecReaderEventNotificationParses()
         Dim Bytes As Byte() = {&H4, &H3F, 0, 0, 0, &H20, 0, 0, 0, 0, 0, &HF6, 0, &H16, 0, &H80, 0, &HC,
                                0, 0, 0, 0, 0, &HF, &H42, &H40, 1, 0, 0, 6, 0, 0}

@@ -570,9 +570,9 @@ Public Module Misc
     End Function
     Public Sub SetBit(ByRef Data As UInt32, ByVal BitNum As Integer, ByVal State As Boolean)
         If State Then
-            Data = CType((Data Or CUInt(1 << BitNum)), UInt32)
+            Data = CType((Data Or (1UI << BitNum)), UInt32)
         Else
-            Data = CType((Data And Not CUInt(1 << BitNum)), UInt32)
+            Data = CType((Data And Not (1UI << BitNum)), UInt32)
         End If
     End Sub
 
@@ -837,7 +837,7 @@ Public Module Misc
             Dim Param As Parameter = Nothing
 
             For Each Type As Type In Types
-                If (GetType(Parameter).IsAssignableFrom(Type)) Then
+                If (Type.IsInstanceOfType(SrcList(CurrentIndex))) Then
                     Param = SrcList(CurrentIndex)
                     Exit For
                 End If
@@ -859,22 +859,22 @@ Public Module Misc
 
         If (DestList.Count < Min) Then
             Throw New Exception(
-                String.Format("Minimum {0} parameters not found."))
-        ElseIf ((DestList.Count > Max) AndAlso
-            (CurrentIndex < SrcList.Count)) Then
+                String.Format("Minimum {0} parameters not found.", String.Join(Of Type)(", ", Types)))
+        ElseIf ((DestList.Count >= Max) AndAlso
+            (CurrentIndex + 1 < SrcList.Count)) Then
 
             Dim Param As Parameter = Nothing
 
             For Each Type As Type In Types
-                If (GetType(Parameter).IsAssignableFrom(Type)) Then
-                    Param = SrcList(CurrentIndex)
+                If (Type.IsInstanceOfType(SrcList(CurrentIndex + 1))) Then
+                    Param = SrcList(CurrentIndex + 1)
                     Exit For
                 End If
             Next
 
             If (Param IsNot Nothing) Then
                 Throw New Exception(
-                    String.Format("Maximum {0} parameters exceeded."))
+                    String.Format("Maximum {0} parameters exceeded.", String.Join(Of Type)(", ", Types)))
             End If
         End If
 
