@@ -69,6 +69,47 @@ Public Class LlrpTests
         Assert.IsType(Of RFReceiver)(Misc.AddParameters(Subs, 0, 0, Integer.MaxValue, GetType(RFReceiver)).Single())
     End Sub
 
+    ''' <summary>
+    ''' Hands the chunks queued to its reader, one a read.
+    ''' </summary>
+    Private Class ChunkStream : Inherits RenleTro.Communications.ByteStreamIO
+        Public ReadOnly Chunks As New Queue(Of Byte())
+        Protected Overrides Function Open() As Boolean
+            Return True
+        End Function
+        Protected Overrides Sub Close()
+        End Sub
+        Protected Overrides Function Receive(ByVal Buffer As Byte()) As Integer
+            If Chunks.Count = 0 Then System.Threading.Thread.Sleep(10) : Return 0
+            Dim Chunk As Byte() = Chunks.Dequeue()
+            Chunk.CopyTo(Buffer, 0)
+            Return Chunk.Length
+        End Function
+        Public Overrides Function Send(ByVal Data As Byte(), ByVal Count As Integer) As Boolean
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ProtocolKeepsTheFramesAfterOneWhoseHandlerThrew()
+        ' KEEPALIVE 1 comes split over two reads, with KEEPALIVE 2 behind it; its handler throws.
+        Dim First As Byte() = New KEEPALIVE(1).Encode()
+        Dim Stream As New ChunkStream()
+        Stream.Chunks.Enqueue(First.Take(4).ToArray())
+        Stream.Chunks.Enqueue(First.Skip(4).Concat(New KEEPALIVE(2).Encode()).ToArray())
+        Stream.Chunks.Enqueue(New KEEPALIVE(3).Encode())
+        Dim Link As New Protocol(), Ids As New List(Of UInteger)
+        AddHandler Link.OnMsgReceived,
+            Sub(Msg)
+                Ids.Add(Msg.MessageID)
+                If Msg.MessageID = 1UI Then Throw New InvalidOperationException()
+            End Sub
+        Link.Connect(Stream)
+        System.Threading.SpinWait.SpinUntil(Function() Ids.Count >= 3, 4000)
+        Link.Disconnect()
+        Assert.Equal({1UI, 2UI, 3UI}, Ids)
+    End Sub
+
     <Fact>
     Public Sub SpecReaderEventNotificationParses()
         Dim Bytes As Byte() = {&H4, &H3F, 0, 0, 0, &H20, 0, 0, 0, 0, 0, &HF6, 0, &H16, 0, &H80, 0, &HC,

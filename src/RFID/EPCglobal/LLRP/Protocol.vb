@@ -95,10 +95,10 @@ Public Class Protocol
     Private Sub RxCallback( _
         ByVal Connector As ByteStreamIO, ByVal Data As Byte(), ByVal Count As Integer)
 
+        ' Bytes left over from the previous call are put in front of the new data, so a frame
+        ' split across two reads is parsed whole.
+        Dim rdr As New BinaryReader(ArrayEx.Concat(mRxBuffer, mRxBuffer.Length, Data, Count))
         Try
-            ' Bytes left over from the previous call are put in front of the new data, so a frame
-            ' split across two reads is parsed whole.
-            Dim rdr As New BinaryReader(ArrayEx.Concat(mRxBuffer, mRxBuffer.Length, Data, Count))
             Dim pos As Long = 0
             While Not rdr.EndOfData
                 pos = rdr.Position
@@ -114,8 +114,8 @@ Public Class Protocol
                 If RxFrame Is Nothing Then Exit While
 
                 TraceFrame("Rx-Command", RxFrame)
-                ' Handlers run inside this loop. An exception from one skips the remaining frames
-                ' and falls to the outer handler.
+                ' Handlers run inside this loop. An exception from one falls to the outer handler,
+                ' and the remaining frames wait for the next call.
                 RaiseEvent OnMsgReceived(RxFrame)
             End While
 
@@ -124,9 +124,8 @@ Public Class Protocol
 
         Catch ex As Exception
 
-            ' Leftover bytes from earlier reads are dropped here, and only this read's data is
-            ' kept.
-            mRxBuffer = ArrayEx.Clone(Data)
+            ' The frames already raised are dropped, and the bytes after them are kept.
+            mRxBuffer = rdr.ReadByteArray(CUInt(rdr.BytesRemaining))
             AppLogger.LogMsg(LogLevel.Critical, "Exception: {0}", ex)
         End Try
     End Sub
