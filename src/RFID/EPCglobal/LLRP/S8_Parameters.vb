@@ -451,7 +451,7 @@ Namespace RFID.EPCglobal.LLRP
             ' Only the low bit of CurrentState is kept and shifted into bit 7, so a state value of
             ' 2 would encode as 0.
             Byt = Byt Or (CByte(CurrentState) And 1) << 7
-            Byt = Byt Or (Reserved And Not (Not 0 << 7)) << 0
+            Byt = Byt Or (Reserved And &H7F) << 0
             bw.Write(Byt)
             bw.Write(ROSpecID)
             bw.Write(SubParameters)
