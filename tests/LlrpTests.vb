@@ -56,6 +56,11 @@ Public Class LlrpTests
             Assert.Equal(Bytes, Back.Encode())
             Assert.Equal(Msg.GetXml(), Back.GetXml())
         Next
+        ' A message of type 900 holding a parameter of type 1000, neither known here, keeps its type.
+        Dim Unknown As Byte() = {&H7, &H84, 0, 0, 0, &HE, 0, 0, 0, 5, &H3, &HE8, 0, 4}
+        Dim UnknownParam As Byte() = Unknown.Skip(10).ToArray()
+        Assert.Equal(Unknown, MessageFactory.Parse(Unknown).Encode())
+        Assert.Equal(UnknownParam, ParameterFactory.ParseOne(UnknownParam).Encode())
     End Sub
 
     <Fact>
