@@ -56,6 +56,63 @@ Public Class LlrpTests
             Assert.Equal(Bytes, Back.Encode())
             Assert.Equal(Msg.GetXml(), Back.GetXml())
         Next
+        ' A message of type 900 holding a parameter of type 1000, neither known here, keeps its type.
+        Dim Unknown As Byte() = {&H7, &H84, 0, 0, 0, &HE, 0, 0, 0, 5, &H3, &HE8, 0, 4}
+        Dim UnknownParam As Byte() = Unknown.Skip(10).ToArray()
+        Assert.Equal(Unknown, MessageFactory.Parse(Unknown).Encode())
+        Assert.Equal(UnknownParam, ParameterFactory.ParseOne(UnknownParam).Encode())
+    End Sub
+
+    <Fact>
+    Public Sub MiscSetsBit31AndTakesOnlyTheTypesAsked()
+        Dim Value As UInteger = 0
+        Misc.SetBit(Value, 31, True)
+        Assert.Equal(&H80000000UI, Value)
+        Misc.SetBit(Value, 31, False)
+        Assert.Equal(0UI, Value)
+        Dim Subs As New List(Of Parameter) From {New RFReceiver(), New RFTransmitter()}
+        Assert.IsType(Of RFReceiver)(Misc.AddParameters(Subs, 0, 0, Integer.MaxValue, GetType(RFReceiver)).Single())
+    End Sub
+
+    ''' <summary>
+    ''' Hands the chunks queued to its reader, one a read.
+    ''' </summary>
+    Private Class ChunkStream : Inherits RenleTro.Communications.ByteStreamIO
+        Public ReadOnly Chunks As New Queue(Of Byte())
+        Protected Overrides Function Open() As Boolean
+            Return True
+        End Function
+        Protected Overrides Sub Close()
+        End Sub
+        Protected Overrides Function Receive(ByVal Buffer As Byte()) As Integer
+            If Chunks.Count = 0 Then System.Threading.Thread.Sleep(10) : Return 0
+            Dim Chunk As Byte() = Chunks.Dequeue()
+            Chunk.CopyTo(Buffer, 0)
+            Return Chunk.Length
+        End Function
+        Public Overrides Function Send(ByVal Data As Byte(), ByVal Count As Integer) As Boolean
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ProtocolKeepsTheFramesAfterOneWhoseHandlerThrew()
+        ' KEEPALIVE 1 comes split over two reads, with KEEPALIVE 2 behind it; its handler throws.
+        Dim First As Byte() = New KEEPALIVE(1).Encode()
+        Dim Stream As New ChunkStream()
+        Stream.Chunks.Enqueue(First.Take(4).ToArray())
+        Stream.Chunks.Enqueue(First.Skip(4).Concat(New KEEPALIVE(2).Encode()).ToArray())
+        Stream.Chunks.Enqueue(New KEEPALIVE(3).Encode())
+        Dim Link As New Protocol(), Ids As New List(Of UInteger)
+        AddHandler Link.OnMsgReceived,
+            Sub(Msg)
+                Ids.Add(Msg.MessageID)
+                If Msg.MessageID = 1UI Then Throw New InvalidOperationException()
+            End Sub
+        Link.Connect(Stream)
+        System.Threading.SpinWait.SpinUntil(Function() Ids.Count >= 3, 4000)
+        Link.Disconnect()
+        Assert.Equal({1UI, 2UI, 3UI}, Ids)
     End Sub
 
     <Fact>
