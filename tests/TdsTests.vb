@@ -8,6 +8,10 @@ Public Class TdsTests
         Dim Tag = Assert.IsType(Of SGTIN96)(EPCEncodingFactory.ParseHex("3074257BF7194E4000001A85"))
         Assert.Equal({3UL, 5UL, 614141UL, 812345UL, 6789UL}, {Tag.FilterValue, Tag.PartitionValue, Tag.CompanyPrefix, Tag.ItemReference, Tag.SerialNumber})
         Assert.Equal("urn:epc:tag:sgtin-96:3.0614141.812345.6789", Tag.GetTagUriString())
+        ' Both TryCreate overloads hand the tag back through their last argument.
+        Dim ByPC As EPCTag = Nothing, ByBits As EPCTag = Nothing
+        Assert.True(EPCTagFactory.TryCreate(&H3000US, Tag.GetEPCData(), ByPC) And EPCTagFactory.TryCreate(96, &H3000US, Tag.GetEPCData(), ByBits))
+        Assert.Equal({"3074257BF7194E4000001A85", "3074257BF7194E4000001A85"}, {ByPC?.GetHexString(), ByBits?.GetHexString()})
     End Sub
 
     <Fact>
@@ -28,11 +32,11 @@ Public Class TdsTests
             (AddressOf GID96.ParseEPCTagUri, "urn:epc:tag:gid-96:95100000.12345.400", "355AB1C60003039000000190"),
             (AddressOf GDTI96.ParseEPCTagUri, "urn:epc:tag:gdti-96:3.0614141.12345.400", "2C74257BF460720000000190"),
             (AddressOf DoD96.ParseEPCTagUri, "urn:epc:tag:usdod-96:3.1A2B3.5678", "2F320314132423300000162E"),
-            (AddressOf SGTIN198.ParseEPCTagUri, "urn:epc:tag:sgtin-198:3.0614141.812345.32a/b", "3674257BF7194E59B2C2BF1000000000000000000000000000"),
+            (AddressOf SGTIN198.ParseEPCTagUri, "urn:epc:tag:sgtin-198:3.0614141.812345.32a/b.c:d", "3674257BF7194E59B2C2BF12EC6EB200000000000000000000"),
             (AddressOf GRAI170.ParseEPCTagUri, "urn:epc:tag:grai-170:3.0614141.12345.32a/b", "3774257BF40C0E59B2C2BF100000000000000000000"),
-            (AddressOf GIAI202.ParseEPCTagUri, "urn:epc:tag:giai-202:3.0614141.32a/b", "3874257BF59B2C2BF1000000000000000000000000000000000"),
+            (AddressOf GIAI202.ParseEPCTagUri, "urn:epc:tag:giai-202:3.0614141.32a/b.c:d", "3874257BF59B2C2BF12EC6EB200000000000000000000000000"),
             (AddressOf GIAI202.ParseEPCTagUri, "urn:epc:tag:giai-202:0.061414123456.32a/b", "38003932449F019B2C2BF100000000000000000000000000000"),
-            (AddressOf SGLN195.ParseEPCTagUri, "urn:epc:tag:sgln-195:3.0614141.12345.32a/b", "3974257BF46072CD9615F8800000000000000000000000000"),
+            (AddressOf SGLN195.ParseEPCTagUri, "urn:epc:tag:sgln-195:3.0614141.12345.32a/b.c:d", "3974257BF46072CD9615F8976375900000000000000000000"),
             (AddressOf GDTI113.ParseEPCTagUri, "urn:epc:tag:gdti-113:3.0614141.12345.0400", "3A74257BF46072000000000014500")}
         For Each Row In Table
             Assert.Equal(Row.Hex, Row.Parse(Row.Uri).GetHexString())
@@ -92,6 +96,15 @@ Public Class TdsTests
         Assert.Equal({3UL, 5UL}, {Bits.GetBits(87, 85), Bits.GetBits(84, 82)})
         ' A size that is not a whole number of words keeps its padding out of the count.
         Assert.Equal(17, EPCBitSet.ParseBinary("11111111111111110001").Count)
+        ' Set, Flip, a right shift and shrinking touch the 20 bits, not the padding after them.
+        Dim Ones As New EPCBitSet(20), Flipped As New EPCBitSet(20)
+        Ones.Set()
+        Flipped.Flip()
+        Assert.Equal({New String("1"c, 20), New String("1"c, 20)}, {Ones.GetBinString(), Flipped.GetBinString()})
+        Assert.Equal(New EPCBitSet(20), EPCBitSet.ParseBinary("00000000000000000001") >> 1)
+        Dim Shrunk = EPCBitSet.ParseHex("0000FFFF")
+        Shrunk.Resize(20)
+        Assert.Equal(EPCBitSet.ParseBinary("00000000000000001111"), Shrunk)
     End Sub
 
 End Class

@@ -124,6 +124,8 @@ Namespace RFID.EPCglobal.TDS
         mLastWordMask = &HFFFFUS
       Else
         mLastWordMask = Not CUShort((CUShort(1) << (mShiftBits And 15)) - 1)
+        ' Shrinking leaves old bits in the new padding, which is cleared.
+        mBitData(mBitData.Length - 1) = mBitData(mBitData.Length - 1) And mLastWordMask
       End If
     End Sub
 
@@ -207,6 +209,10 @@ Namespace RFID.EPCglobal.TDS
               mBitData(I) = mBitData(I) Or CUShort(mBitData(I - 1) << (16 - ShiftBits))
             End If
           Next
+        End If
+        ' Bits shifted out past bit 0 land in the padding, which is cleared again.
+        If mShiftBits > 0 Then
+          mBitData(mBitData.Length - 1) = mBitData(mBitData.Length - 1) And mLastWordMask
         End If
       ElseIf ShiftBits < 0 Then
         LeftShift(-ShiftBits)
