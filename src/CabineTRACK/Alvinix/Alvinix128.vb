@@ -557,8 +557,8 @@ UriRegexPatternSerializationSection & "$"
         Else
             Dim afi = GetAFIFromPC(Gen2PC)
             Try
-                ' Only AFI &H08 to &H0A, which the constructor takes, give filter values 0 to 2.
-                If afi < &H8 OrElse AFIToFilterValue(afi) > FilterValues.Pallet Then Return False
+                ' Only AFI &H08 to &H0A pass, the range the constructor takes.
+                If (afi < &H8) OrElse (afi > (&H8 Or 2)) Then Return False
             Catch e As Exception
                 Return False
             End Try

@@ -211,9 +211,7 @@ Namespace RFID.EPCglobal.TDS
           Next
         End If
         ' Bits shifted out past bit 0 land in the padding, which is cleared again.
-        If mShiftBits > 0 Then
-          mBitData(mBitData.Length - 1) = mBitData(mBitData.Length - 1) And mLastWordMask
-        End If
+        mBitData(mBitData.Length - 1) = mBitData(mBitData.Length - 1) And mLastWordMask
       ElseIf ShiftBits < 0 Then
         LeftShift(-ShiftBits)
       End If
