@@ -498,11 +498,11 @@ UriRegexPatternSerializationSection & "$"
             Dim TagType As String = UriParts(1)
             Dim ItemType = UriParts(2)
             Dim ReferenceNumber As String = UriParts(3)
-            Dim ItemReferenceNbrSequence = UriParts(4)
-            Dim SerialNbr = UriParts(5)
+            Dim LineNumber = UriParts(4)
+            Dim SequenceNbr = UriParts(5)
 
             Try
-                Return New Alvinix128(FilterValue, TagType, ItemType, ReferenceNumber, ItemReferenceNbrSequence, SerialNbr)
+                Return New Alvinix128(FilterValue, TagType, ItemType, ReferenceNumber, LineNumber, SequenceNbr)
             Catch e As Exception
                 Throw e
             End Try
@@ -786,15 +786,15 @@ UriRegexPatternSerializationSection & "$"
         End If
     End Function
 
-    Protected Shared Function DecodeReferenceSeqNbr(EncodedRefereenceSeqNbr As Byte()) As String
-        If EncodedRefereenceSeqNbr Is Nothing Then
-            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedRefereenceSeqNbr, ZERO_LENGTH)
-        ElseIf EncodedRefereenceSeqNbr.Length > ReferenceSeqNbrLength Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedRefereenceSeqNbr, 1, ReferenceSeqNbrLength)
+    Protected Shared Function DecodeReferenceSeqNbr(EncodedReferenceSeqNbr As Byte()) As String
+        If EncodedReferenceSeqNbr Is Nothing Then
+            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedReferenceSeqNbr, ZERO_LENGTH)
+        ElseIf EncodedReferenceSeqNbr.Length > ReferenceSeqNbrLength Then
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedReferenceSeqNbr, 1, ReferenceSeqNbrLength)
         End If
         Dim res As String = String.Empty
         Try
-            For Each b As Byte In EncodedRefereenceSeqNbr
+            For Each b As Byte In EncodedReferenceSeqNbr
                 ' Only digit bytes are kept, so any non-digit byte leaves fewer than three
                 ' characters and fails the "{3}" check.
                 If (b >= &H30 And b <= &H39) Then
@@ -802,10 +802,10 @@ UriRegexPatternSerializationSection & "$"
                 End If
             Next
         Catch e As Exception
-            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedRefereenceSeqNbr, "Invalid reference number sequence character(s)")
+            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedReferenceSeqNbr, "Invalid reference number sequence character(s)")
         End Try
         If Not Regex.IsMatch(res, "([0-9]{3})") Then 'For 3 chars ONLY, add reduced number: [2,3]
-            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedRefereenceSeqNbr, "Non numeric reference number sequence")
+            Throw New EPCFieldInvalidException(EncodingScheme, NameOf(ReferenceSeqNbr), EncodedReferenceSeqNbr, "Non numeric reference number sequence")
         End If
         Return res
     End Function
