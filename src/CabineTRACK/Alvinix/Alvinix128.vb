@@ -113,8 +113,7 @@ UriRegexPatternSerializationSection & "$"
 
     ''' <summary>
     ''' '0' to 'z' bound the characters the decoders keep, and MaxNumChar ('9') is the top of the
-    ''' digits. The Year, Week and ReferenceSeqNbr decoders use the literals &amp;H30 and &amp;H39,
-    ''' which equal MinChar and MaxNumChar.
+    ''' digits. The Year, Week and ReferenceSeqNbr decoders keep only MinChar to MaxNumChar.
     ''' </summary>
     Public Const MinChar As Byte = &H30
     Public Const MaxChar As Byte = &H7A
@@ -724,7 +723,7 @@ UriRegexPatternSerializationSection & "$"
             For Each b As Byte In EncodedYear
                 ' Only digit bytes are kept. A non-digit byte leaves an empty string, and the
                 ' regex below then throws.
-                If (b >= &H30 And b <= &H39) Then
+                If (b >= MinChar And b <= MaxNumChar) Then
                     res += ChrW(b)
                 End If
             Next
@@ -761,7 +760,7 @@ UriRegexPatternSerializationSection & "$"
             For Each b As Byte In EncodedWeek
                 ' Only digit bytes are kept, so a week with any non-digit byte drops below two
                 ' characters and fails the "{2}" check.
-                If (b >= &H30 And b <= &H39) Then
+                If (b >= MinChar And b <= MaxNumChar) Then
                     res += ChrW(b)
                 End If
             Next
@@ -797,7 +796,7 @@ UriRegexPatternSerializationSection & "$"
             For Each b As Byte In EncodedReferenceSeqNbr
                 ' Only digit bytes are kept, so any non-digit byte leaves fewer than three
                 ' characters and fails the "{3}" check.
-                If (b >= &H30 And b <= &H39) Then
+                If (b >= MinChar And b <= MaxNumChar) Then
                     res += ChrW(b)
                 End If
             Next
