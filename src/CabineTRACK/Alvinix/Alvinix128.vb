@@ -395,11 +395,7 @@ UriRegexPatternSerializationSection & "$"
         ElseIf Data.Length <> 9 Then
             Return Nothing
         End If
-        Dim gen2pc As UInt16
-        Dim EPCdata As UInt16()
-        gen2pc = (Data(0))
-        EPCdata = (ArrayEx.GetSubset(Data, 1, 8))
-        Return TryConvertTagDataToAlvinix128(gen2pc, EPCdata)
+        Return TryConvertTagDataToAlvinix128(Data(0), ArrayEx.GetSubset(Data, 1, 8))
     End Function
 
     Public Shared Function TryConvertTagDataToAlvinix128(Gen2PC As UInt16, EPCData As UInt16()) As Alvinix128
@@ -525,11 +521,9 @@ UriRegexPatternSerializationSection & "$"
 
 #Region "Converter Methods"
     Public Shared Function FilterValueToAFI(FilterValue As FilterValues) As Byte
-        Dim res As Byte
         ' Bit 3 marks the AFI, and filter values 0 to 7 fit in the bits below it, so the OR never
         ' overlaps. Example: Pallet (2) gives &H0A.
-        res = CByte(&H8) Or FilterValue
-        Return res
+        Return CByte(&H8) Or FilterValue
     End Function
 
     Public Shared Function AFIToFilterValue(AFI As Byte) As FilterValues
