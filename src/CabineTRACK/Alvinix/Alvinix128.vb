@@ -296,7 +296,7 @@ UriRegexPatternSerializationSection & "$"
         Get
             ' Year, Week and ReferenceSeqNbr are not listed separately because ReferenceNumber
             ' already contains them.
-            Return String.Format("{0}.{1}.{2}:{3}.{4}", Me.TagType, Me.ItemType, Me.ReferenceNumber.ToString(), Me.LineNumber, Me.SequenceNbr)
+            Return String.Format("{0}.{1}.{2}:{3}.{4}", Me.TagType, Me.ItemType, Me.ReferenceNumber, Me.LineNumber, Me.SequenceNbr)
         End Get
     End Property
 
