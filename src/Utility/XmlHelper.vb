@@ -29,8 +29,8 @@ Public Module XmlHelper
         ' Type.ToString uses "+" for nested types, so "A.B+C" yields "B+C"; type arguments, from
         ' "[" on, are dropped, so a List(Of String) yields "List`1". Obj must not be Nothing, or
         ' GetType throws.
-        Dim typeName As String() = Obj.GetType.ToString.Split(CChar("["))(0).Split(CChar("."))
-        Return typeName(typeName.Length - 1)
+        Dim nameParts As String() = Obj.GetType.ToString.Split(CChar("["))(0).Split(CChar("."))
+        Return nameParts(nameParts.Length - 1)
     End Function
     ''' <summary>
     ''' Returns the name of the <paramref name="T"/> datatype without the namespace.
@@ -42,8 +42,8 @@ Public Module XmlHelper
     ''' Returns the name of the <paramref name="T"/> datatype without the namespace.
     ''' </returns>
     Public Function GetClassName(ByVal T As Type) As String
-        Dim typeName As String() = T.ToString.Split(CChar("["))(0).Split(CChar("."))
-        Return typeName(typeName.Length - 1)
+        Dim nameParts As String() = T.ToString.Split(CChar("["))(0).Split(CChar("."))
+        Return nameParts(nameParts.Length - 1)
     End Function
 
     ''' <summary>
