@@ -8,7 +8,7 @@ Namespace Windows.Forms
         ''' not dispose it.
         ''' </summary>
         Public Shared Sub Show()
-            Using AboutBoxDialog As New AboutBoxDialog() : AboutBoxDialog.ShowDialog() : End Using
+            Using dialog As New AboutBoxDialog() : dialog.ShowDialog() : End Using
         End Sub
     End Class
 
