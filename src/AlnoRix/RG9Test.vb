@@ -94,11 +94,11 @@ Public Class RG9Test
         End Try
     End Sub
 
-    Private Sub WriteDataResponse(ByVal sender As RG900_API, ByVal bError As Boolean, ByVal OriginalData As UShort(), ByVal ErrorMessage As String) Handles mRG9xx.WriteDataResponse
+    Private Sub WriteDataResponse(ByVal sender As RG900_API, ByVal bSucceeded As Boolean, ByVal DataWritten As UShort(), ByVal ErrorMessage As String) Handles mRG9xx.WriteDataResponse
         Try
-            If Me.InvokeRequired Then Me.BeginInvoke(New RG900_API.WriteDataResponseDelegate(AddressOf WriteDataResponse), {sender, bError, OriginalData, ErrorMessage}) : Return
+            If Me.InvokeRequired Then Me.BeginInvoke(New RG900_API.WriteDataResponseDelegate(AddressOf WriteDataResponse), {sender, bSucceeded, DataWritten, ErrorMessage}) : Return
 
-            If bError Then
+            If bSucceeded Then
                 lblMessage.Text = "RFID Tag Write Succeeded."
             Else
                 lblMessage.Text = "RFID Tag Write Failed."
