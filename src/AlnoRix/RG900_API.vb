@@ -459,53 +459,53 @@ Public Class RG900_API
     '  ASCII to 16-Bit Word Array
     '=========================================================================================================
     ' - Set an array of 16-bit words (to write) from ASCII string
-    Private Function AsciiStringTo_UShortArray(ByVal b As String) As UShort()
+    Private Function AsciiStringTo_UShortArray(ByVal text As String) As UShort()
 
         Dim crApexArray As UShort() = Nothing
 
         Try
             ' A blank or all-space string returns Nothing. The caller then raises a failed
             ' WriteDataResponse instead of writing.
-            If String.IsNullOrEmpty(b.Trim) Then
+            If String.IsNullOrEmpty(text.Trim) Then
                 Exit Function
             End If
 
-            Dim AsciiStr As String = b.Trim()
+            Dim AsciiStr As String = text.Trim()
             Dim AsciiStrLen As Integer = AsciiStr.Length()
 
             ' bytes to write: 8 x 16-bit words = 16 x Bytes in a single WriteAscii
-            Dim b_ToWrite As Integer = 8
-            Dim iTID_dataLen As UInteger = b_ToWrite        ' Length of TID in words
+            Dim wordsToWrite As Integer = 8
+            Dim iTID_dataLen As UInteger = wordsToWrite        ' Length of TID in words
             Dim PID As UShort = &H4000                          ' 0b0100000000000000
             Dim OID As UShort = &H5FC0                          ' 0b0101111111000000
             Dim pData As String = String.Empty
-            Dim kilt As String = String.Empty
+            Dim paddedText As String = String.Empty
 
             ' ------------------------------------------------------------------------------------------
             ' The string to send needs to be filled out in a 16-char string:
             '       pData = UTF8 data passed in
             ' ------------------------------------------------------------------------------------------
             If AsciiStrLen > 16 Then           '  If string is longer than 16 chars - use only the first chars
-                pData = AsciiStr.Substring(0, b_ToWrite * 2)
+                pData = AsciiStr.Substring(0, wordsToWrite * 2)
             Else
-                pData = b.Trim()
+                pData = text.Trim()
             End If
 
             '" " is the default padding character already.
-            kilt = pData.PadLeft(b_ToWrite * 2, " "c)        '  16-char string
+            paddedText = pData.PadLeft(wordsToWrite * 2, " "c)        '  16-char string
 
-            ' - Get UTF8 to pass in to a byte reader pbuff
-            Dim pbuff As Byte() = System.Text.Encoding.UTF8.GetBytes(kilt)
+            ' - Get UTF8 to pass in to a byte reader textBytes
+            Dim textBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(paddedText)
             ' The text is padded on the left with spaces to 16 characters. For example, "AB"
             ' becomes 14 spaces followed by "AB". Characters outside ASCII take more than one
             ' UTF-8 byte, and only the first 16 bytes are read below.
-            Dim Xbuff As New ByteReader(pbuff)
+            Dim wordReader As New ByteReader(textBytes)
             ' Eight 16-bit words use exactly the first 16 bytes of the buffer.
-            Dim dataArray As UShort() = Xbuff.ReadUInt16Array(b_ToWrite)
+            Dim dataArray As UShort() = wordReader.ReadUInt16Array(wordsToWrite)
 
             ' 8 words x 16 bits = a 128-bit encoding. Its full data, including the PID header
             ' word, is what gets written.
-            crApexWriteTagData = TDS.EPCEncodingFactory.Create(b_ToWrite * 16, PID, dataArray)
+            crApexWriteTagData = TDS.EPCEncodingFactory.Create(wordsToWrite * 16, PID, dataArray)
             crApexArray = crApexWriteTagData.GetFullData()
 
         Catch ex As Exception
@@ -520,18 +520,18 @@ Public Class RG900_API
     '  TryParse EPC Encoding Hex
     '=========================================================================================================
     ' - Parses a string of Hex characters into an EPC encoding
-    Private Function TryParseHex(ByVal b As String) As TDS.EPCEncoding
+    Private Function TryParseHex(ByVal hex As String) As TDS.EPCEncoding
 
         Dim ret_data As TDS.EPCEncoding = Nothing
 
         Try
-            If String.IsNullOrEmpty(b.Trim) Then
+            If String.IsNullOrEmpty(hex.Trim) Then
                 Exit Function
             End If
 
             ' On a failed parse, ret_data stays Nothing. Exceptions are swallowed too, so callers
             ' only ever see Nothing for bad input.
-            TDS.EPCEncodingFactory.TryParseHex(b, ret_data)
+            TDS.EPCEncodingFactory.TryParseHex(hex, ret_data)
 
         Catch ex As Exception
             ret_data = Nothing
