@@ -47,13 +47,13 @@ Public Class RG900_API
     '=========================================================================================================
     '  Reader Status Event
     '=========================================================================================================
-    Public Delegate Sub TagReadDelegate(ByVal TIDs As List(Of String))
+    Public Delegate Sub TagReadDelegate(ByVal EPCHexStrings As List(Of String))
     Public Delegate Sub ConnectionStatusChangedDelegate(ByVal IsConnected As Boolean)
-    Public Delegate Sub StateChangeDelegate(ByVal SysMgr As RG900_API, ByVal Status As String)
-    Public Delegate Sub WriteDataResponseDelegate(ByVal SysMgr As RG900_API, ByVal Status As Boolean, ByVal DataWritten() As UShort, ByVal FailedMsg As String)
-    Public Delegate Sub RFIDProcessTimeoutDelegate(ByVal SysMgr As RG900_API)
-    Public Delegate Sub ReaderInformationChangeDelegate(ByVal SysMgr As RG900_API, ByVal ReaderInfo As ReaderInformation)
-    Public Delegate Sub ReaderChipIdChangeDelegate(ByVal SysMgr As RG900_API, ByVal ChipID As UInteger)
+    Public Delegate Sub StateChangeDelegate(ByVal sender As RG900_API, ByVal Status As String)
+    Public Delegate Sub WriteDataResponseDelegate(ByVal sender As RG900_API, ByVal Status As Boolean, ByVal DataWritten() As UShort, ByVal FailedMsg As String)
+    Public Delegate Sub RFIDProcessTimeoutDelegate(ByVal sender As RG900_API)
+    Public Delegate Sub ReaderInformationChangeDelegate(ByVal sender As RG900_API, ByVal ReaderInfo As ReaderInformation)
+    Public Delegate Sub ReaderChipIdChangeDelegate(ByVal sender As RG900_API, ByVal ChipID As UInteger)
 
     Public Event TagRead As TagReadDelegate
     Public Event ConnectionStatusChanged As ConnectionStatusChangedDelegate
@@ -627,10 +627,10 @@ Public Class RG900_API
                     Throw New Exception("Found more than one tag in range.")
                 Else
                     ' rfidTags.Count = 1 - found only one tag in range
-                    Dim potTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
+                    Dim readTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
                     ' The match must be exact against the full hex string of the encoding saved by the
                     ' last write. The protocol control bits count as well as the EPC.
-                    If potTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
+                    If readTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
                         RaiseEvent WriteDataResponse(Me, True, crApexWriteTagData.GetEPCData, "")
                     Else
                         RaiseEvent WriteDataResponse(Me, False, crApexWriteTagData.GetEPCData, "Found different TID.")
@@ -749,7 +749,7 @@ Public Class RG900_API
     '  On_ReaderInformationChange
     '=========================================================================================================
     ' - Process Reader Information 
-    Private Sub On_ReaderInformationChange(ByVal SysMgr As RG900_API, ByVal ReaderInfo As ReaderInformation)
+    Private Sub On_ReaderInformationChange(ByVal sender As RG900_API, ByVal ReaderInfo As ReaderInformation)
 
         Try
             RaiseEvent ReaderInformationChange(Me, ReaderInfo)
@@ -765,7 +765,7 @@ Public Class RG900_API
     '  On_ReaderChipIdChange
     '=========================================================================================================
     ' - Processes Chip ID
-    Private Sub On_ReaderChipIdChange(ByVal SysMgr As RG900_API, ByVal ChipID As UInteger)
+    Private Sub On_ReaderChipIdChange(ByVal sender As RG900_API, ByVal ChipID As UInteger)
 
         Try
             RaiseEvent ReaderChipIdChange(Me, ChipID)
