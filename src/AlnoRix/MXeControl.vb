@@ -222,7 +222,7 @@ Public Class MXeControl
         mReadTagStopped = New System.Threading.AutoResetEvent(False)
         mKillTagStopped = New System.Threading.AutoResetEvent(False)
         mWriteTagStopped = New System.Threading.AutoResetEvent(False)
-        mProcessTimeOutTimer = New System.Threading.Timer(AddressOf ProcessKillTagTimeOut, Nothing, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
+        mProcessTimeOutTimer = New System.Threading.Timer(AddressOf ProcessTimeOutElapsed, Nothing, System.Threading.Timeout.Infinite, System.Threading.Timeout.Infinite)
         ' 9600 is the module's power-up rate; 115200 is the rate it is moved to once connected.
         BaudRateList = New List(Of Integer) From {9600, 115200}
         mWakeupInterval = DEFAULT_WAKEUP_INTERVAL_MS
@@ -639,17 +639,17 @@ Public Class MXeControl
     End Sub
 
     Private Sub InitializeReader()
-        Dim preResult As String = Nothing
+        Dim connectError As String = Nothing
         Dim BaudRate As Integer = 9600
         SetState(CtrlState.Initializing)
         If Not String.IsNullOrEmpty(mSerialNumber) Then
-            preResult = InitReaderBySerialNumber(mSerialNumber, BaudRate)
+            connectError = InitReaderBySerialNumber(mSerialNumber, BaudRate)
         ElseIf Not String.IsNullOrEmpty(mComPort) Then
-            preResult = InitReaderByComPort(mComPort, BaudRate)
+            connectError = InitReaderByComPort(mComPort, BaudRate)
         Else
-            preResult = "No serial number or COM port specified."
+            connectError = "No serial number or COM port specified."
         End If
-        If Not String.IsNullOrEmpty(preResult) Then
+        If Not String.IsNullOrEmpty(connectError) Then
             SetState(CtrlState.Faulted)
             ' The pause throttles retries, since ThreadMain calls this again on every pass while
             ' disconnected.
@@ -999,17 +999,17 @@ Public Class MXeControl
 
             'make sure tag is the same as tag to remove
             Dim killFilter As SelectFilter = Nothing
-            Dim tagToKill2 As C1G2.RFIDTag = TagList.Item(0)
+            Dim foundTag As C1G2.RFIDTag = TagList.Item(0)
             ' Plain string comparison, so TagToKill must be formatted exactly as FullEPCHexString
             ' produces it.
-            If tagToKill2.FullEPCHexString <> TagToKill Then
+            If foundTag.FullEPCHexString <> TagToKill Then
                 FailedMsg = "KillTag() Failed: Expecting Tag not in buffer"
                 Return False
             End If
 
             ' The filter selects on this tag's EPC, so the password write and the kill go only to
             ' a tag matching it.
-            killFilter = New SelectFilter(SelectContents.EPC, False, False, 16, CUShort(tagToKill2.FullEPCBytes.Length * 8), tagToKill2.FullEPCBytes)
+            killFilter = New SelectFilter(SelectContents.EPC, False, False, 16, CUShort(foundTag.FullEPCBytes.Length * 8), foundTag.FullEPCBytes)
 
             'set kill password to &HDEADC0DE
             If Not mMercuryComm.C1G2WriteMemoryBank(0, C1G2.MemoryBank.Reserved, 0, killFilter, KILL_PASSWORD_ARRAY, DEFAULT_READ_TIMEOUT) Then
@@ -1024,7 +1024,7 @@ Public Class MXeControl
             End If
 
             ' Reported only after the kill succeeds; on any failure TagKilled stays Nothing.
-            TagKilled = tagToKill2.FullEPC
+            TagKilled = foundTag.FullEPC
             Return True
 
         Catch ex As Exception
@@ -1046,7 +1046,7 @@ Public Class MXeControl
     ''' Queues the timeout instead of acting on it, so it is handled on the worker thread in order
     ''' with other events.
     ''' </summary>
-    Private Sub ProcessKillTagTimeOut(ByVal Data As Object)
+    Private Sub ProcessTimeOutElapsed(ByVal Data As Object)
         mEventQueue.Enqueue(New CtrlEvent(CtrlEventId.ProcessTimeout))
     End Sub
 
