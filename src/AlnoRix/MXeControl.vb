@@ -752,7 +752,7 @@ Public Class MXeControl
         mMercuryComm.GetValidRegion(CurrentRegion)
         ' Each step runs only if the previous one succeeded; the first failure returns False, and
         ' the caller disconnects and retries on the next pass.
-        result = mMercuryComm.SetCurrentTagProtocol(5)
+        result = mMercuryComm.SetCurrentTagProtocol(ApplicationProtocol.Gen2)
         If result Then
             result = mMercuryComm.SetCurrentRegion(CurrentRegion)
         End If
@@ -844,7 +844,7 @@ Public Class MXeControl
 
             ' rc holds only the last call's result. A False result with status code 0 is not
             ' treated as a fault.
-            If Not rc AndAlso mMercuryComm.LastStatusCode <> 0 Then
+            If Not rc AndAlso mMercuryComm.LastStatusCode <> MercuryComm.StatusCode.Success Then
                 SetState(CtrlState.Faulted)
             End If
         Catch ex As Exception
@@ -883,8 +883,8 @@ Public Class MXeControl
                 Loop While loopCount > 0
             End If
 
-            ' Besides status 0, &H400 is also not treated as a fault here.
-            If Not rc AndAlso mMercuryComm.LastStatusCode <> 0 AndAlso mMercuryComm.LastStatusCode <> &H400 Then
+            ' Besides Success, ReadTagNoTagsFound is also not treated as a fault here.
+            If Not rc AndAlso mMercuryComm.LastStatusCode <> MercuryComm.StatusCode.Success AndAlso mMercuryComm.LastStatusCode <> MercuryComm.StatusCode.ReadTagNoTagsFound Then
                 SetState(CtrlState.Faulted)
             End If
         Catch ex As Exception

@@ -133,7 +133,7 @@ Public Class RG900_API
         Dim crApexAlvinixHex As String = String.Empty
 
         Try
-            Dim crApexAlvinixID = New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, ItmType, RefNbr, LineNbr, SeqNbr)
+            Dim crApexAlvinixID = New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, ItmType, RefNbr, LineNbr, SeqNbr)
 
             crApexAlvinixHex = crApexAlvinixID.GetHexString()
 
@@ -352,7 +352,7 @@ Public Class RG900_API
     Public Sub StartWriteTag(ByVal TimeOut_ms As Integer, ByVal TagType As String, ByVal Item_Type As String, ByVal Reference_Nbr As String, ByVal Line_Nbr As String, ByVal Sequence_Nbr As String)
 
         Try
-            Dim TagToWrite As New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, Item_Type, Reference_Nbr, Line_Nbr, Sequence_Nbr)
+            Dim TagToWrite As New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, Item_Type, Reference_Nbr, Line_Nbr, Sequence_Nbr)
 
             If TagToWrite IsNot Nothing Then
                 crApexWriteTagData = TDS.EPCEncodingFactory.Create(128, TagToWrite.ProtocolControl, TagToWrite.GetEPCData())
@@ -375,7 +375,7 @@ Public Class RG900_API
     Public Sub StartWriteTag(ByVal TimeOut_ms As Integer, ByVal TagType As String, ByVal SerialNbr As String)
 
         Try
-            Dim TagToWrite As New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, SerialNbr)
+            Dim TagToWrite As New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, SerialNbr)
 
             If TagToWrite IsNot Nothing Then
                 crApexWriteTagData = TDS.EPCEncodingFactory.Create(128, TagToWrite.ProtocolControl, TagToWrite.GetEPCData())
@@ -430,7 +430,7 @@ Public Class RG900_API
                 ' Look through the attached devices and get the RG900 Serial Number from FTDI device list
                 For Each dev As DeviceInfo In devs
 
-                    If dev.ID = &H403A629 Then 'See .h file for FT2232C chip: #define PID_RG900 0x403A629
+                    If dev.ID = MercuryComm.FTDIUSB_PID Then 'See .h file for FT2232C chip: #define PID_RG900 0x403A629
 
                         ' With several matching devices attached, the last one in the list wins.
                         crApexSerialNbrString = dev.SerialNumber
