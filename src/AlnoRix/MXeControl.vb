@@ -715,7 +715,7 @@ Public Class MXeControl
         If Not String.IsNullOrEmpty(SerialNumber) Then
             For Each BaudRateToTry As Integer In BaudRateList
                 Dim FTDIConnection As New FTDI.FTDIUSBConnection(SerialNumber, BaudRateToTry, FTDI.FTDI.Data_Bits.BITS_8, FTDI.FTDI.Parity.None, FTDI.FTDI.Stop_Bits.STOP_BIT_1)
-                mMercuryComm.Connect(CType(FTDIConnection, RenleTro.Communications.ByteStreamIO))
+                mMercuryComm.Connect(FTDIConnection)
                 If mMercuryComm.IsConnected Then
                     BaudRate = BaudRateToTry
                     Exit For
