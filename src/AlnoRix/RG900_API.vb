@@ -47,13 +47,13 @@ Public Class RG900_API
     '=========================================================================================================
     '  Reader Status Event
     '=========================================================================================================
-    Public Delegate Sub TagReadDelegate(ByVal TIDs As List(Of String))
+    Public Delegate Sub TagReadDelegate(ByVal EPCHexStrings As List(Of String))
     Public Delegate Sub ConnectionStatusChangedDelegate(ByVal IsConnected As Boolean)
-    Public Delegate Sub StateChangeDelegate(ByVal SysMgr As RG900_API, ByVal Status As String)
-    Public Delegate Sub WriteDataResponseDelegate(ByVal SysMgr As RG900_API, ByVal Status As Boolean, ByVal DataWritten() As UShort, ByVal FailedMsg As String)
-    Public Delegate Sub RFIDProcessTimeoutDelegate(ByVal SysMgr As RG900_API)
-    Public Delegate Sub ReaderInformationChangeDelegate(ByVal SysMgr As RG900_API, ByVal ReaderInfo As ReaderInformation)
-    Public Delegate Sub ReaderChipIdChangeDelegate(ByVal SysMgr As RG900_API, ByVal ChipID As UInteger)
+    Public Delegate Sub StateChangeDelegate(ByVal sender As RG900_API, ByVal Status As String)
+    Public Delegate Sub WriteDataResponseDelegate(ByVal sender As RG900_API, ByVal Status As Boolean, ByVal DataWritten() As UShort, ByVal FailedMsg As String)
+    Public Delegate Sub RFIDProcessTimeoutDelegate(ByVal sender As RG900_API)
+    Public Delegate Sub ReaderInformationChangeDelegate(ByVal sender As RG900_API, ByVal ReaderInfo As ReaderInformation)
+    Public Delegate Sub ReaderChipIdChangeDelegate(ByVal sender As RG900_API, ByVal ChipID As UInteger)
 
     Public Event TagRead As TagReadDelegate
     Public Event ConnectionStatusChanged As ConnectionStatusChangedDelegate
@@ -133,7 +133,7 @@ Public Class RG900_API
         Dim crApexAlvinixHex As String = String.Empty
 
         Try
-            Dim crApexAlvinixID = New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, ItmType, RefNbr, LineNbr, SeqNbr)
+            Dim crApexAlvinixID = New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, ItmType, RefNbr, LineNbr, SeqNbr)
 
             crApexAlvinixHex = crApexAlvinixID.GetHexString()
 
@@ -352,7 +352,7 @@ Public Class RG900_API
     Public Sub StartWriteTag(ByVal TimeOut_ms As Integer, ByVal TagType As String, ByVal Item_Type As String, ByVal Reference_Nbr As String, ByVal Line_Nbr As String, ByVal Sequence_Nbr As String)
 
         Try
-            Dim TagToWrite As New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, Item_Type, Reference_Nbr, Line_Nbr, Sequence_Nbr)
+            Dim TagToWrite As New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, Item_Type, Reference_Nbr, Line_Nbr, Sequence_Nbr)
 
             If TagToWrite IsNot Nothing Then
                 crApexWriteTagData = TDS.EPCEncodingFactory.Create(128, TagToWrite.ProtocolControl, TagToWrite.GetEPCData())
@@ -375,7 +375,7 @@ Public Class RG900_API
     Public Sub StartWriteTag(ByVal TimeOut_ms As Integer, ByVal TagType As String, ByVal SerialNbr As String)
 
         Try
-            Dim TagToWrite As New Alvinix128(CType(0, Alvinix128.FilterValues), TagType, SerialNbr)
+            Dim TagToWrite As New Alvinix128(Alvinix128.FilterValues.SingleItem, TagType, SerialNbr)
 
             If TagToWrite IsNot Nothing Then
                 crApexWriteTagData = TDS.EPCEncodingFactory.Create(128, TagToWrite.ProtocolControl, TagToWrite.GetEPCData())
@@ -430,7 +430,7 @@ Public Class RG900_API
                 ' Look through the attached devices and get the RG900 Serial Number from FTDI device list
                 For Each dev As DeviceInfo In devs
 
-                    If dev.ID = &H403A629 Then 'See .h file for FT2232C chip: #define PID_RG900 0x403A629
+                    If dev.ID = MercuryComm.FTDIUSB_PID Then 'See .h file for FT2232C chip: #define PID_RG900 0x403A629
 
                         ' With several matching devices attached, the last one in the list wins.
                         crApexSerialNbrString = dev.SerialNumber
@@ -459,53 +459,53 @@ Public Class RG900_API
     '  ASCII to 16-Bit Word Array
     '=========================================================================================================
     ' - Set an array of 16-bit words (to write) from ASCII string
-    Private Function AsciiStringTo_UShortArray(ByVal b As String) As UShort()
+    Private Function AsciiStringTo_UShortArray(ByVal text As String) As UShort()
 
         Dim crApexArray As UShort() = Nothing
 
         Try
             ' A blank or all-space string returns Nothing. The caller then raises a failed
             ' WriteDataResponse instead of writing.
-            If String.IsNullOrEmpty(b.Trim) Then
+            If String.IsNullOrEmpty(text.Trim) Then
                 Exit Function
             End If
 
-            Dim AsciiStr As String = b.Trim()
+            Dim AsciiStr As String = text.Trim()
             Dim AsciiStrLen As Integer = AsciiStr.Length()
 
             ' bytes to write: 8 x 16-bit words = 16 x Bytes in a single WriteAscii
-            Dim b_ToWrite As Integer = 8
-            Dim iTID_dataLen As UInteger = b_ToWrite        ' Length of TID in words
+            Dim wordsToWrite As Integer = 8
+            Dim iTID_dataLen As UInteger = wordsToWrite        ' Length of TID in words
             Dim PID As UShort = &H4000                          ' 0b0100000000000000
             Dim OID As UShort = &H5FC0                          ' 0b0101111111000000
             Dim pData As String = String.Empty
-            Dim kilt As String = String.Empty
+            Dim paddedText As String = String.Empty
 
             ' ------------------------------------------------------------------------------------------
             ' The string to send needs to be filled out in a 16-char string:
             '       pData = UTF8 data passed in
             ' ------------------------------------------------------------------------------------------
             If AsciiStrLen > 16 Then           '  If string is longer than 16 chars - use only the first chars
-                pData = AsciiStr.Substring(0, b_ToWrite * 2)
+                pData = AsciiStr.Substring(0, wordsToWrite * 2)
             Else
-                pData = b.Trim()
+                pData = text.Trim()
             End If
 
             '" " is the default padding character already.
-            kilt = pData.PadLeft(b_ToWrite * 2, " "c)        '  16-char string
+            paddedText = pData.PadLeft(wordsToWrite * 2, " "c)        '  16-char string
 
-            ' - Get UTF8 to pass in to a byte reader pbuff
-            Dim pbuff As Byte() = System.Text.Encoding.UTF8.GetBytes(kilt)
+            ' - Get UTF8 to pass in to a byte reader textBytes
+            Dim textBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(paddedText)
             ' The text is padded on the left with spaces to 16 characters. For example, "AB"
             ' becomes 14 spaces followed by "AB". Characters outside ASCII take more than one
             ' UTF-8 byte, and only the first 16 bytes are read below.
-            Dim Xbuff As New ByteReader(pbuff)
+            Dim wordReader As New ByteReader(textBytes)
             ' Eight 16-bit words use exactly the first 16 bytes of the buffer.
-            Dim dataArray As UShort() = Xbuff.ReadUInt16Array(b_ToWrite)
+            Dim dataArray As UShort() = wordReader.ReadUInt16Array(wordsToWrite)
 
             ' 8 words x 16 bits = a 128-bit encoding. Its full data, including the PID header
             ' word, is what gets written.
-            crApexWriteTagData = TDS.EPCEncodingFactory.Create(b_ToWrite * 16, PID, dataArray)
+            crApexWriteTagData = TDS.EPCEncodingFactory.Create(wordsToWrite * 16, PID, dataArray)
             crApexArray = crApexWriteTagData.GetFullData()
 
         Catch ex As Exception
@@ -520,18 +520,18 @@ Public Class RG900_API
     '  TryParse EPC Encoding Hex
     '=========================================================================================================
     ' - Parses a string of Hex characters into an EPC encoding
-    Private Function TryParseHex(ByVal b As String) As TDS.EPCEncoding
+    Private Function TryParseHex(ByVal hex As String) As TDS.EPCEncoding
 
         Dim ret_data As TDS.EPCEncoding = Nothing
 
         Try
-            If String.IsNullOrEmpty(b.Trim) Then
+            If String.IsNullOrEmpty(hex.Trim) Then
                 Exit Function
             End If
 
             ' On a failed parse, ret_data stays Nothing. Exceptions are swallowed too, so callers
             ' only ever see Nothing for bad input.
-            TDS.EPCEncodingFactory.TryParseHex(b, ret_data)
+            TDS.EPCEncodingFactory.TryParseHex(hex, ret_data)
 
         Catch ex As Exception
             ret_data = Nothing
@@ -627,10 +627,10 @@ Public Class RG900_API
                     Throw New Exception("Found more than one tag in range.")
                 Else
                     ' rfidTags.Count = 1 - found only one tag in range
-                    Dim potTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
+                    Dim readTag As RenleTro.RFID.ThingMagic.C1G2.RFIDTag = rfidTags(0)
                     ' The match must be exact against the full hex string of the encoding saved by the
                     ' last write. The protocol control bits count as well as the EPC.
-                    If potTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
+                    If readTag.FullEPCHexString = crApexWriteTagData.GetHexStringFull Then
                         RaiseEvent WriteDataResponse(Me, True, crApexWriteTagData.GetEPCData, "")
                     Else
                         RaiseEvent WriteDataResponse(Me, False, crApexWriteTagData.GetEPCData, "Found different TID.")
@@ -749,7 +749,7 @@ Public Class RG900_API
     '  On_ReaderInformationChange
     '=========================================================================================================
     ' - Process Reader Information 
-    Private Sub On_ReaderInformationChange(ByVal SysMgr As RG900_API, ByVal ReaderInfo As ReaderInformation)
+    Private Sub On_ReaderInformationChange(ByVal sender As RG900_API, ByVal ReaderInfo As ReaderInformation)
 
         Try
             RaiseEvent ReaderInformationChange(Me, ReaderInfo)
@@ -765,7 +765,7 @@ Public Class RG900_API
     '  On_ReaderChipIdChange
     '=========================================================================================================
     ' - Processes Chip ID
-    Private Sub On_ReaderChipIdChange(ByVal SysMgr As RG900_API, ByVal ChipID As UInteger)
+    Private Sub On_ReaderChipIdChange(ByVal sender As RG900_API, ByVal ChipID As UInteger)
 
         Try
             RaiseEvent ReaderChipIdChange(Me, ChipID)
