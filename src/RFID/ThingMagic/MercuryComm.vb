@@ -24,7 +24,7 @@ Namespace RFID.ThingMagic
         Public Const FTDIUSB_PID As UInteger = &H403A629UI
 
         ' Mercury Communications protocol object
-        Protected mMe As MercuryProtocol
+        Protected mProtocol As MercuryProtocol
 
         ' User specified connection (port name and baud rate)
         Protected mPortName As String
@@ -264,7 +264,7 @@ Namespace RFID.ThingMagic
         Public ReadOnly Property IsConnected As Boolean
             Get
                 ' Returns connection status 
-                Return ((Not mMe Is Nothing) AndAlso mMe.IsConnected AndAlso mConnectionStatus)
+                Return ((Not mProtocol Is Nothing) AndAlso mProtocol.IsConnected AndAlso mConnectionStatus)
             End Get
         End Property
 
@@ -274,7 +274,7 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub New()
             ' Initialize reader connection class
-            mMe = New MercuryProtocol()
+            mProtocol = New MercuryProtocol()
             mCurrentRunningProgram = ProgramCodes.Bootloader_M5e 'Default to Bootloader
             mConnectionStatus = False
             mBaudRate = 9600
@@ -304,7 +304,7 @@ Namespace RFID.ThingMagic
         Private Function OpenMercuryConnection() As Boolean
             Dim BaudRateChanged As Boolean
             ' Connects to reader
-            If mMe.IsConnected Then
+            If mProtocol.IsConnected Then
                 ' Get current running program 
                 System.Threading.Thread.Sleep(100)
 
@@ -335,7 +335,7 @@ Namespace RFID.ThingMagic
                         StartBootloader()
                     End If
                 Else
-                    mMe.Disconnect()
+                    mProtocol.Disconnect()
                     Return mConnectionStatus 'Considered Failed
                 End If
             Else
@@ -357,7 +357,7 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub Connect(ByteStreamObject As RenleTro.Communications.ByteStreamIO)
             mBaudRate = ByteStreamObject.BaudRate
-            mMe.Connect(ByteStreamObject)
+            mProtocol.Connect(ByteStreamObject)
             OpenMercuryConnection()
         End Sub
 
@@ -366,7 +366,7 @@ Namespace RFID.ThingMagic
         ''' still follow it.
         ''' </summary>
         Public Sub ConnectEthernet(IPAddress As String, Port As Integer)
-            mMe.ConnectEthernet(IPAddress, Port)
+            mProtocol.ConnectEthernet(IPAddress, Port)
             OpenMercuryConnection()
         End Sub
         ''' <summary>
@@ -382,7 +382,7 @@ Namespace RFID.ThingMagic
 
             If IsConnected Then Throw New InvalidOperationException("Connection is already established.")
 
-            mMe.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
+            mProtocol.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
             OpenMercuryConnection()
         End Sub
         ''' <summary>
@@ -408,8 +408,8 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub Disconnect()
             Try
-                mMe.Disconnect()
-                mMe.Dispose()
+                mProtocol.Disconnect()
+                mProtocol.Dispose()
             Catch ex As Exception
             End Try
         End Sub
@@ -540,7 +540,7 @@ Namespace RFID.ThingMagic
 
                 If RetVal Then
                     ' Reset BaudRate
-                    mMe.SetBaudRate(BaudRate)
+                    mProtocol.SetBaudRate(BaudRate)
                 End If
             End If
             Return RetVal
@@ -1815,7 +1815,7 @@ Done:
             ' Try, so the exception reaches the caller. True means only that a frame was received
             ' and parsed, whatever its status, so every caller also checks Rsp.Status. When True
             ' is returned, Rsp is never Nothing.
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
@@ -1831,14 +1831,14 @@ Done:
         Protected Function TxCmd(Cmd As MercuryCmdFrame) As Boolean
             ' Returns True if successful
             ' Transmits command 
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
             Try
-                DebugPrintMePayload("Tx Cmd", Cmd) 'Note:  This is a wrapper method
+                DebugPrintPayload("Tx Cmd", Cmd) 'Note:  This is a wrapper method
 
-                RetVal = mMe.TxCommand(Cmd)
+                RetVal = mProtocol.TxCommand(Cmd)
 
                 ' A failed send marks the connection lost, which makes IsConnected False until a
                 ' later reply arrives.
@@ -1853,7 +1853,7 @@ Done:
             Return RetVal
         End Function
         Protected Function RxRsp(ByRef Rsp As MercuryRspFrame, TimeOut_ms As Integer) As Boolean
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
@@ -1862,14 +1862,14 @@ Done:
             mLastStatus = StatusCode.UnknownError
             Rsp = Nothing
             Try
-                Rsp = MercuryRspFrame.TryCreate(mMe.RxResponse(TimeOut_ms))
+                Rsp = MercuryRspFrame.TryCreate(mProtocol.RxResponse(TimeOut_ms))
 
                 ' Any parsed reply sets mConnectionStatus back to True and a timeout sets it
                 ' False. IsConnected therefore follows the most recent exchange, not only the
                 ' state of the port.
                 If Not Rsp Is Nothing Then
                     mConnectionStatus = True
-                    DebugPrintMePayload("Rx Rsp", Rsp)
+                    DebugPrintPayload("Rx Rsp", Rsp)
 
                     RetVal = True
                     mLastStatus = Rsp.Status
@@ -1884,7 +1884,7 @@ Done:
 
             Return RetVal
         End Function
-        Protected Shared Sub DebugPrintMePayload(Label As String, Frame As MercuryFrame)
+        Protected Shared Sub DebugPrintPayload(Label As String, Frame As MercuryFrame)
         End Sub
 
 #Region " IDisposable Support "
@@ -1895,7 +1895,7 @@ Done:
             ' disposed only on an explicit Dispose, not from a finalizer.
             If Not Me.disposedValue Then
                 If disposing Then
-                    If Not mMe Is Nothing Then mMe.Dispose()
+                    If Not mProtocol Is Nothing Then mProtocol.Dispose()
                 End If
 
             End If
