@@ -1064,13 +1064,13 @@ Namespace RFID.ThingMagic
                             Tag.TagData = lReader.ReadUInt16Array(lTagDataWords)
                         End If
 
-                        Dim lSCP As UShort = lReader.ReadUInt16 'Added for Write mem bank Impj
-                        Dim lEPCLength As UShort = lReader.ReadUInt16()
-                        ' lSCP is a bit count that includes 32 bits not read as EPC words. For
+                        Dim lEPCBitCount As UShort = lReader.ReadUInt16 'Added for Write mem bank Impj
+                        Dim lPC As UShort = lReader.ReadUInt16()
+                        ' lEPCBitCount counts the PC and CRC too, 32 bits not read as EPC words. For
                         ' example, 128 gives (128 - 32) \ 16 = 6 words.
-                        Dim lDataLength As Integer = (lSCP - 32) \ 16
+                        Dim lDataLength As Integer = (lEPCBitCount - 32) \ 16
                         Dim lData As UShort() = lReader.ReadUInt16Array(lDataLength)
-                        Tag.EPCData = EPCEncodingFactory.Create(lEPCLength, lData)
+                        Tag.EPCData = EPCEncodingFactory.Create(lPC, lData)
                         Tag.EPCCRC = lReader.ReadUInt16
                         TagList.Add(Tag)
                         If TagList.Count >= lTagCount Then Exit Do
