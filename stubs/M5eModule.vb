@@ -201,7 +201,7 @@ Namespace FTDI
                         Reply.Write(VERSION_RECORD)
                     Case CommandOpcode.StartBootLoader
                         mProgram = ProgramCodes.Bootloader_M5e
-                    Case CommandOpcode.BootFirwareImage
+                    Case CommandOpcode.BootFirmwareImage
                         mProgram = ProgramCodes.Application_M5e
                     Case CommandOpcode.SetBaudRate
                         ' The reply is already computed at the old rate; the next bytes come at the new one.
@@ -453,7 +453,7 @@ Namespace FTDI
                     If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
                     Dim PC As UShort = EPC.Length << 11 Or (Tags(0).PC And &H7FF)
                     Return Tags(0).Write(MemoryBank.EPC, 1, {PC}.Concat(EPC).ToArray)
-                Case CommandOpcode.WriteCommand
+                Case CommandOpcode.WriteTagData
                     mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
                     Dim Options As Byte = Reader.ReadByte
                     Dim Pointer As UInteger = Reader.ReadUInt32

@@ -499,7 +499,7 @@ Namespace RFID.ThingMagic
             Dim RetVal As Boolean
 
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.BootFirwareImage)
+            Cmd = New MercuryCmdFrame(CommandOpcode.BootFirmwareImage)
             Rsp = Nothing
 
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
@@ -1096,7 +1096,7 @@ Done:
 
             If Not [Enum].IsDefined(GetType(MemoryBank), Bank) Then Throw New ArgumentOutOfRangeException("Bank", "Provided Bank argument is an illegal value")
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.WriteCommand)
+            Cmd = New MercuryCmdFrame(CommandOpcode.WriteTagData)
             Rsp = Nothing
             Dim lWriter As New ByteWriter
             lWriter.Write(Timeout_ms)
@@ -1121,7 +1121,7 @@ Done:
 
             If Not [Enum].IsDefined(GetType(MemoryBank), Bank) Then Throw New ArgumentOutOfRangeException("Bank", "Provided Bank argument is an illegal value")
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.WriteCommand)
+            Cmd = New MercuryCmdFrame(CommandOpcode.WriteTagData)
             Rsp = Nothing
             Dim lWriter As New ByteWriter
             ' &HFA is a fixed 250 timeout in place of a caller value.

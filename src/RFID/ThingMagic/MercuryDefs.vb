@@ -8,7 +8,7 @@ Namespace RFID.ThingMagic
     Public Enum CommandOpcode As Byte
         ReadFlash = &H2
         GetBootLoaderVersion = &H3
-        BootFirwareImage = &H4
+        BootFirmwareImage = &H4
         SetBaudRate = &H6
         EraseFlashSector = &H7
         VerifyImageCRC = &H8
@@ -22,8 +22,7 @@ Namespace RFID.ThingMagic
         ReadTagSingle = &H21
         ReadTagMultiple = &H22
         WriteTagEPC = &H23
-        ''' <summary>Write Tag Data.</summary>
-        WriteCommand = &H24
+        WriteTagData = &H24
         LockTag = &H25
         KillTag = &H26
         ReadTagData = &H28
