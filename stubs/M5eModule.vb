@@ -421,7 +421,7 @@ Namespace FTDI
                     mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
                     Dim Options As Byte = Reader.ReadByte
                     Dim Flags As MetaDataFlags = MetaDataFlags.NONE
-                    If (Options And CommandFlags.HF_ReadWrite_RSSI) <> 0 Then Flags = Reader.ReadUInt16
+                    If (Options And CommandFlags.MetaDataEnabled) <> 0 Then Flags = Reader.ReadUInt16
                     If (Flags And Not (MetaDataFlags.RSSI Or MetaDataFlags.TagData)) <> 0 Then Return MercuryComm.StatusCode.InvalidParameterValue
                     Dim Tags As List(Of Tag) = Selected(Options, Reader)
                     If Tags.Count = 0 Then Return MercuryComm.StatusCode.ReadTagNoTagsFound
@@ -510,7 +510,7 @@ Namespace FTDI
             If Data.Length <> 4 Then Options = Reader.ReadByte
             Dim Flags As UShort = Reader.ReadUInt16
             mRFOnTime_ms += Reader.ReadUInt16 ' Timeout
-            Dim Embedded As Boolean = (Flags And CommandFlags.ReadDataOverRide) <> 0
+            Dim Embedded As Boolean = (Flags And CommandFlags.EmbeddedCommand) <> 0
             If Data.Length <> 4 AndAlso Not Embedded Then Reader.ReadUInt32() ' Access password
             Dim Tags As List(Of Tag) = Selected(Options, Reader)
             If Embedded Then

@@ -744,7 +744,7 @@ Namespace RFID.ThingMagic
             Dim lWriter As New ByteWriter(False)
             lWriter.Write(Timeout_ms)
 
-            lWriter.Write(CommandFlags.HF_ReadWrite_RSSI)
+            lWriter.Write(CommandFlags.MetaDataEnabled)
             lWriter.Write(CType(lFlags, UShort))
             Cmd.SetData(lWriter.Data)
 
@@ -851,7 +851,7 @@ Namespace RFID.ThingMagic
         Public Function ReadTagMultipleWithData(SearchFlags As AntennaSelection, Membank As MemoryBank, WordPtr As UInteger, WordCount As Byte,
                                                 Timeout_ms As UShort, ByRef NumTagsRead As Byte) As Boolean
 
-            ' Payload: leading zero byte, search flags with ReadDataOverRide set, timeout, three
+            ' Payload: leading zero byte, search flags with EmbeddedCommand set, timeout, three
             ' fixed option bytes, a zero word, no access password, then bank, word pointer and
             ' word count.
             Dim Cmd As MercuryCmdFrame
@@ -862,7 +862,7 @@ Namespace RFID.ThingMagic
             Rsp = Nothing
             Dim lWriter As New ByteWriter(False)
             lWriter.Write(CType(0, Byte)) 'Must Pad from the most significant
-            lWriter.Write(CType(CType(SearchFlags, UShort) Or CommandFlags.ReadDataOverRide, UShort))
+            lWriter.Write(CType(CType(SearchFlags, UShort) Or CommandFlags.EmbeddedCommand, UShort))
             lWriter.Write(Timeout_ms)
             lWriter.Write(CType(1, Byte))
             lWriter.Write(CType(9, Byte))

@@ -106,9 +106,9 @@ Namespace RFID.ThingMagic
 
     Public Enum CommandFlags As Byte
         ''' <summary>Search flag: an embedded command follows the search.</summary>
-        ReadDataOverRide = &H4
+        EmbeddedCommand = &H4
         ''' <summary>Singulation option: a 2-byte metadata flags word follows.</summary>
-        HF_ReadWrite_RSSI = &H10
+        MetaDataEnabled = &H10
     End Enum
 
     ''' <summary>
