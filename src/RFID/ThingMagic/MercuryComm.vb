@@ -536,7 +536,7 @@ Namespace RFID.ThingMagic
 
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
                 ' Writes new baud rate to the serial port
-                RetVal = (Rsp.Status = 0)
+                RetVal = (Rsp.Status = StatusCode.Success)
 
                 If RetVal Then
                     ' Reset BaudRate
@@ -866,7 +866,7 @@ Namespace RFID.ThingMagic
             lWriter.Write(Timeout_ms)
             lWriter.Write(CType(1, Byte))
             lWriter.Write(CType(9, Byte))
-            lWriter.Write(CType(40, Byte))
+            lWriter.Write(CType(CommandOpcode.ReadTagData, Byte))
             lWriter.Write(CType(0, UShort)) 'Starting with 
             lWriter.Write(CType(0, Byte)) 'No access password
             lWriter.Write(CType(Membank, Byte))
@@ -1126,7 +1126,7 @@ Done:
             Dim lWriter As New ByteWriter
             ' &HFA is a fixed 250 timeout in place of a caller value.
             lWriter.Write(CType(&HFA, UShort)) 'Timeout
-            lWriter.Write(CType(5, Byte)) 'SELECT Options, Mask Bits
+            lWriter.Write(CType(SelectContents.AccessPassword, Byte)) 'SELECT Options, Mask Bits
             lWriter.Write(WordPointer)
             lWriter.Write(CType(Bank, Byte))
             lWriter.Write(AccessPassword)
