@@ -745,7 +745,7 @@ Namespace RFID.ThingMagic
             lWriter.Write(Timeout_ms)
 
             lWriter.Write(CommandFlags.MetaDataEnabled)
-            lWriter.Write(CType(lFlags, UShort))
+            lWriter.Write(lFlags)
             Cmd.SetData(lWriter.Data)
 
             ' The wait is the reader's own search time plus one second, so the module's timeout
@@ -793,7 +793,7 @@ Namespace RFID.ThingMagic
 
                     ' What is left after the metadata is EPC words followed by a 2-byte CRC. With
                     ' 16 bytes left, EPCLength = (16 - 2) \ 2 = 7 words, then the CRC.
-                    Dim EPCLength As Integer = CInt(lResponse.BytesRemaining - 2) \ 2
+                    Dim EPCLength As Integer = (lResponse.BytesRemaining - 2) \ 2
                     Dim EPCdata As UInt16() = lResponse.ReadUInt16Array(EPCLength)
                     Dim PC = Functions.EncodeProtocolControl(EPCLength, False, 0)
                     EPCTagData.EPCData = EPCEncodingFactory.Create(PC, EPCdata)
@@ -1782,10 +1782,9 @@ Done:
             If TxCmdRxRsp(Cmd, Rsp) Then
                 Dim lRegions() As Byte
                 If Not Rsp Is Nothing AndAlso Rsp.Data.Length >= 1 Then
-                    lRegions = DirectCast(Rsp.Data, Byte())
+                    lRegions = Rsp.Data
                     For Index = 0 To lRegions.Length - 1
-                        Dim TempReg As RegionCodes = CType(lRegions(Index), RegionCodes)
-                        AvailableRegions.Add(TempReg)
+                        AvailableRegions.Add(CType(lRegions(Index), RegionCodes))
                     Next
                 End If
                 RetVal = Rsp.Status = StatusCode.Success

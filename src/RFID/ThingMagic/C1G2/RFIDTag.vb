@@ -36,7 +36,7 @@ Namespace RFID.ThingMagic.C1G2
             Dim txAntenna As Byte
             Dim rxAntenna As Byte
             ' The mask keeps each antenna number in the range 0 to 15.
-            txAntenna = (CByte(LogicalAnt >> 4)) And &HF
+            txAntenna = (LogicalAnt >> 4) And &HF
             rxAntenna = LogicalAnt And &HF
             Me.LogicalAnt = New LogicalAntenna(txAntenna, rxAntenna)
         End Sub
