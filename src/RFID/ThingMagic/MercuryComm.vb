@@ -1542,9 +1542,9 @@ Done:
                 If Not Rsp Is Nothing Then
                     If Rsp.Data.Length = 7 Then
                         Dim Reader = New ByteReader(Rsp.Data)
-                        Dim OneOrZero As Byte = Reader.ReadByte()
+                        Dim ReplyOption As Byte = Reader.ReadByte()
                         TxPower_cdBm = Reader.ReadUInt16
-                        If OneOrZero = 1 Then
+                        If ReplyOption = 1 Then
                             Reader.ReadUInt16()
                             Reader.ReadUInt16()
                         End If
@@ -1570,9 +1570,9 @@ Done:
                 If Not Rsp Is Nothing Then
                     If Rsp.Data.Length >= 3 Then
                         Dim Reader = New ByteReader(Rsp.Data)
-                        Dim OneOrZero As Byte = Reader.ReadByte()
+                        Dim ReplyOption As Byte = Reader.ReadByte()
                         TxPower_cdBm = Reader.ReadUInt16
-                        If OneOrZero = 1 Then
+                        If ReplyOption = 1 Then
                             Reader.ReadUInt16()
                             Reader.ReadUInt16()
                         End If

@@ -32,12 +32,12 @@ Namespace RFID.ThingMagic.C1G2
         ''' The packed byte holds the transmit antenna in the high nibble and the receive antenna in
         ''' the low nibble, so &amp;H21 gives Tx 2 and Rx 1.
         ''' </summary>
-        Public Sub SetLogicalAntenna(ByVal LogicalAnt As Byte)
+        Public Sub SetLogicalAntenna(ByVal PackedAntennas As Byte)
             Dim txAntenna As Byte
             Dim rxAntenna As Byte
             ' The mask keeps each antenna number in the range 0 to 15.
-            txAntenna = (LogicalAnt >> 4) And &HF
-            rxAntenna = LogicalAnt And &HF
+            txAntenna = (PackedAntennas >> 4) And &HF
+            rxAntenna = PackedAntennas And &HF
             Me.LogicalAnt = New LogicalAntenna(txAntenna, rxAntenna)
         End Sub
 
