@@ -782,10 +782,10 @@ Namespace RFID.ThingMagic
                         lResponse.ReadUInt16() 'Discard Phase
                     End If
                     If (lFlags And MetaDataFlags.PROTOCOL) = MetaDataFlags.PROTOCOL Then
-                        EPCTagData.ProtocolID = lResponse.ReadByte() 'Added for Write mem bank Impj
+                        EPCTagData.ProtocolID = lResponse.ReadByte()
                     End If
                     If (lFlags And MetaDataFlags.TagData) = MetaDataFlags.TagData Then
-                        EPCTagData.TagDataLength = lResponse.ReadUInt16() 'Added for Write mem bank Impj
+                        EPCTagData.TagDataLength = lResponse.ReadUInt16()
                         'TagDataLength is the number of bits
                         Dim lTagDataWords As Integer = EPCTagData.TagDataLength \ 16
                         EPCTagData.TagData = lResponse.ReadUInt16Array(lTagDataWords)
@@ -1064,7 +1064,7 @@ Namespace RFID.ThingMagic
                             Tag.TagData = lReader.ReadUInt16Array(lTagDataWords)
                         End If
 
-                        Dim lEPCBitCount As UShort = lReader.ReadUInt16 'Added for Write mem bank Impj
+                        Dim lEPCBitCount As UShort = lReader.ReadUInt16
                         Dim lPC As UShort = lReader.ReadUInt16()
                         ' lEPCBitCount counts the PC and CRC too, 32 bits not read as EPC words. For
                         ' example, 128 gives (128 - 32) \ 16 = 6 words.
