@@ -125,7 +125,7 @@ Namespace RFID.ThingMagic.C1G2
             End Get
         End Property
 
-        Public ReadOnly Property IsIS15961Application() As Boolean
+        Public ReadOnly Property IsISO15961Application() As Boolean
             Get
                 Return EPCData.IsISO15961
             End Get
