@@ -24,7 +24,7 @@ Namespace RFID.ThingMagic
         Public Const FTDIUSB_PID As UInteger = &H403A629UI
 
         ' Mercury Communications protocol object
-        Protected mMe As MercuryProtocol
+        Protected mProtocol As MercuryProtocol
 
         ' User specified connection (port name and baud rate)
         Protected mPortName As String
@@ -264,7 +264,7 @@ Namespace RFID.ThingMagic
         Public ReadOnly Property IsConnected As Boolean
             Get
                 ' Returns connection status 
-                Return ((Not mMe Is Nothing) AndAlso mMe.IsConnected AndAlso mConnectionStatus)
+                Return ((Not mProtocol Is Nothing) AndAlso mProtocol.IsConnected AndAlso mConnectionStatus)
             End Get
         End Property
 
@@ -274,7 +274,7 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub New()
             ' Initialize reader connection class
-            mMe = New MercuryProtocol()
+            mProtocol = New MercuryProtocol()
             mCurrentRunningProgram = ProgramCodes.Bootloader_M5e 'Default to Bootloader
             mConnectionStatus = False
             mBaudRate = 9600
@@ -304,7 +304,7 @@ Namespace RFID.ThingMagic
         Private Function OpenMercuryConnection() As Boolean
             Dim BaudRateChanged As Boolean
             ' Connects to reader
-            If mMe.IsConnected Then
+            If mProtocol.IsConnected Then
                 ' Get current running program 
                 System.Threading.Thread.Sleep(100)
 
@@ -335,7 +335,7 @@ Namespace RFID.ThingMagic
                         StartBootloader()
                     End If
                 Else
-                    mMe.Disconnect()
+                    mProtocol.Disconnect()
                     Return mConnectionStatus 'Considered Failed
                 End If
             Else
@@ -357,7 +357,7 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub Connect(ByteStreamObject As RenleTro.Communications.ByteStreamIO)
             mBaudRate = ByteStreamObject.BaudRate
-            mMe.Connect(ByteStreamObject)
+            mProtocol.Connect(ByteStreamObject)
             OpenMercuryConnection()
         End Sub
 
@@ -366,7 +366,7 @@ Namespace RFID.ThingMagic
         ''' still follow it.
         ''' </summary>
         Public Sub ConnectEthernet(IPAddress As String, Port As Integer)
-            mMe.ConnectEthernet(IPAddress, Port)
+            mProtocol.ConnectEthernet(IPAddress, Port)
             OpenMercuryConnection()
         End Sub
         ''' <summary>
@@ -382,7 +382,7 @@ Namespace RFID.ThingMagic
 
             If IsConnected Then Throw New InvalidOperationException("Connection is already established.")
 
-            mMe.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
+            mProtocol.ConnectSerial(mPortName, mBaudRate, mParity, mDataBits, mStopBits)
             OpenMercuryConnection()
         End Sub
         ''' <summary>
@@ -408,8 +408,8 @@ Namespace RFID.ThingMagic
         ''' </summary>
         Public Sub Disconnect()
             Try
-                mMe.Disconnect()
-                mMe.Dispose()
+                mProtocol.Disconnect()
+                mProtocol.Dispose()
             Catch ex As Exception
             End Try
         End Sub
@@ -499,7 +499,7 @@ Namespace RFID.ThingMagic
             Dim RetVal As Boolean
 
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.BootFirwareImage)
+            Cmd = New MercuryCmdFrame(CommandOpcode.BootFirmwareImage)
             Rsp = Nothing
 
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
@@ -536,11 +536,11 @@ Namespace RFID.ThingMagic
 
             If TxCmdRxRsp(Cmd, Rsp, kDefaultResponseTimeout_ms) Then
                 ' Writes new baud rate to the serial port
-                RetVal = (Rsp.Status = 0)
+                RetVal = (Rsp.Status = StatusCode.Success)
 
                 If RetVal Then
                     ' Reset BaudRate
-                    mMe.SetBaudRate(BaudRate)
+                    mProtocol.SetBaudRate(BaudRate)
                 End If
             End If
             Return RetVal
@@ -744,8 +744,8 @@ Namespace RFID.ThingMagic
             Dim lWriter As New ByteWriter(False)
             lWriter.Write(Timeout_ms)
 
-            lWriter.Write(CommandFlags.HF_ReadWrite_RSSI)
-            lWriter.Write(CType(lFlags, UShort))
+            lWriter.Write(CommandFlags.MetaDataEnabled)
+            lWriter.Write(lFlags)
             Cmd.SetData(lWriter.Data)
 
             ' The wait is the reader's own search time plus one second, so the module's timeout
@@ -782,10 +782,10 @@ Namespace RFID.ThingMagic
                         lResponse.ReadUInt16() 'Discard Phase
                     End If
                     If (lFlags And MetaDataFlags.PROTOCOL) = MetaDataFlags.PROTOCOL Then
-                        EPCTagData.ProtocolID = lResponse.ReadByte() 'Added for Write mem bank Impj
+                        EPCTagData.ProtocolID = lResponse.ReadByte()
                     End If
                     If (lFlags And MetaDataFlags.TagData) = MetaDataFlags.TagData Then
-                        EPCTagData.TagDataLength = lResponse.ReadUInt16() 'Added for Write mem bank Impj
+                        EPCTagData.TagDataLength = lResponse.ReadUInt16()
                         'TagDataLength is the number of bits
                         Dim lTagDataWords As Integer = EPCTagData.TagDataLength \ 16
                         EPCTagData.TagData = lResponse.ReadUInt16Array(lTagDataWords)
@@ -793,7 +793,7 @@ Namespace RFID.ThingMagic
 
                     ' What is left after the metadata is EPC words followed by a 2-byte CRC. With
                     ' 16 bytes left, EPCLength = (16 - 2) \ 2 = 7 words, then the CRC.
-                    Dim EPCLength As Integer = CInt(lResponse.BytesRemaining - 2) \ 2
+                    Dim EPCLength As Integer = (lResponse.BytesRemaining - 2) \ 2
                     Dim EPCdata As UInt16() = lResponse.ReadUInt16Array(EPCLength)
                     Dim PC = Functions.EncodeProtocolControl(EPCLength, False, 0)
                     EPCTagData.EPCData = EPCEncodingFactory.Create(PC, EPCdata)
@@ -851,7 +851,7 @@ Namespace RFID.ThingMagic
         Public Function ReadTagMultipleWithData(SearchFlags As AntennaSelection, Membank As MemoryBank, WordPtr As UInteger, WordCount As Byte,
                                                 Timeout_ms As UShort, ByRef NumTagsRead As Byte) As Boolean
 
-            ' Payload: leading zero byte, search flags with ReadDataOverRide set, timeout, three
+            ' Payload: leading zero byte, search flags with EmbeddedCommand set, timeout, three
             ' fixed option bytes, a zero word, no access password, then bank, word pointer and
             ' word count.
             Dim Cmd As MercuryCmdFrame
@@ -862,11 +862,11 @@ Namespace RFID.ThingMagic
             Rsp = Nothing
             Dim lWriter As New ByteWriter(False)
             lWriter.Write(CType(0, Byte)) 'Must Pad from the most significant
-            lWriter.Write(CType(CType(SearchFlags, UShort) Or CommandFlags.ReadDataOverRide, UShort))
+            lWriter.Write(CType(CType(SearchFlags, UShort) Or CommandFlags.EmbeddedCommand, UShort))
             lWriter.Write(Timeout_ms)
             lWriter.Write(CType(1, Byte))
             lWriter.Write(CType(9, Byte))
-            lWriter.Write(CType(40, Byte))
+            lWriter.Write(CType(CommandOpcode.ReadTagData, Byte))
             lWriter.Write(CType(0, UShort)) 'Starting with 
             lWriter.Write(CType(0, Byte)) 'No access password
             lWriter.Write(CType(Membank, Byte))
@@ -1064,13 +1064,13 @@ Namespace RFID.ThingMagic
                             Tag.TagData = lReader.ReadUInt16Array(lTagDataWords)
                         End If
 
-                        Dim lSCP As UShort = lReader.ReadUInt16 'Added for Write mem bank Impj
-                        Dim lEPCLength As UShort = lReader.ReadUInt16()
-                        ' lSCP is a bit count that includes 32 bits not read as EPC words. For
+                        Dim lEPCBitCount As UShort = lReader.ReadUInt16
+                        Dim lPC As UShort = lReader.ReadUInt16()
+                        ' lEPCBitCount counts the PC and CRC too, 32 bits not read as EPC words. For
                         ' example, 128 gives (128 - 32) \ 16 = 6 words.
-                        Dim lDataLength As Integer = (lSCP - 32) \ 16
+                        Dim lDataLength As Integer = (lEPCBitCount - 32) \ 16
                         Dim lData As UShort() = lReader.ReadUInt16Array(lDataLength)
-                        Tag.EPCData = EPCEncodingFactory.Create(lEPCLength, lData)
+                        Tag.EPCData = EPCEncodingFactory.Create(lPC, lData)
                         Tag.EPCCRC = lReader.ReadUInt16
                         TagList.Add(Tag)
                         If TagList.Count >= lTagCount Then Exit Do
@@ -1096,7 +1096,7 @@ Done:
 
             If Not [Enum].IsDefined(GetType(MemoryBank), Bank) Then Throw New ArgumentOutOfRangeException("Bank", "Provided Bank argument is an illegal value")
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.WriteCommand)
+            Cmd = New MercuryCmdFrame(CommandOpcode.WriteTagData)
             Rsp = Nothing
             Dim lWriter As New ByteWriter
             lWriter.Write(Timeout_ms)
@@ -1121,12 +1121,12 @@ Done:
 
             If Not [Enum].IsDefined(GetType(MemoryBank), Bank) Then Throw New ArgumentOutOfRangeException("Bank", "Provided Bank argument is an illegal value")
             RetVal = False
-            Cmd = New MercuryCmdFrame(CommandOpcode.WriteCommand)
+            Cmd = New MercuryCmdFrame(CommandOpcode.WriteTagData)
             Rsp = Nothing
             Dim lWriter As New ByteWriter
             ' &HFA is a fixed 250 timeout in place of a caller value.
             lWriter.Write(CType(&HFA, UShort)) 'Timeout
-            lWriter.Write(CType(5, Byte)) 'SELECT Options, Mask Bits
+            lWriter.Write(CType(SelectContents.AccessPassword, Byte)) 'SELECT Options, Mask Bits
             lWriter.Write(WordPointer)
             lWriter.Write(CType(Bank, Byte))
             lWriter.Write(AccessPassword)
@@ -1542,9 +1542,9 @@ Done:
                 If Not Rsp Is Nothing Then
                     If Rsp.Data.Length = 7 Then
                         Dim Reader = New ByteReader(Rsp.Data)
-                        Dim OneOrZero As Byte = Reader.ReadByte()
+                        Dim ReplyOption As Byte = Reader.ReadByte()
                         TxPower_cdBm = Reader.ReadUInt16
-                        If OneOrZero = 1 Then
+                        If ReplyOption = 1 Then
                             Reader.ReadUInt16()
                             Reader.ReadUInt16()
                         End If
@@ -1570,9 +1570,9 @@ Done:
                 If Not Rsp Is Nothing Then
                     If Rsp.Data.Length >= 3 Then
                         Dim Reader = New ByteReader(Rsp.Data)
-                        Dim OneOrZero As Byte = Reader.ReadByte()
+                        Dim ReplyOption As Byte = Reader.ReadByte()
                         TxPower_cdBm = Reader.ReadUInt16
-                        If OneOrZero = 1 Then
+                        If ReplyOption = 1 Then
                             Reader.ReadUInt16()
                             Reader.ReadUInt16()
                         End If
@@ -1782,10 +1782,9 @@ Done:
             If TxCmdRxRsp(Cmd, Rsp) Then
                 Dim lRegions() As Byte
                 If Not Rsp Is Nothing AndAlso Rsp.Data.Length >= 1 Then
-                    lRegions = DirectCast(Rsp.Data, Byte())
+                    lRegions = Rsp.Data
                     For Index = 0 To lRegions.Length - 1
-                        Dim TempReg As RegionCodes = CType(lRegions(Index), RegionCodes)
-                        AvailableRegions.Add(TempReg)
+                        AvailableRegions.Add(CType(lRegions(Index), RegionCodes))
                     Next
                 End If
                 RetVal = Rsp.Status = StatusCode.Success
@@ -1815,7 +1814,7 @@ Done:
             ' Try, so the exception reaches the caller. True means only that a frame was received
             ' and parsed, whatever its status, so every caller also checks Rsp.Status. When True
             ' is returned, Rsp is never Nothing.
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
@@ -1831,14 +1830,14 @@ Done:
         Protected Function TxCmd(Cmd As MercuryCmdFrame) As Boolean
             ' Returns True if successful
             ' Transmits command 
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
             Try
-                DebugPrintMePayload("Tx Cmd", Cmd) 'Note:  This is a wrapper method
+                DebugPrintPayload("Tx Cmd", Cmd) 'Note:  This is a wrapper method
 
-                RetVal = mMe.TxCommand(Cmd)
+                RetVal = mProtocol.TxCommand(Cmd)
 
                 ' A failed send marks the connection lost, which makes IsConnected False until a
                 ' later reply arrives.
@@ -1853,7 +1852,7 @@ Done:
             Return RetVal
         End Function
         Protected Function RxRsp(ByRef Rsp As MercuryRspFrame, TimeOut_ms As Integer) As Boolean
-            If Not mMe.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
+            If Not mProtocol.IsConnected Then Throw New InvalidOperationException("SerialPort not connected.")
 
             Dim RetVal As Boolean
             RetVal = False
@@ -1862,14 +1861,14 @@ Done:
             mLastStatus = StatusCode.UnknownError
             Rsp = Nothing
             Try
-                Rsp = MercuryRspFrame.TryCreate(mMe.RxResponse(TimeOut_ms))
+                Rsp = MercuryRspFrame.TryCreate(mProtocol.RxResponse(TimeOut_ms))
 
                 ' Any parsed reply sets mConnectionStatus back to True and a timeout sets it
                 ' False. IsConnected therefore follows the most recent exchange, not only the
                 ' state of the port.
                 If Not Rsp Is Nothing Then
                     mConnectionStatus = True
-                    DebugPrintMePayload("Rx Rsp", Rsp)
+                    DebugPrintPayload("Rx Rsp", Rsp)
 
                     RetVal = True
                     mLastStatus = Rsp.Status
@@ -1884,7 +1883,7 @@ Done:
 
             Return RetVal
         End Function
-        Protected Shared Sub DebugPrintMePayload(Label As String, Frame As MercuryFrame)
+        Protected Shared Sub DebugPrintPayload(Label As String, Frame As MercuryFrame)
         End Sub
 
 #Region " IDisposable Support "
@@ -1895,7 +1894,7 @@ Done:
             ' disposed only on an explicit Dispose, not from a finalizer.
             If Not Me.disposedValue Then
                 If disposing Then
-                    If Not mMe Is Nothing Then mMe.Dispose()
+                    If Not mProtocol Is Nothing Then mProtocol.Dispose()
                 End If
 
             End If

@@ -8,7 +8,7 @@ Namespace RFID.ThingMagic
     Public Enum CommandOpcode As Byte
         ReadFlash = &H2
         GetBootLoaderVersion = &H3
-        BootFirwareImage = &H4
+        BootFirmwareImage = &H4
         SetBaudRate = &H6
         EraseFlashSector = &H7
         VerifyImageCRC = &H8
@@ -22,8 +22,7 @@ Namespace RFID.ThingMagic
         ReadTagSingle = &H21
         ReadTagMultiple = &H22
         WriteTagEPC = &H23
-        ''' <summary>Write Tag Data.</summary>
-        WriteCommand = &H24
+        WriteTagData = &H24
         LockTag = &H25
         KillTag = &H26
         ReadTagData = &H28
@@ -107,9 +106,9 @@ Namespace RFID.ThingMagic
 
     Public Enum CommandFlags As Byte
         ''' <summary>Search flag: an embedded command follows the search.</summary>
-        ReadDataOverRide = &H4
+        EmbeddedCommand = &H4
         ''' <summary>Singulation option: a 2-byte metadata flags word follows.</summary>
-        HF_ReadWrite_RSSI = &H10
+        MetaDataEnabled = &H10
     End Enum
 
     ''' <summary>
