@@ -191,13 +191,13 @@ Namespace RFID.EPCglobal.LLRP
          Dim avail As Long = br.BytesRemaining
          If avail < 1 Then Throw New Exception("Insufficient available data")
 
-         Dim tmp As Byte = br.ReadByte()
+         Dim HeaderByte As Byte = br.ReadByte()
 
-         Dim py_Reserved As Byte = CType(tmp >> 7, Byte) And CType(1, Byte)
-         If py_Reserved <> mTVBit Then Throw New Exception(String.Format("Parameter has incorrect tv bit of {0} (expecting {1})", py_Reserved, mTVBit))
+         Dim TVBit As Byte = CType(HeaderByte >> 7, Byte) And CType(1, Byte)
+         If TVBit <> mTVBit Then Throw New Exception(String.Format("Parameter has incorrect tv bit of {0} (expecting {1})", TVBit, mTVBit))
 
-         Dim py_Type As Byte = CType(tmp >> 0, Byte) And CType(127, Byte)
-         If py_Type <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", py_Type, Type))
+         Dim HeaderType As Byte = CType(HeaderByte >> 0, Byte) And CType(127, Byte)
+         If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
          ' avail was measured before the type byte was consumed, so it is compared against the
          ' full Length including that byte.
@@ -211,10 +211,10 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
-         Dim tmp As Byte = 0
-         tmp = CType(tmp Or mTVBit << 7, Byte)
-         tmp = CType(tmp Or (CType(Type, UInt16) And 127US) << 0, Byte)
-         bw.Write(tmp)
+         Dim HeaderByte As Byte = 0
+         HeaderByte = CType(HeaderByte Or mTVBit << 7, Byte)
+         HeaderByte = CType(HeaderByte Or (CType(Type, UInt16) And 127US) << 0, Byte)
+         bw.Write(HeaderByte)
 
       End Sub
 
@@ -255,19 +255,19 @@ Namespace RFID.EPCglobal.LLRP
          ' in the first 2.
          If avail < 4 Then Throw New Exception("Insufficient available data")
 
-         Dim tmp As UInt16 = br.ReadUInt16()
+         Dim HeaderWord As UInt16 = br.ReadUInt16()
 
-         Dim py_Reserved As Byte = CType(tmp >> 10, Byte) And CType(63, Byte)
-         If py_Reserved <> mReserved Then Throw New Exception(String.Format("Parameter has non-zero reserved bits of {0} (expecting {1})", py_Reserved, mReserved))
+         Dim ReservedBits As Byte = CType(HeaderWord >> 10, Byte) And CType(63, Byte)
+         If ReservedBits <> mReserved Then Throw New Exception(String.Format("Parameter has non-zero reserved bits of {0} (expecting {1})", ReservedBits, mReserved))
 
-         Dim py_Type As UInt16 = CType(tmp >> 0, UInt16) And CType(1023, UInt16)
-         If py_Type <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", py_Type, Type))
+         Dim HeaderType As UInt16 = CType(HeaderWord >> 0, UInt16) And CType(1023, UInt16)
+         If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
-         Dim py_Length As UInt16 = br.ReadUInt16()
-         ' avail was taken before the header was read, and py_Length includes the header, so both
+         Dim HeaderLength As UInt16 = br.ReadUInt16()
+         ' avail was taken before the header was read, and HeaderLength includes the header, so both
          ' sides measure from the same point.
-         If avail < py_Length Then Throw New Exception(String.Format("Insufficient available data {0} (expecting {1})", avail, py_Length))
-         ParamLength = py_Length
+         If avail < HeaderLength Then Throw New Exception(String.Format("Insufficient available data {0} (expecting {1})", avail, HeaderLength))
+         ParamLength = HeaderLength
       End Sub
 
       ''' <summary>
@@ -277,10 +277,10 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
-         Dim tmp As UInt16 = 0
-         tmp = CType(tmp Or mReserved << 10, UInt16)
-         tmp = CType(tmp Or (CType(Type, UInt16) And 1023US) << 0, UInt16)
-         bw.Write(tmp)
+         Dim HeaderWord As UInt16 = 0
+         HeaderWord = CType(HeaderWord Or mReserved << 10, UInt16)
+         HeaderWord = CType(HeaderWord Or (CType(Type, UInt16) And 1023US) << 0, UInt16)
+         bw.Write(HeaderWord)
          bw.Write(Length)
       End Sub
 
