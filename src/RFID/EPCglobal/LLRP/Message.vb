@@ -99,8 +99,8 @@ Public NotInheritable Class MessageFactory
         ' Only the low 10 bits of the first word are examined here. The reader must still be at
         ' the message start afterwards, because each constructor below re-reads and checks the
         ' full header through ParseFrom.
-        Dim t As UInt16 = Message.PeekMessageType(b)
-        Select Case t
+        Dim Type As UInt16 = Message.PeekMessageType(b)
+        Select Case Type
             'LLRP 1.0.1 Messages
             'System Information
             Case GET_READER_CAPABILITIES._Type : m = New GET_READER_CAPABILITIES(b)
@@ -288,12 +288,12 @@ End Class
         Inherits System.IO.StringWriter
         Public Sub New(ByVal sb As System.Text.StringBuilder, ByVal e As System.Text.Encoding)
             MyBase.New(sb)
-            ENCODING_INSTANCE = e
+            mEncoding = e
         End Sub
-        Private ENCODING_INSTANCE As System.Text.Encoding
+        Private mEncoding As System.Text.Encoding
         Public Overrides ReadOnly Property Encoding() As System.Text.Encoding
             Get
-                Return ENCODING_INSTANCE
+                Return mEncoding
             End Get
         End Property
     End Class
@@ -375,7 +375,7 @@ End Class
     ''' </summary>
     Protected Friend Shared Sub PeekMessageInfo(ByVal br As BinaryReader, ByRef Reserved As Byte, ByRef Version As Byte, ByRef Type As UInt16, ByRef Length As UInt32, ByRef MessageID As UInt32)
         If br.BytesRemaining < HeaderSize Then Throw New Exception("Parse Error: not enough bytes!")
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
 
         'peek and parse header
         Dim tmp16 As UInt16 = br.ReadUInt16() '2 bytes
@@ -386,7 +386,7 @@ End Class
         Length = br.ReadUInt32()
         MessageID = br.ReadUInt32()
 
-        br.Position = p
+        br.Position = StartPosition
     End Sub
 
     Protected Friend Shared Function ParseParameters(ByVal br As BinaryReader, ByVal Count As Int64) As List(Of Parameter)
@@ -513,26 +513,26 @@ Public Class GET_READER_CAPABILITIES : Inherits Message
     End Property
     Public Overrides ReadOnly Property DataSize() As UInt32
         Get
-            Dim tSubParams As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
+            Dim SubParametersSize As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
 
-            DataSize = CType(1 + tSubParams, UInt16)
+            DataSize = CType(1 + SubParametersSize, UInt16)
         End Get
     End Property
     Protected Friend Sub New(ByVal br As BinaryReader)
         ParseFrom(br)
     End Sub
     ''' <summary>
-    ''' n is the number of bytes left for sub-parameters after the fixed field. For example, a
+    ''' SubParametersSize is the number of bytes left for sub-parameters after the fixed field. For example, a
     ''' DataSize of 9 leaves 8 bytes for ParseAll.
     ''' </summary>
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt32)
         'parse fixed fields enumeration
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
         RequestedData = CType(br.ReadByte, GetReaderCapabilitiesRequestedData)
         '"numRemainingBytes"? (required in parse functions....more of a c-pointer way of doing things...old style)
-        Dim n As UInt32 = CType(DataSize - (br.Position - p), UInt32)
+        Dim SubParametersSize As UInt32 = CType(DataSize - (br.Position - StartPosition), UInt32)
         'parse sub-parameters.....until all of the bytes are read
-        SubParameters = ParameterFactory.ParseAll(br, n)
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
 
     End Sub
     Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
@@ -572,9 +572,9 @@ Public Class GET_READER_CAPABILITIES_RESPONSE : Inherits Message
     End Property
     Public Overrides ReadOnly Property DataSize() As UInt32
         Get
-            Dim tSubParams As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
+            Dim SubParametersSize As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
 
-            DataSize = CType(Misc.SizeOf(LLRPStatus) + tSubParams, UInt16)
+            DataSize = CType(Misc.SizeOf(LLRPStatus) + SubParametersSize, UInt16)
         End Get
     End Property
     Protected Friend Sub New(ByVal br As BinaryReader)
@@ -586,11 +586,11 @@ Public Class GET_READER_CAPABILITIES_RESPONSE : Inherits Message
     ''' </summary>
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt32)
         'parse sub-parameters.....until all of the bytes are read
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
         LLRPStatus = New LLRPStatus(br)
         '"numRemainingBytes"? (required in parse functions....more of a c-pointer way of doing things...old style)
-        Dim n As UInt32 = CType(DataSize - (br.Position - p), UInt32)
-        SubParameters = ParameterFactory.ParseAll(br, n)
+        Dim SubParametersSize As UInt32 = CType(DataSize - (br.Position - StartPosition), UInt32)
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
     Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
         'write out sub-parameters

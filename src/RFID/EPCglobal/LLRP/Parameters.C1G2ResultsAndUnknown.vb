@@ -684,15 +684,15 @@ Public Class UnknownCustomParameter
   Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
     ' The position is taken before the fixed fields so the payload length below counts what was
     ' actually read.
-    Dim b As Long = br.Position
+    Dim StartPosition As Long = br.Position
     EncodedVendorIdentifier = br.ReadUInt32()
     EncodedParameterSubtype = br.ReadUInt32()
     ' The payload length is whatever remains of DataSize after the vendor identifier and subtype,
     ' measured from the stream position rather than assumed. Example: DataSize 20, 8 bytes
     ' consumed, 12 bytes of payload. DataSize must be at least 8 for the difference to be a valid
     ' length.
-    Dim e As UInt16 = CType(DataSize - CType(br.Position - b, UInt16), UInt16)
-    ParseCustomDataFrom(br, e)
+    Dim PayloadSize As UInt16 = CType(DataSize - CType(br.Position - StartPosition, UInt16), UInt16)
+    ParseCustomDataFrom(br, PayloadSize)
   End Sub
   Protected Overrides Sub ParseCustomDataFrom(br As BinaryReader, CustomDataSize As UInt16)
     Payload = br.ReadByteArray(CustomDataSize)

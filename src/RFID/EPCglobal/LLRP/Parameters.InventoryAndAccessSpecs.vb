@@ -45,15 +45,15 @@ Namespace RFID.EPCglobal.LLRP
         Public DurationTrigger As UInteger
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            ' BS marks where the body starts so the bytes taken by the fixed fields can be
+            ' StartPosition marks where the body starts so the bytes taken by the fixed fields can be
             ' measured from the reader position.
-            Dim BS As Long = br.Position
+            Dim StartPosition As Long = br.Position
             AISpecStopTriggerType = br.ReadByte
             DurationTrigger = br.ReadUInt32
             ' DataRemaining is the body left after the fixed fields; with DataSize 9 and 5 bytes
             ' read, 4 bytes go to subparameters. A DataSize below 5 gives a negative difference
             ' that a UShort cannot hold.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -186,11 +186,11 @@ Namespace RFID.EPCglobal.LLRP
         Public ProtocolID As AirProtocols
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
+            Dim StartPosition As Long = br.Position
             InventoryParameterSpecID = br.ReadUInt16
             ProtocolID = br.ReadByte
             ' With DataSize 3 the difference is 0 and no subparameters are parsed.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -245,12 +245,12 @@ Namespace RFID.EPCglobal.LLRP
         Public StartFrequency, EndFrequency As UInteger
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
+            Dim StartPosition As Long = br.Position
             AntennaID = br.ReadUInt16
             StartFrequency = br.ReadUInt32
             EndFrequency = br.ReadUInt32
             ' Anything beyond the 10 fixed bytes is taken as subparameters.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         ''' <summary>
@@ -422,21 +422,21 @@ Namespace RFID.EPCglobal.LLRP
         Public ROSpecID As UInteger
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
+            Dim StartPosition As Long = br.Position
             AccessSpecID = br.ReadUInt32
             AntennaID = br.ReadUInt16
             ProtocolID = br.ReadByte
             'continue parsing Byte
-            Dim Byt As Byte = br.ReadByte
+            Dim StateByte As Byte = br.ReadByte
             ' The state and the reserved bits share one byte: bit 7 is CurrentState and bits 0 to
             ' 6 are Reserved, so a byte of &H81 gives state 1 and Reserved 1.
-            CurrentState = (Byt >> 7) And 1 'most significant bit
-            Reserved = (Byt >> 0) And &H7F 'remaining 7 bits
+            CurrentState = (StateByte >> 7) And 1 'most significant bit
+            Reserved = (StateByte >> 0) And &H7F 'remaining 7 bits
             ROSpecID = br.ReadUInt32
 
             ' Everything after ROSpecID is read as subparameters; with DataSize 12 and nothing
             ' following, DataRemaining is 0.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         ''' <summary>
@@ -447,12 +447,12 @@ Namespace RFID.EPCglobal.LLRP
             bw.Write(AccessSpecID)
             bw.Write(AntennaID)
             bw.Write(CByte(ProtocolID))
-            Dim Byt As Byte = 0
+            Dim StateByte As Byte = 0
             ' Only the low bit of CurrentState is kept and shifted into bit 7, so a state value of
             ' 2 would encode as 0.
-            Byt = Byt Or (CByte(CurrentState) And 1) << 7
-            Byt = Byt Or (Reserved And &H7F) << 0
-            bw.Write(Byt)
+            StateByte = StateByte Or (CByte(CurrentState) And 1) << 7
+            StateByte = StateByte Or (Reserved And &H7F) << 0
+            bw.Write(StateByte)
             bw.Write(ROSpecID)
             bw.Write(SubParameters)
         End Sub
@@ -549,10 +549,10 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
-            ' Nothing has been read since BS, so DataRemaining equals DataSize and the whole body
+            Dim StartPosition As Long = br.Position
+            ' Nothing has been read since StartPosition, so DataRemaining equals DataSize and the whole body
             ' is subparameters.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -643,13 +643,13 @@ Namespace RFID.EPCglobal.LLRP
         Public EPCDataParameter As UInteger
         Public SubParameters As List(Of Parameter)
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
+            Dim StartPosition As Long = br.Position
             AccessSpecID = br.ReadUInt32
             ' EPCDataParameter is taken as four raw bytes here, not parsed as a nested parameter.
             EPCDataParameter = br.ReadUInt32
             ' With DataSize 8 nothing is left and the subparameter list comes back from ParseAll
             ' for a zero length.
-            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - BS)
+            Dim DataRemaining As UShort = DataSize - CUShort(br.Position - StartPosition)
             SubParameters = ParameterFactory.ParseAll(br, DataRemaining)
         End Sub
         Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)

@@ -279,21 +279,21 @@ Public Class AntennaConfiguration
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
 
         AntennaID = br.ReadUInt16()
-        ' Bytes left for sub-parameters are DataSize minus what has been read since ss, which is 2
+        ' Bytes left for sub-parameters are DataSize minus what has been read since StartPosition, which is 2
         ' here. For example, DataSize 14 leaves 12. If DataSize were below 2 the difference would
         ' be negative and CUShort would throw.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        Dim subs = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        Dim SubParams = ParameterFactory.ParseAll(br, SubParametersSize)
         Dim idx As Integer = 0
         ' Sub-parameters are taken in stream order: at most one RFReceiver, then at most one
         ' RFTransmitter, then any number of inventory settings. idx advances past each group, so
         ' the order here must match the order EncodeDataInto writes.
-        RFReceiver = AddParameters(Of RFReceiver)(subs, idx, 0, 1) : idx += RFReceiver.Count
-        RFTransmitter = AddParameters(Of RFTransmitter)(subs, idx, 0, 1) : idx += RFTransmitter.Count
-        AirProtocolInventoryCommandSettings = AddParameters(Of AirProtocolInventoryCommandSettings)(subs, idx, 0, Int32.MaxValue) : idx += AirProtocolInventoryCommandSettings.Count
+        RFReceiver = AddParameters(Of RFReceiver)(SubParams, idx, 0, 1) : idx += RFReceiver.Count
+        RFTransmitter = AddParameters(Of RFTransmitter)(SubParams, idx, 0, 1) : idx += RFTransmitter.Count
+        AirProtocolInventoryCommandSettings = AddParameters(Of AirProtocolInventoryCommandSettings)(SubParams, idx, 0, Int32.MaxValue) : idx += AirProtocolInventoryCommandSettings.Count
     End Sub
 
     ''' <summary>
@@ -639,14 +639,14 @@ Public Class ROReportSpec
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
 
         ROReportTrigger = br.ReadByte()
         N = br.ReadUInt16()
         ' DataSize minus the 3 bytes just read (trigger and N) gives the length of the
         ' sub-parameter list. For example, DataSize 3 leaves 0, an empty list.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        SubParameters = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
 
     Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -731,7 +731,7 @@ Public Class TagReportContentSelector
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
         ' The ten flags are packed into one 16-bit word from bit 15 down to bit 6, in declaration
         ' order. The low 6 bits are Reserved. For example, only EnableROSpecID set gives &H8000,
         ' and all ten set gives &HFFC0.
@@ -749,8 +749,8 @@ Public Class TagReportContentSelector
         ' The reserved bits are kept so that decoding and re-encoding returns the same word.
         Reserved = (b >> 0) And &H3F
         ' What is left after the 2-byte flag word belongs to the generic sub-parameter list.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        SubParameters = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
 
     Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)

@@ -44,12 +44,12 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim PositonAtStart As Long = br.Position
+            Dim PositionAtStart As Long = br.Position
             ' Nothing is read between the position capture above and this line, so the difference
             ' is zero and SubParametersSize equals DataSize. If a fixed field is ever added ahead
             ' of the sub-parameters, read it between these two lines so its bytes are deducted
             ' from what ParseAll consumes.
-            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositonAtStart)
+            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositionAtStart)
             SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
         End Sub
 
@@ -941,10 +941,10 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim PositonAtStart As Long = br.Position
+            Dim PositionAtStart As Long = br.Position
             ' As in TagReportData, nothing is read between the two position reads, so the whole
             ' DataSize goes to the sub-parameters.
-            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositonAtStart)
+            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositionAtStart)
             SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
         End Sub
 
@@ -1076,9 +1076,9 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
 
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim PositonAtStart As Long = br.Position
+            Dim PositionAtStart As Long = br.Position
             ' Zero bytes are read before this line, so the whole DataSize goes to ParseAll.
-            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositonAtStart)
+            Dim SubParametersSize As UShort = DataSize - CUShort(br.Position - PositionAtStart)
             Dim ParsedSubParams As List(Of Parameter) = ParameterFactory.ParseAll(br, SubParametersSize)
             ' The generic parse yields Parameter objects. Misc.AddParameters builds the typed list
             ' stored in EventNotificationState from them.
