@@ -19,7 +19,7 @@ Public Class LLRPComm
     Public Event OnKeepAlive As OnKeepAliveDelegate
 
 
-    Protected mRdr As Protocol = New Protocol
+    Protected mProtocol As Protocol = New Protocol
     Protected mConnectionStatus As ConnectionAttemptStatusType = ConnectionAttemptStatusType.Failed_Reason_Other_Than_A_Connection_Already_Exists
 
     Private m_IPAddress As String
@@ -40,14 +40,14 @@ Public Class LLRPComm
 
     Public ReadOnly Property IsConnected() As Boolean
         Get
-            If mRdr Is Nothing Then Return False
-            Return mRdr.IsConnected
+            If mProtocol Is Nothing Then Return False
+            Return mProtocol.IsConnected
         End Get
     End Property
 
     Const WaitForConnectionStatusEventMS As Integer = 3000
     Dim mCommands As New BlockingQueue(Of Message)(5)
-    Private mEvevntMsg As ManualResetEvent
+    Private mConnectionStatusEvent As ManualResetEvent
     Dim mCurrentMsgID As UInt32
 
     Public ReadOnly Property LastLLRPStatus() As LLRPStatus
@@ -60,22 +60,22 @@ Public Class LLRPComm
     Private mLastError As ERROR_MESSAGE
 
     Public Sub New()
-        mRdr = New Protocol
-        AddHandler mRdr.OnMsgReceived, AddressOf OnIncomingMessage
+        mProtocol = New Protocol
+        AddHandler mProtocol.OnMsgReceived, AddressOf OnIncomingMessage
         mCurrentMsgID = 0
-        mEvevntMsg = New ManualResetEvent(False)
+        mConnectionStatusEvent = New ManualResetEvent(False)
     End Sub
 
     Public Sub Connect(ByteStreamObject As ByteStreamIO)
-        mRdr.Connect(ByteStreamObject)
+        mProtocol.Connect(ByteStreamObject)
 
-        If mRdr.IsConnected = True Then
+        If mProtocol.IsConnected = True Then
             Thread.Sleep(100)
         End If
     End Sub
     Public Sub ConnectSerial(PortName As String, BaudRate As Integer)
-        mRdr.ConnectSerial(PortName, BaudRate, Parity.None, 8, StopBits.One)
-        If mRdr.IsConnected = True Then
+        mProtocol.ConnectSerial(PortName, BaudRate, Parity.None, 8, StopBits.One)
+        If mProtocol.IsConnected = True Then
             Thread.Sleep(1000)
         End If
     End Sub
@@ -84,9 +84,9 @@ Public Class LLRPComm
         Connect(IPAddress, DefaultPort)
     End Sub
     Public Sub Connect(IPAddress As String, Port As Integer)
-        mRdr.ConnectEthernet(IPAddress, Port)
+        mProtocol.ConnectEthernet(IPAddress, Port)
 
-        If mRdr.IsConnected = True Then
+        If mProtocol.IsConnected = True Then
             Thread.Sleep(100)
         End If
     End Sub
@@ -96,8 +96,8 @@ Public Class LLRPComm
             Me.mConnectionStatus = ConnectionAttemptStatusType.Failed_Reason_Other_Than_A_Connection_Already_Exists
             ConnectSerial(PortName, BaudRate)
             Dim isConnected As Boolean = False
-            If mEvevntMsg.WaitOne(WaitForConnectionStatusEventMS, False) Then
-                mEvevntMsg.Reset()
+            If mConnectionStatusEvent.WaitOne(WaitForConnectionStatusEventMS, False) Then
+                mConnectionStatusEvent.Reset()
                 isConnected = (mConnectionStatus = ConnectionAttemptStatusType.Success)
             End If
             Return isConnected
@@ -136,15 +136,15 @@ Public Class LLRPComm
                 'what can we do?
             End Try
 
-            mRdr.Disconnect()
+            mProtocol.Disconnect()
             RaiseEvent ConnectionStatusChanged(Me, False)
         Catch ex As Exception
 
         End Try
     End Sub
     Public Function WaitForSocketConnectionStatus(ByRef Status As ConnectionAttemptStatusType) As Boolean
-        If mEvevntMsg.WaitOne(WaitForConnectionStatusEventMS, False) Then
-            mEvevntMsg.Reset()
+        If mConnectionStatusEvent.WaitOne(WaitForConnectionStatusEventMS, False) Then
+            mConnectionStatusEvent.Reset()
             Return True
         Else
 
@@ -460,7 +460,7 @@ Public Class LLRPComm
     Private Function SendMessageEstablished(Cmd As Message) As Boolean
         Dim Retval = False
         Try
-            If mRdr.TxCommand(Cmd) Then
+            If mProtocol.TxCommand(Cmd) Then
                 Retval = True
             Else
                 'could not send command
@@ -541,7 +541,7 @@ Public Class LLRPComm
             Select Case P.Type
                 Case ParameterType.ConnectionAttemptEvent
                     mConnectionStatus = DirectCast(P, ConnectionAttemptEvent).Status
-                    mEvevntMsg.Set()
+                    mConnectionStatusEvent.Set()
                     RaiseEvent ConnectionStatusChanged(Me, mConnectionStatus = ConnectionAttemptStatusType.Success)
                 Case ParameterType.ConnectionCloseEvent
                     'signal disconnect
