@@ -8,12 +8,12 @@ Namespace RFID.EPCglobal.LLRP
 
     ''' <summary>
     ''' A registered parser may return Nothing to decline a custom parameter, and
-    ''' ManufacturerDataMessageFactory then falls back to UnknownCustomParameter.
+    ''' ParseCustomParameter then falls back to UnknownCustomParameter.
     ''' </summary>
     Public Delegate Function ParseCustomParameterDelegate(ByVal br As BinaryReader) As CustomParameter
 
-    ''' <remarks> Register Method Call to Parse a CustomParameters with the ManufacturerDataMessageFactory.</remarks>
-    Private Shared ParseCustomParameter As ParseCustomParameterDelegate = Nothing
+    ''' <remarks> The method registered to parse CustomParameters; ParseCustomParameter tries it first.</remarks>
+    Private Shared mParseCustomParameterDelegate As ParseCustomParameterDelegate = Nothing
 
     ''' <remarks> Parses the byte[] and returns a Parameter.</remarks>
     Public Shared Function ParseOne(ByVal Data() As Byte) As Parameter
@@ -49,7 +49,7 @@ Namespace RFID.EPCglobal.LLRP
       ' There is a single shared slot for the whole process, so a later registration replaces the
       ' earlier one for every caller. Passing Nothing sends all custom parameters to
       ' UnknownCustomParameter.
-      ParameterFactory.ParseCustomParameter = ParseCustomParameter
+      mParseCustomParameterDelegate = ParseCustomParameter
     End Sub
 
     ''' <remarks> Returns the Parameter name for the specified type index.
@@ -303,7 +303,7 @@ Namespace RFID.EPCglobal.LLRP
 
         ' Custom parameters have no entry in LookupTypeName, so a name lookup for 1023 returns
         ' Nothing even though parsing succeeds here.
-        Case 1023 : Return ManufacturerDataMessageFactory(b)
+        Case 1023 : Return ParseCustomParameter(b)
 
           'Standard Class 1 Gen 2 Parameter       
         Case 327 : Return New C1G2LLRPCapabilities(b)
@@ -349,10 +349,10 @@ Namespace RFID.EPCglobal.LLRP
     ''' UnknownCustomParameter is used when no delegate is registered or the delegate returns
     ''' Nothing.
     ''' </summary>
-    Private Shared Function ManufacturerDataMessageFactory(ByVal b As BinaryReader) As CustomParameter
+    Private Shared Function ParseCustomParameter(ByVal b As BinaryReader) As CustomParameter
       Dim Body As CustomParameter = Nothing
-      If (Not ParseCustomParameter Is Nothing) Then
-        Body = ParseCustomParameter(b)
+      If (Not mParseCustomParameterDelegate Is Nothing) Then
+        Body = mParseCustomParameterDelegate(b)
       End If
       ' The fallback reads from wherever the delegate left the reader's position, so a declining
       ' delegate that has already consumed bytes changes what UnknownCustomParameter sees.
