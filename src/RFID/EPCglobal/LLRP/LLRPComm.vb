@@ -391,7 +391,7 @@ Public Class LLRPComm
             Return False
         End If
 
-        If MessageObj.Type = 100 Then   'error returned in the Rsp variable
+        If MessageObj.Type = ERROR_MESSAGE._Type Then   'error returned in the Rsp variable
             ErrRsp = TryCast(MessageObj, ERROR_MESSAGE)
             Return False
         End If

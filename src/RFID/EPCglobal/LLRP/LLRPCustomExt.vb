@@ -21,7 +21,7 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 1023
+                Return _Type
             End Get
         End Property
         ''' <summary>
@@ -134,16 +134,15 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 327 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2LLRPCapabilities"
+                Return _Name
             End Get
         End Property
         ''' <summary>
-        ''' Returns the same value as _Type; the two must change together, and the value has to fit
-        ''' the 10-bit type field.
+        ''' The value has to fit the 10-bit type field.
         ''' </summary>
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 327
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -199,12 +198,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 328 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2UHFRFModeTable"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 328
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -247,12 +246,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 329 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2UHFRFModeTableEntry"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 329
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -340,12 +339,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 330 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2InventoryCommand"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 330
+                Return _Type
             End Get
         End Property
         ''' <summary>
@@ -402,12 +401,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 331 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2Filter"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 331
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -467,12 +466,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 332 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2TagInventoryMask"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 332
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -539,12 +538,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 333 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2TagInventoryStateAwareFilterAction"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 333
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -588,12 +587,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 334 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2TagInventoryStateUnawareFilterAction"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 334
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16
@@ -632,12 +631,12 @@ Namespace RFID.EPCglobal.LLRP
         Protected Friend Const _Type As UShort = 335 ' 10 bits
         Public Overrides ReadOnly Property Name() As String
             Get
-                Return "C1G2RFControl"
+                Return _Name
             End Get
         End Property
         Public Overrides ReadOnly Property Type() As UInt16
             Get
-                Return 335
+                Return _Type
             End Get
         End Property
         Public Overrides ReadOnly Property DataSize() As UInt16

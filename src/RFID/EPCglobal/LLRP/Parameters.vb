@@ -34,7 +34,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 245
+                Return _Type
             End Get
         End Property
 
@@ -103,7 +103,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 246
+                Return _Type
             End Get
         End Property
 
@@ -168,7 +168,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 247
+                Return _Type
             End Get
         End Property
 
@@ -222,7 +222,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 248
+                Return _Type
             End Get
         End Property
 
@@ -285,7 +285,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 249
+                Return _Type
             End Get
         End Property
 
@@ -346,7 +346,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 250
+                Return _Type
             End Get
         End Property
 
@@ -392,7 +392,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 251
+                Return _Type
             End Get
         End Property
 
@@ -442,7 +442,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 252
+                Return _Type
             End Get
         End Property
 
@@ -506,7 +506,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 17
+                Return _Type
             End Get
         End Property
 
@@ -557,7 +557,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 253
+                Return _Type
             End Get
         End Property
 
@@ -618,7 +618,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 254
+                Return _Type
             End Get
         End Property
 
@@ -684,7 +684,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 255
+                Return _Type
             End Get
         End Property
 
@@ -736,7 +736,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 256
+                Return _Type
             End Get
         End Property
 
@@ -784,7 +784,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 257
+                Return _Type
             End Get
         End Property
 
@@ -834,7 +834,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 287
+                Return _Type
             End Get
         End Property
 
@@ -902,7 +902,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 288
+                Return _Type
             End Get
         End Property
 
@@ -960,7 +960,7 @@ Namespace RFID.EPCglobal.LLRP
 
         Public Overrides ReadOnly Property Type As UShort
             Get
-                Return 289
+                Return _Type
             End Get
         End Property
 

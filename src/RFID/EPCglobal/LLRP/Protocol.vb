@@ -49,7 +49,7 @@ Public Class Protocol
 
     Public Sub ConnectEthernet( _
         ByVal IPAddress As String, _
-        Optional ByVal Port As Integer = &H13DC)
+        Optional ByVal Port As Integer = LLRPComm.DefaultPort)
 
         Me.Disconnect()
         Dim Ethernet As New EthernetConnection(IPAddress, Port)
