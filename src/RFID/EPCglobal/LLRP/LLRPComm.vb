@@ -29,9 +29,8 @@ Public Class LLRPComm
         End Get
         Set(ByVal value As String)
             If Not IsConnected Then
-                Dim inpStr As String = value
                 Dim addr As System.Net.IPAddress = Nothing
-                If System.Net.IPAddress.TryParse(inpStr, addr) Then
+                If System.Net.IPAddress.TryParse(value, addr) Then
                     m_IPAddress = value
                 End If
             End If

@@ -48,8 +48,8 @@ Namespace RFID.EPCglobal.LLRP
             End If
             Dim StartPosition As Int64 = br.Position
             ' The two header words are read only to step past them; their values are discarded.
-            Dim t1 As UInt16 = br.ReadUInt16()
-            Dim t2 As UInt16 = br.ReadUInt16()
+            br.ReadUInt16()
+            br.ReadUInt16()
             VendorIdentifier = br.ReadUInt32()
             ParameterSubtype = br.ReadUInt32()
             ' Restoring the position is what makes this a peek; without it the next parse would

@@ -715,10 +715,9 @@ Namespace RFID.EPCglobal.LLRP
 
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt32)
             ' Parse the entire buffer of data to find our Subparameters
-            Dim Remaining As UInt32 = DataSize
             ' Every parameter in the body is parsed first, using the whole DataSize, and then
             ' split into three groups by position.
-            Dim Parameters As List(Of Parameter) = ParameterFactory.ParseAll(br, Remaining)
+            Dim Parameters As List(Of Parameter) = ParameterFactory.ParseAll(br, DataSize)
             ' StartIndex advances by the count each group took, so the groups must appear in the
             ' order TagReportData, RFSurveyReportData, CustomParameter. For example, 3 tag reports
             ' and 1 survey entry put the first custom parameter at index 4.

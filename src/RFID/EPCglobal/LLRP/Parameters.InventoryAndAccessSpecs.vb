@@ -366,7 +366,6 @@ Namespace RFID.EPCglobal.LLRP
         End Sub
         Public LoopCount As UInteger
         Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UShort)
-            Dim BS As Long = br.Position
             ' LoopCount is the whole body; DataSize is not consulted and exactly 4 bytes are read.
             LoopCount = br.ReadUInt32
         End Sub
