@@ -544,9 +544,9 @@ Public Module Misc
     ''' </summary>
     Public Sub SetBit(ByRef Data As Byte, ByVal BitNum As Integer, ByVal State As Boolean)
         If State Then
-            Data = CType((Data Or CByte(1 << BitNum)), Byte)
+            Data = Data Or CByte(1 << BitNum)
         Else
-            Data = CType((Data And Not CByte(1 << BitNum)), Byte)
+            Data = Data And Not CByte(1 << BitNum)
         End If
     End Sub
 
@@ -558,9 +558,9 @@ Public Module Misc
     End Function
     Public Sub SetBit(ByRef Data As UInt16, ByVal BitNum As Integer, ByVal State As Boolean)
         If State Then
-            Data = CType((Data Or CUShort(1 << BitNum)), UInt16)
+            Data = Data Or CUShort(1 << BitNum)
         Else
-            Data = CType((Data And Not CUShort(1 << BitNum)), UInt16)
+            Data = Data And Not CUShort(1 << BitNum)
         End If
     End Sub
 
@@ -570,9 +570,9 @@ Public Module Misc
     End Function
     Public Sub SetBit(ByRef Data As UInt32, ByVal BitNum As Integer, ByVal State As Boolean)
         If State Then
-            Data = CType((Data Or (1UI << BitNum)), UInt32)
+            Data = Data Or (1UI << BitNum)
         Else
-            Data = CType((Data And Not (1UI << BitNum)), UInt32)
+            Data = Data And Not (1UI << BitNum)
         End If
     End Sub
 
@@ -587,18 +587,18 @@ Public Module Misc
     Public Function SizeOf(ByVal Array() As Byte) As UInt16
         ' Counts only the raw bytes, with no length prefix. A 3-byte array gives 3, while the
         ' List(Of Byte) overload gives LenUInt16 + 3 for the same bytes.
-        Return CType(GetCountOf(Array) * LenUInt8, UInt16)
+        Return GetCountOf(Array) * LenUInt8
     End Function
     Public Function SizeOf(ByVal List As List(Of Byte)) As UInt16
         ' The list forms add a LenUInt16 count prefix before the items. Nothing or an empty list
         ' counts as the prefix alone.
-        Return CType((LenUInt16 + (GetCountOf(List) * LenUInt8)), UInt16)
+        Return LenUInt16 + (GetCountOf(List) * LenUInt8)
     End Function
     Public Function SizeOf(ByVal List As List(Of UInt16)) As UInt16
-        Return CType((LenUInt16 + (GetCountOf(List) * LenUInt16)), UInt16)
+        Return LenUInt16 + (GetCountOf(List) * LenUInt16)
     End Function
     Public Function SizeOf(ByVal List As List(Of UInt32)) As UInt16
-        Return CType((LenUInt16 + (GetCountOf(List) * LenUInt32)), UInt16)
+        Return LenUInt16 + (GetCountOf(List) * LenUInt32)
     End Function
     Public Function SizeOf(ByVal Str As String) As UInt16
         ' The UTF-8 bytes are counted, as utf8v sends them. For example, "abc" gives LenUInt16 + 3,

@@ -44,7 +44,7 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Public ReadOnly Property Length() As UInt16
          Get
-            Length = CType(HeaderSize + DataSize, UInt16)
+            Length = HeaderSize + DataSize
          End Get
       End Property
 
@@ -60,7 +60,7 @@ Namespace RFID.EPCglobal.LLRP
        Public Sub ParseFrom(ByVal br As BinaryReader)
           Dim ParamLength As UInt16
           ParseHeaderFrom(br, ParamLength)
-          Dim ActualDataSize As UInt16 = CType(ParamLength - HeaderSize, UInt16)
+          Dim ActualDataSize As UInt16 = ParamLength - HeaderSize
           ParseDataFrom(br, ActualDataSize)
        End Sub
 
@@ -193,10 +193,10 @@ Namespace RFID.EPCglobal.LLRP
 
          Dim HeaderByte As Byte = br.ReadByte()
 
-         Dim TVBit As Byte = CType(HeaderByte >> 7, Byte) And CType(1, Byte)
+         Dim TVBit As Byte = (HeaderByte >> 7) And CType(1, Byte)
          If TVBit <> mTVBit Then Throw New Exception(String.Format("Parameter has incorrect tv bit of {0} (expecting {1})", TVBit, mTVBit))
 
-         Dim HeaderType As Byte = CType(HeaderByte >> 0, Byte) And CType(127, Byte)
+         Dim HeaderType As Byte = (HeaderByte >> 0) And CType(127, Byte)
          If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
          ' avail was measured before the type byte was consumed, so it is compared against the
@@ -212,8 +212,8 @@ Namespace RFID.EPCglobal.LLRP
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
          Dim HeaderByte As Byte = 0
-         HeaderByte = CType(HeaderByte Or mTVBit << 7, Byte)
-         HeaderByte = CType(HeaderByte Or (CType(Type, UInt16) And 127US) << 0, Byte)
+         HeaderByte = HeaderByte Or mTVBit << 7
+         HeaderByte = CType(HeaderByte Or (Type And 127US) << 0, Byte)
          bw.Write(HeaderByte)
 
       End Sub
@@ -224,12 +224,12 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Friend Shared Function IsTVParameter(ByVal br As BinaryReader) As Boolean
          If br.BytesRemaining < 1 Then Throw New Exception("Insufficient available data")
-         Return ((CType(br.PeekByte() >> 7, Byte) And CType(1, Byte)) = mTVBit)
+         Return (((br.PeekByte() >> 7) And CType(1, Byte)) = mTVBit)
       End Function
 
       Protected Friend Shared Function PeekParameterType(ByVal br As BinaryReader) As Byte
          If br.BytesRemaining < 1 Then Throw New Exception("Insufficient available data")
-         Return (CType(br.PeekByte() >> 0, Byte) And CType(2 ^ 7 - 1, Byte))
+         Return ((br.PeekByte() >> 0) And CType(2 ^ 7 - 1, Byte))
       End Function
 
    End Class
@@ -260,7 +260,7 @@ Namespace RFID.EPCglobal.LLRP
          Dim ReservedBits As Byte = CType(HeaderWord >> 10, Byte) And CType(63, Byte)
          If ReservedBits <> mReserved Then Throw New Exception(String.Format("Parameter has non-zero reserved bits of {0} (expecting {1})", ReservedBits, mReserved))
 
-         Dim HeaderType As UInt16 = CType(HeaderWord >> 0, UInt16) And CType(1023, UInt16)
+         Dim HeaderType As UInt16 = (HeaderWord >> 0) And CType(1023, UInt16)
          If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
          Dim HeaderLength As UInt16 = br.ReadUInt16()
@@ -278,8 +278,8 @@ Namespace RFID.EPCglobal.LLRP
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
          Dim HeaderWord As UInt16 = 0
-         HeaderWord = CType(HeaderWord Or mReserved << 10, UInt16)
-         HeaderWord = CType(HeaderWord Or (CType(Type, UInt16) And 1023US) << 0, UInt16)
+         HeaderWord = HeaderWord Or mReserved << 10
+         HeaderWord = HeaderWord Or (Type And 1023US) << 0
          bw.Write(HeaderWord)
          bw.Write(Length)
       End Sub
@@ -290,12 +290,12 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Friend Function IsTLVParameter(ByVal br As BinaryReader) As Boolean
          If br.BytesRemaining < 4 Then Throw New Exception("Insufficient available data")
-         Return ((CType(br.PeekUInt16() >> 10, UInt16) And CType(63, UInt16)) = mReserved)
+         Return (((br.PeekUInt16() >> 10) And CType(63, UInt16)) = mReserved)
       End Function
 
       Protected Friend Shared Function PeekParameterType(ByVal br As BinaryReader) As UInt16
          If br.BytesRemaining < 4 Then Throw New Exception("Insufficient available data")
-         Return (CType(br.PeekUInt16() >> 0, UInt16) And CType(2 ^ 10 - 1, UInt16))
+         Return ((br.PeekUInt16() >> 0) And CType(2 ^ 10 - 1, UInt16))
       End Function
 
    End Class
@@ -462,7 +462,7 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Public Overrides ReadOnly Property DataSize() As UInt16
          Get
-            Return CType(CType(12 + Misc.SizeOf(ReaderFirmwareVersion), UInt16) + Misc.SizeOf(SubParameters), UInt16)
+            Return CType(12 + Misc.SizeOf(ReaderFirmwareVersion), UInt16) + Misc.SizeOf(SubParameters)
          End Get
       End Property
 
@@ -486,7 +486,7 @@ Namespace RFID.EPCglobal.LLRP
          HasUTCClockCapability = Misc.TestBit(tmp, 14)
          ' The low 14 bits are kept in Reserved so that re-encoding reproduces the original flags
          ' word.
-         Reserved = CType(tmp >> 0, UInt16) And CType(2 ^ 14 - 1, UInt16)
+         Reserved = (tmp >> 0) And CType(2 ^ 14 - 1, UInt16)
          DeviceManufacturerName = br.ReadUInt32()
          ModelName = br.ReadUInt32()
          ReaderFirmwareVersion = br.ReadString()
@@ -510,7 +510,7 @@ Namespace RFID.EPCglobal.LLRP
          ' to 16383 (2^14 - 1).
          Misc.SetBit(tmp, 15, CanSetAntennaProperties)
          Misc.SetBit(tmp, 14, HasUTCClockCapability)
-         tmp = CType(tmp Or (Reserved And 16383US) << 0, UInt16)
+         tmp = tmp Or (Reserved And 16383US) << 0
          bw.Write(tmp)
          bw.Write(DeviceManufacturerName)
          bw.Write(ModelName)
@@ -838,7 +838,7 @@ Namespace RFID.EPCglobal.LLRP
          SupportsEventAndReportHolding = Misc.TestBit(tmp, 3)
          ' The reserved bits are kept so that a parse followed by an encode reproduces the
          ' original flags byte.
-         Reserved = CType(tmp >> 0, Byte) And CType(2 ^ 3 - 1, Byte)
+         Reserved = (tmp >> 0) And CType(2 ^ 3 - 1, Byte)
          MaxNumPriority = br.ReadByte()
          ClientRequestOpSpecTimeout = br.ReadUInt16()
          MaxNumROSpecs = br.ReadUInt32()
@@ -856,7 +856,7 @@ Namespace RFID.EPCglobal.LLRP
          Misc.SetBit(tmp, 4, CanDoTagInventoryStateAwareSingulation)
          Misc.SetBit(tmp, 3, SupportsEventAndReportHolding)
          ' Reserved is masked to its 3 bits so that it cannot overwrite the flag bits set above.
-         tmp = CType(tmp Or (Reserved And CType(7, Byte)) << 0, Byte)
+         tmp = tmp Or (Reserved And CType(7, Byte)) << 0
          bw.Write(tmp)
          bw.Write(MaxNumPriority)
          bw.Write(ClientRequestOpSpecTimeout)

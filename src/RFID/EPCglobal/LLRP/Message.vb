@@ -361,9 +361,9 @@ End Class
         tmp16 = tmp16 Or ((mReserved And &H7US) << 13) 'Big Endian  '1 byte  0: 1 bit
         tmp16 = tmp16 Or ((mVersion And &H7US) << 10)  'Big Endian  '1 byte  1: 3 bits
         tmp16 = tmp16 Or ((Type And &H3FFUS) << 0)    'Big Endian  '1 byte  4: 10 bits
-        bw.Write(CType(tmp16, UInt16))                              '2 bytes  
-        bw.Write(CType(Length, UInt32))                             '4 bytes
-        bw.Write(CType(mMessageID, UInt32))                         '4 bytes
+        bw.Write(tmp16)                              '2 bytes  
+        bw.Write(Length)                             '4 bytes
+        bw.Write(mMessageID)                         '4 bytes
     End Sub
 
     Protected Friend Shared Function PeekMessageType(ByVal br As BinaryReader) As UInt16
