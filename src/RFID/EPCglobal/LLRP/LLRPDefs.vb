@@ -481,12 +481,12 @@ Namespace RFID.EPCglobal.LLRP
          Dim StartPosition As Long = br.Position
 
          MaxNumberOfAntennaSupported = br.ReadUInt16()
-         Dim tmp As UInt16 = br.ReadUInt16()
-         CanSetAntennaProperties = Misc.TestBit(tmp, 15)
-         HasUTCClockCapability = Misc.TestBit(tmp, 14)
+         Dim Flags As UInt16 = br.ReadUInt16()
+         CanSetAntennaProperties = Misc.TestBit(Flags, 15)
+         HasUTCClockCapability = Misc.TestBit(Flags, 14)
          ' The low 14 bits are kept in Reserved so that re-encoding reproduces the original flags
          ' word.
-         Reserved = (tmp >> 0) And CType(2 ^ 14 - 1, UInt16)
+         Reserved = (Flags >> 0) And CType(2 ^ 14 - 1, UInt16)
          DeviceManufacturerName = br.ReadUInt32()
          ModelName = br.ReadUInt32()
          ReaderFirmwareVersion = br.ReadString()
@@ -505,13 +505,13 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
          bw.Write(MaxNumberOfAntennaSupported)
-         Dim tmp As UInt16 = 0
+         Dim Flags As UInt16 = 0
          ' Bit 15 and bit 14 hold the flags, and the remaining 14 bits come from Reserved masked
          ' to 16383 (2^14 - 1).
-         Misc.SetBit(tmp, 15, CanSetAntennaProperties)
-         Misc.SetBit(tmp, 14, HasUTCClockCapability)
-         tmp = tmp Or (Reserved And 16383US) << 0
-         bw.Write(tmp)
+         Misc.SetBit(Flags, 15, CanSetAntennaProperties)
+         Misc.SetBit(Flags, 14, HasUTCClockCapability)
+         Flags = Flags Or (Reserved And 16383US) << 0
+         bw.Write(Flags)
          bw.Write(DeviceManufacturerName)
          bw.Write(ModelName)
          bw.Write(ReaderFirmwareVersion)
@@ -830,15 +830,15 @@ Namespace RFID.EPCglobal.LLRP
       ''' match EncodeDataInto.
       ''' </summary>
       Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt16)
-         Dim tmp As Byte = br.ReadByte()
-         CanDoRFSurvey = Misc.TestBit(tmp, 7)
-         CanReportBufferFillWarning = Misc.TestBit(tmp, 6)
-         SupportsClientRequestOpSpec = Misc.TestBit(tmp, 5)
-         CanDoTagInventoryStateAwareSingulation = Misc.TestBit(tmp, 4)
-         SupportsEventAndReportHolding = Misc.TestBit(tmp, 3)
+         Dim Flags As Byte = br.ReadByte()
+         CanDoRFSurvey = Misc.TestBit(Flags, 7)
+         CanReportBufferFillWarning = Misc.TestBit(Flags, 6)
+         SupportsClientRequestOpSpec = Misc.TestBit(Flags, 5)
+         CanDoTagInventoryStateAwareSingulation = Misc.TestBit(Flags, 4)
+         SupportsEventAndReportHolding = Misc.TestBit(Flags, 3)
          ' The reserved bits are kept so that a parse followed by an encode reproduces the
          ' original flags byte.
-         Reserved = (tmp >> 0) And CType(2 ^ 3 - 1, Byte)
+         Reserved = (Flags >> 0) And CType(2 ^ 3 - 1, Byte)
          MaxNumPriority = br.ReadByte()
          ClientRequestOpSpecTimeout = br.ReadUInt16()
          MaxNumROSpecs = br.ReadUInt32()
@@ -849,15 +849,15 @@ Namespace RFID.EPCglobal.LLRP
       End Sub
 
       Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
-         Dim tmp As Byte = 0
-         Misc.SetBit(tmp, 7, CanDoRFSurvey)
-         Misc.SetBit(tmp, 6, CanReportBufferFillWarning)
-         Misc.SetBit(tmp, 5, SupportsClientRequestOpSpec)
-         Misc.SetBit(tmp, 4, CanDoTagInventoryStateAwareSingulation)
-         Misc.SetBit(tmp, 3, SupportsEventAndReportHolding)
+         Dim Flags As Byte = 0
+         Misc.SetBit(Flags, 7, CanDoRFSurvey)
+         Misc.SetBit(Flags, 6, CanReportBufferFillWarning)
+         Misc.SetBit(Flags, 5, SupportsClientRequestOpSpec)
+         Misc.SetBit(Flags, 4, CanDoTagInventoryStateAwareSingulation)
+         Misc.SetBit(Flags, 3, SupportsEventAndReportHolding)
          ' Reserved is masked to its 3 bits so that it cannot overwrite the flag bits set above.
-         tmp = tmp Or (Reserved And CType(7, Byte)) << 0
-         bw.Write(tmp)
+         Flags = Flags Or (Reserved And CType(7, Byte)) << 0
+         bw.Write(Flags)
          bw.Write(MaxNumPriority)
          bw.Write(ClientRequestOpSpecTimeout)
          bw.Write(MaxNumROSpecs)

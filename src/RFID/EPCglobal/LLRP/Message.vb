@@ -330,12 +330,12 @@ End Class
         If BytesRemaining < HeaderSize Then Throw New Exception("Parse Error: not enough bytes!")
 
         'read & parse header
-        Dim tmp16 As UInt16 = br.ReadUInt16() '2 bytes  
+        Dim HeaderWord As UInt16 = br.ReadUInt16() '2 bytes  
         ' Bits 13 to 15 of the first word hold the reserved field. Any nonzero value is rejected.
-        Dim Reserved As Byte = CType((tmp16 >> 13) And &H7, Byte) '1 byte  0: 1 bit
+        Dim Reserved As Byte = CType((HeaderWord >> 13) And &H7, Byte) '1 byte  0: 1 bit
         If Reserved <> 0 Then Throw New Exception(String.Format("Parse Error: Non-Default Reserved field ({0} instead of {1}) found!", Reserved, 0))
-        Dim Version As Byte = CType((tmp16 >> 10) And &H7, Byte)  '1 byte  1: 3 bits
-        Dim Type As UInt16 = CUShort(tmp16 >> 0 And &H3FF)        '2 byte  4: 10 bits
+        Dim Version As Byte = CType((HeaderWord >> 10) And &H7, Byte)  '1 byte  1: 3 bits
+        Dim Type As UInt16 = CUShort(HeaderWord >> 0 And &H3FF)        '2 byte  4: 10 bits
         ' A reader positioned on a different message type fails here, not later in the body parse.
         If Type <> Me.Type Then Throw New Exception(String.Format("Parse Error: Wrong Message Type ({0} instead of {1})!", Type, Me.Type))
 
@@ -357,11 +357,11 @@ End Class
     ''' 1.
     ''' </summary>
     Protected Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
-        Dim tmp16 As UInt16 = 0
-        tmp16 = tmp16 Or ((mReserved And &H7US) << 13) 'Big Endian  '1 byte  0: 1 bit
-        tmp16 = tmp16 Or ((mVersion And &H7US) << 10)  'Big Endian  '1 byte  1: 3 bits
-        tmp16 = tmp16 Or ((Type And &H3FFUS) << 0)    'Big Endian  '1 byte  4: 10 bits
-        bw.Write(tmp16)                              '2 bytes  
+        Dim HeaderWord As UInt16 = 0
+        HeaderWord = HeaderWord Or ((mReserved And &H7US) << 13) 'Big Endian  '1 byte  0: 1 bit
+        HeaderWord = HeaderWord Or ((mVersion And &H7US) << 10)  'Big Endian  '1 byte  1: 3 bits
+        HeaderWord = HeaderWord Or ((Type And &H3FFUS) << 0)    'Big Endian  '1 byte  4: 10 bits
+        bw.Write(HeaderWord)                              '2 bytes  
         bw.Write(Length)                             '4 bytes
         bw.Write(mMessageID)                         '4 bytes
     End Sub
@@ -378,10 +378,10 @@ End Class
         Dim StartPosition As Int64 = br.Position
 
         'peek and parse header
-        Dim tmp16 As UInt16 = br.ReadUInt16() '2 bytes
-        Reserved = CType((tmp16 >> 13) And &H7, Byte) '1 byte  0: 1 bit
-        Version = CType((tmp16 >> 10) And &H7, Byte)  '1 byte  1: 3 bits
-        Type = CType(tmp16 >> 0 And &H3FF, UInt16)    '2 byte  4: 10 bit
+        Dim HeaderWord As UInt16 = br.ReadUInt16() '2 bytes
+        Reserved = CType((HeaderWord >> 13) And &H7, Byte) '1 byte  0: 1 bit
+        Version = CType((HeaderWord >> 10) And &H7, Byte)  '1 byte  1: 3 bits
+        Type = CType(HeaderWord >> 0 And &H3FF, UInt16)    '2 byte  4: 10 bit
 
         Length = br.ReadUInt32()
         MessageID = br.ReadUInt32()

@@ -49,12 +49,12 @@ Namespace RFID.EPCglobal.LLRP
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
 			' startPos marks where the fixed fields begin, so the bytes they use can be taken off
 			' DataSize below.
-			Dim startPos As Long = br.Position, tmp As Byte
-			tmp = br.ReadByte
+			Dim startPos As Long = br.Position, PackedByte As Byte
+			PackedByte = br.ReadByte
 			' Session is bits 7-6 and Reserved is bits 5-0. For example, byte 197 (binary
 			' 11000101) gives Session 3 and Reserved 5.
-			Me.Session = CType((tmp Mod 256US) >> 6, Byte)
-			Me.Reserved = CType((tmp Mod 64US) >> 0, Byte)
+			Me.Session = CType((PackedByte Mod 256US) >> 6, Byte)
+			Me.Reserved = CType((PackedByte Mod 64US) >> 0, Byte)
 			Me.TagPopulation = br.ReadUInt16
 			Me.TagTransitTime = br.ReadUInt32
 			' Whatever is left after the 7 fixed bytes holds the sub-parameters. For example, a
@@ -63,12 +63,12 @@ Namespace RFID.EPCglobal.LLRP
 			Me.SubParameters = ParameterFactory.ParseAll(br, dataLen)
 		End Sub
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
-			Dim tmp As Byte = 0
+			Dim PackedByte As Byte = 0
 			' The masks stop an out-of-range value from spilling into the other field. A Session
 			' of 5 is written as 1, and a Reserved of 64 is written as 0.
-			tmp = CType(tmp Or CType((CType(Me.Session, UShort) And 3US) << 6, Byte), Byte)
-			tmp = CType(tmp Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
-			bw.Write(tmp)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Session, UShort) And 3US) << 6, Byte), Byte)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
+			bw.Write(PackedByte)
 			bw.Write(Me.TagPopulation)
 			bw.Write(Me.TagTransitTime)
 			bw.Write(Me.SubParameters)
@@ -121,18 +121,18 @@ Namespace RFID.EPCglobal.LLRP
 		''' Reads exactly one byte whatever DataSize says.
 		''' </summary>
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
-			Dim tmp As Byte
-			tmp = br.ReadByte
+			Dim PackedByte As Byte
+			PackedByte = br.ReadByte
 			' For example, byte 192 (binary 11000000) gives I = 1 and S = 1, and byte 64 gives I =
 			' 0 and S = 1.
-			Me.I = CType((tmp Mod 256US) >> 7, C1G2TagInventoryStateAwareI)
-			Me.S = CType((tmp Mod 128US) >> 6, C1G2TagInventoryStateAwareS)
+			Me.I = CType((PackedByte Mod 256US) >> 7, C1G2TagInventoryStateAwareI)
+			Me.S = CType((PackedByte Mod 128US) >> 6, C1G2TagInventoryStateAwareS)
 		End Sub
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
-			Dim tmp As Byte = 0
-			tmp = CType(tmp Or CType((CType(Me.I, UShort) And 1US) << 7, Byte), Byte)
-			tmp = CType(tmp Or CType((CType(Me.S, UShort) And 1US) << 6, Byte), Byte)
-			bw.Write(tmp)
+			Dim PackedByte As Byte = 0
+			PackedByte = CType(PackedByte Or CType((CType(Me.I, UShort) And 1US) << 7, Byte), Byte)
+			PackedByte = CType(PackedByte Or CType((CType(Me.S, UShort) And 1US) << 6, Byte), Byte)
+			bw.Write(PackedByte)
 		End Sub
 		Protected Overrides Sub WriteFieldsTo(ByVal xw As Xml.XmlWriter)
 			Call Misc.WriteFieldTo(xw, "I", Me.I)
@@ -265,12 +265,12 @@ Namespace RFID.EPCglobal.LLRP
 			Call Me.ParseFrom(br)
 		End Sub
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
-			Dim tmp As Byte = br.ReadByte
+			Dim PackedByte As Byte = br.ReadByte
 			' For example, byte 101 (binary 01100101) gives MemoryBank 1, Match True and Reserved
 			' 5.
-			Me.MemoryBank = CType((tmp Mod 256US) >> 6, C1G2MemoryBank)
-			Me.Match = Misc.TestBit(tmp, 5)
-			Me.Reserved = CType((tmp Mod 32US) >> 0, Byte)
+			Me.MemoryBank = CType((PackedByte Mod 256US) >> 6, C1G2MemoryBank)
+			Me.Match = Misc.TestBit(PackedByte, 5)
+			Me.Reserved = CType((PackedByte Mod 32US) >> 0, Byte)
 			Me.Pointer = br.ReadUInt16
 			' No length is passed, so each vector's own encoding must give its length. TagMask has
 			' to be read before TagData to match the write order.
@@ -278,12 +278,12 @@ Namespace RFID.EPCglobal.LLRP
 			Me.TagData = br.ReadBitVector
 		End Sub
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
-			Dim tmp As Byte = 0
-			tmp = CType(tmp Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
-			Misc.SetBit(tmp, 5, Me.Match)
+			Dim PackedByte As Byte = 0
+			PackedByte = CType(PackedByte Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
+			Misc.SetBit(PackedByte, 5, Me.Match)
 			' The 31 mask keeps Reserved out of the Match bit and the MemoryBank bits.
-			tmp = CType(tmp Or CType((CType(Me.Reserved, UShort) And 31US) << 0, Byte), Byte)
-			bw.Write(tmp)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Reserved, UShort) And 31US) << 0, Byte), Byte)
+			bw.Write(PackedByte)
 			bw.Write(Me.Pointer)
 			bw.Write(Me.TagMask)
 			bw.Write(Me.TagData)
@@ -352,20 +352,20 @@ Namespace RFID.EPCglobal.LLRP
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
 			Me.OpSpecID = br.ReadUInt16
 			Me.AccessPassword = br.ReadUInt32
-			Dim tmp As Byte = br.ReadByte
+			Dim PackedByte As Byte = br.ReadByte
 			' For example, byte 130 (binary 10000010) gives MemoryBank 2 and Reserved 2.
-			Me.MemoryBank = CType((tmp Mod 256US) >> 6, C1G2MemoryBank)
-			Me.Reserved = CType((tmp Mod 64US) >> 0, Byte)
+			Me.MemoryBank = CType((PackedByte Mod 256US) >> 6, C1G2MemoryBank)
+			Me.Reserved = CType((PackedByte Mod 64US) >> 0, Byte)
 			Me.WordPointer = br.ReadUInt16
 			Me.WordCount = br.ReadUInt16
 		End Sub
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
 			bw.Write(Me.OpSpecID)
 			bw.Write(Me.AccessPassword)
-			Dim tmp As Byte = 0
-			tmp = CType(tmp Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
-			tmp = CType(tmp Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
-			bw.Write(tmp)
+			Dim PackedByte As Byte = 0
+			PackedByte = CType(PackedByte Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
+			bw.Write(PackedByte)
 			bw.Write(Me.WordPointer)
 			bw.Write(Me.WordCount)
 		End Sub
@@ -434,9 +434,9 @@ Namespace RFID.EPCglobal.LLRP
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
 			Me.OpSpecID = br.ReadUInt16
 			Me.AccessPassword = br.ReadUInt32
-			Dim tmp As Byte = br.ReadByte
-			Me.MemoryBank = CType((tmp Mod 256US) >> 6, C1G2MemoryBank)
-			Me.Reserved = CType((tmp Mod 64US) >> 0, Byte)
+			Dim PackedByte As Byte = br.ReadByte
+			Me.MemoryBank = CType((PackedByte Mod 256US) >> 6, C1G2MemoryBank)
+			Me.Reserved = CType((PackedByte Mod 64US) >> 0, Byte)
 			Me.WordPointer = br.ReadUInt16
 			' No length is passed, so the list read must carry its own word count.
 			Me.WriteData = br.ReadListOfUInt16()
@@ -444,10 +444,10 @@ Namespace RFID.EPCglobal.LLRP
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
 			bw.Write(Me.OpSpecID)
 			bw.Write(Me.AccessPassword)
-			Dim tmp As Byte = 0
-			tmp = CType(tmp Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
-			tmp = CType(tmp Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
-			bw.Write(tmp)
+			Dim PackedByte As Byte = 0
+			PackedByte = CType(PackedByte Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
+			bw.Write(PackedByte)
 			bw.Write(Me.WordPointer)
 			bw.Write(Me.WriteData)
 		End Sub
@@ -670,21 +670,21 @@ Namespace RFID.EPCglobal.LLRP
 		Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
 			Me.OpSpecID = br.ReadUInt16
 			Me.AccessPassword = br.ReadUInt32
-			Dim tmp As Byte = br.ReadByte
+			Dim PackedByte As Byte = br.ReadByte
 			' MemoryBank is the top two bits. The Mod 64 keeps the six Reserved bits below it.
-			Me.MemoryBank = CType((tmp Mod 256US) >> 6, C1G2MemoryBank)
-			Me.Reserved = CType((tmp Mod 64US) >> 0, Byte)
+			Me.MemoryBank = CType((PackedByte Mod 256US) >> 6, C1G2MemoryBank)
+			Me.Reserved = CType((PackedByte Mod 64US) >> 0, Byte)
 			Me.WordPointer = br.ReadUInt16
 			Me.WordCount = br.ReadUInt16
 		End Sub
 		Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
 			bw.Write(Me.OpSpecID)
 			bw.Write(Me.AccessPassword)
-			Dim tmp As Byte = 0
+			Dim PackedByte As Byte = 0
 			' The 3 and 63 masks keep each value inside its own bit range, as in C1G2Read.
-			tmp = CType(tmp Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
-			tmp = CType(tmp Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
-			bw.Write(tmp)
+			PackedByte = CType(PackedByte Or CType((CType(Me.MemoryBank, UShort) And 3US) << 6, Byte), Byte)
+			PackedByte = CType(PackedByte Or CType((CType(Me.Reserved, UShort) And 63US) << 0, Byte), Byte)
+			bw.Write(PackedByte)
 			bw.Write(Me.WordPointer)
 			bw.Write(Me.WordCount)
 		End Sub
