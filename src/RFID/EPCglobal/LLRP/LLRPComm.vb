@@ -535,11 +535,11 @@ Public Class LLRPComm
         End Try
 
     End Sub
-    Private Sub ProcessReaderEventNtf(R As READER_EVENT_NOTIFICATION)
-        For Each P In R.ReaderEventNotificationData.SubParameters
-            Select Case P.Type
+    Private Sub ProcessReaderEventNtf(Notification As READER_EVENT_NOTIFICATION)
+        For Each Param In Notification.ReaderEventNotificationData.SubParameters
+            Select Case Param.Type
                 Case ParameterType.ConnectionAttemptEvent
-                    mConnectionStatus = DirectCast(P, ConnectionAttemptEvent).Status
+                    mConnectionStatus = DirectCast(Param, ConnectionAttemptEvent).Status
                     mConnectionStatusEvent.Set()
                     RaiseEvent ConnectionStatusChanged(Me, mConnectionStatus = ConnectionAttemptStatusType.Success)
                 Case ParameterType.ConnectionCloseEvent

@@ -163,16 +163,16 @@ Public NotInheritable Class MessageFactory
     Private Shared Function ParseCustomMessage(ByVal b As BinaryReader) As CUSTOM_MESSAGE
         ' Default to UNKNOWN_CUSTOM_MESSAGE if there's no
         ' custom parser registered.
-        Dim m As CUSTOM_MESSAGE = Nothing
+        Dim CustomMessage As CUSTOM_MESSAGE = Nothing
         ' The registered parser is tried first. A Nothing result falls through to the default.
         If mParseCustomMessageDelegate IsNot Nothing Then
-            m = mParseCustomMessageDelegate(b)
+            CustomMessage = mParseCustomMessageDelegate(b)
         End If
-        If m Is Nothing Then
-            m = New UNKNOWN_CUSTOM_MESSAGE(b)
+        If CustomMessage Is Nothing Then
+            CustomMessage = New UNKNOWN_CUSTOM_MESSAGE(b)
         End If
 
-        Return m
+        Return CustomMessage
     End Function
 End Class
 

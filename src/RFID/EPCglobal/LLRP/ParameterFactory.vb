@@ -350,16 +350,16 @@ Namespace RFID.EPCglobal.LLRP
     ''' Nothing.
     ''' </summary>
     Private Shared Function ParseCustomParameter(ByVal b As BinaryReader) As CustomParameter
-      Dim Body As CustomParameter = Nothing
+      Dim CustomParam As CustomParameter = Nothing
       If (Not mParseCustomParameterDelegate Is Nothing) Then
-        Body = mParseCustomParameterDelegate(b)
+        CustomParam = mParseCustomParameterDelegate(b)
       End If
       ' The fallback reads from wherever the delegate left the reader's position, so a declining
       ' delegate that has already consumed bytes changes what UnknownCustomParameter sees.
-      If (Body Is Nothing) Then
-        Body = New UnknownCustomParameter(b)
+      If (CustomParam Is Nothing) Then
+        CustomParam = New UnknownCustomParameter(b)
       End If
-      Return Body
+      Return CustomParam
     End Function
 
   End Class
