@@ -58,9 +58,9 @@ Public Class Protocol
 
     Public Sub ConnectSerial( _
         ByVal ComPort As String, _
-        Optional ByVal BaudRate As Integer = &HE100, _
+        Optional ByVal BaudRate As Integer = 57600, _
         Optional ByVal Parity As Parity = System.IO.Ports.Parity.None, _
-        Optional ByVal DataBits As Integer = &H8, _
+        Optional ByVal DataBits As Integer = 8, _
         Optional ByVal StopBits As StopBits = System.IO.Ports.StopBits.One)
 
         Me.Disconnect()
