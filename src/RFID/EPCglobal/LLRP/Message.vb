@@ -37,59 +37,59 @@ Public NotInheritable Class MessageFactory
         LookupTypeName = LookupTypeName(CUShort(Type))
     End Function
     ''' <summary>
-    ''' These numbers are literals kept apart from each class's _Type constant, so a change there
-    ''' must be repeated here. Unlisted types, CUSTOM_MESSAGE among them, return Nothing.
+    ''' Each case is the message class's own _Type. Unlisted types, CUSTOM_MESSAGE among them, return
+    ''' Nothing.
     ''' </summary>
     Public Shared Function LookupTypeName(ByVal Type As UShort) As String
         Select Case Type
 
             'LLRP 1.0.1 Messages
             'System Information
-            Case 1 : LookupTypeName = GET_READER_CAPABILITIES._Name
-            Case 11 : LookupTypeName = GET_READER_CAPABILITIES_RESPONSE._Name
-            Case 20 : LookupTypeName = ADD_ROSPEC._Name
-            Case 30 : LookupTypeName = ADD_ROSPEC_RESPONSE._Name
-            Case 21 : LookupTypeName = DELETE_ROSPEC._Name
-            Case 31 : LookupTypeName = DELETE_ROSPEC_RESPONSE._Name
-            Case 22 : LookupTypeName = START_ROSPEC._Name
-            Case 32 : LookupTypeName = START_ROSPEC_RESPONSE._Name
-            Case 23 : LookupTypeName = STOP_ROSPEC._Name
-            Case 33 : LookupTypeName = STOP_ROSPEC_RESPONSE._Name
-            Case 24 : LookupTypeName = ENABLE_ROSPEC._Name
-            Case 34 : LookupTypeName = ENABLE_ROSPEC_RESPONSE._Name
-            Case 25 : LookupTypeName = DISABLE_ROSPEC._Name
-            Case 35 : LookupTypeName = DISABLE_ROSPEC_RESPONSE._Name
-            Case 26 : LookupTypeName = GET_ROSPECS._Name
-            Case 36 : LookupTypeName = GET_ROSPECS_RESPONSE._Name
-            Case 40 : LookupTypeName = ADD_ACCESSSPEC._Name
-            Case 50 : LookupTypeName = ADD_ACCESSSPEC_RESPONSE._Name
-            Case 41 : LookupTypeName = DELETE_ACCESSSPEC._Name
-            Case 51 : LookupTypeName = DELETE_ACCESSSPEC_RESPONSE._Name
-            Case 42 : LookupTypeName = ENABLE_ACCESSSPEC._Name
-            Case 52 : LookupTypeName = ENABLE_ACCESSSPEC_RESPONSE._Name
-            Case 43 : LookupTypeName = DISABLE_ACCESSSPEC._Name
-            Case 53 : LookupTypeName = DISABLE_ACCESSSPEC_RESPONSE._Name
-            Case 44 : LookupTypeName = GET_ACCESSSPECS._Name
-            Case 54 : LookupTypeName = GET_ACCESSSPECS_RESPONSE._Name
-            Case 45 : LookupTypeName = CLIENT_REQUEST_OP._Name
-            Case 55 : LookupTypeName = CLIENT_REQUEST_OP_RESPONSE._Name
+            Case GET_READER_CAPABILITIES._Type : LookupTypeName = GET_READER_CAPABILITIES._Name
+            Case GET_READER_CAPABILITIES_RESPONSE._Type : LookupTypeName = GET_READER_CAPABILITIES_RESPONSE._Name
+            Case ADD_ROSPEC._Type : LookupTypeName = ADD_ROSPEC._Name
+            Case ADD_ROSPEC_RESPONSE._Type : LookupTypeName = ADD_ROSPEC_RESPONSE._Name
+            Case DELETE_ROSPEC._Type : LookupTypeName = DELETE_ROSPEC._Name
+            Case DELETE_ROSPEC_RESPONSE._Type : LookupTypeName = DELETE_ROSPEC_RESPONSE._Name
+            Case START_ROSPEC._Type : LookupTypeName = START_ROSPEC._Name
+            Case START_ROSPEC_RESPONSE._Type : LookupTypeName = START_ROSPEC_RESPONSE._Name
+            Case STOP_ROSPEC._Type : LookupTypeName = STOP_ROSPEC._Name
+            Case STOP_ROSPEC_RESPONSE._Type : LookupTypeName = STOP_ROSPEC_RESPONSE._Name
+            Case ENABLE_ROSPEC._Type : LookupTypeName = ENABLE_ROSPEC._Name
+            Case ENABLE_ROSPEC_RESPONSE._Type : LookupTypeName = ENABLE_ROSPEC_RESPONSE._Name
+            Case DISABLE_ROSPEC._Type : LookupTypeName = DISABLE_ROSPEC._Name
+            Case DISABLE_ROSPEC_RESPONSE._Type : LookupTypeName = DISABLE_ROSPEC_RESPONSE._Name
+            Case GET_ROSPECS._Type : LookupTypeName = GET_ROSPECS._Name
+            Case GET_ROSPECS_RESPONSE._Type : LookupTypeName = GET_ROSPECS_RESPONSE._Name
+            Case ADD_ACCESSSPEC._Type : LookupTypeName = ADD_ACCESSSPEC._Name
+            Case ADD_ACCESSSPEC_RESPONSE._Type : LookupTypeName = ADD_ACCESSSPEC_RESPONSE._Name
+            Case DELETE_ACCESSSPEC._Type : LookupTypeName = DELETE_ACCESSSPEC._Name
+            Case DELETE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = DELETE_ACCESSSPEC_RESPONSE._Name
+            Case ENABLE_ACCESSSPEC._Type : LookupTypeName = ENABLE_ACCESSSPEC._Name
+            Case ENABLE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = ENABLE_ACCESSSPEC_RESPONSE._Name
+            Case DISABLE_ACCESSSPEC._Type : LookupTypeName = DISABLE_ACCESSSPEC._Name
+            Case DISABLE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = DISABLE_ACCESSSPEC_RESPONSE._Name
+            Case GET_ACCESSSPECS._Type : LookupTypeName = GET_ACCESSSPECS._Name
+            Case GET_ACCESSSPECS_RESPONSE._Type : LookupTypeName = GET_ACCESSSPECS_RESPONSE._Name
+            Case CLIENT_REQUEST_OP._Type : LookupTypeName = CLIENT_REQUEST_OP._Name
+            Case CLIENT_REQUEST_OP_RESPONSE._Type : LookupTypeName = CLIENT_REQUEST_OP_RESPONSE._Name
             'Reader Config
-            Case 2 : LookupTypeName = GET_READER_CONFIG._Name
-            Case 12 : LookupTypeName = GET_READER_CONFIG_RESPONSE._Name
-            Case 3 : LookupTypeName = SET_READER_CONFIG._Name
-            Case 13 : LookupTypeName = SET_READER_CONFIG_RESPONSE._Name
-            Case 14 : LookupTypeName = CLOSE_CONNECTION._Name
-            Case 4 : LookupTypeName = CLOSE_CONNECTION_RESPONSE._Name
+            Case GET_READER_CONFIG._Type : LookupTypeName = GET_READER_CONFIG._Name
+            Case GET_READER_CONFIG_RESPONSE._Type : LookupTypeName = GET_READER_CONFIG_RESPONSE._Name
+            Case SET_READER_CONFIG._Type : LookupTypeName = SET_READER_CONFIG._Name
+            Case SET_READER_CONFIG_RESPONSE._Type : LookupTypeName = SET_READER_CONFIG_RESPONSE._Name
+            Case CLOSE_CONNECTION._Type : LookupTypeName = CLOSE_CONNECTION._Name
+            Case CLOSE_CONNECTION_RESPONSE._Type : LookupTypeName = CLOSE_CONNECTION_RESPONSE._Name
             'Reporting
-            Case 60 : LookupTypeName = GET_REPORT._Name
-            Case 61 : LookupTypeName = RO_ACCESS_REPORT._Name
-            Case 63 : LookupTypeName = READER_EVENT_NOTIFICATION._Name
-            Case 62 : LookupTypeName = KEEPALIVE._Name
-            Case 72 : LookupTypeName = KEEPALIVE_ACK._Name
-            Case 64 : LookupTypeName = ENABLE_EVENTS_AND_REPORTS._Name
-            Case 100 : LookupTypeName = ERROR_MESSAGE._Name
-            Case 46 : LookupTypeName = GET_SUPPORTED_VERSION._Name
-            Case 56 : LookupTypeName = GET_SUPPORTED_VERSION_RESPONSE._Name
+            Case GET_REPORT._Type : LookupTypeName = GET_REPORT._Name
+            Case RO_ACCESS_REPORT._Type : LookupTypeName = RO_ACCESS_REPORT._Name
+            Case READER_EVENT_NOTIFICATION._Type : LookupTypeName = READER_EVENT_NOTIFICATION._Name
+            Case KEEPALIVE._Type : LookupTypeName = KEEPALIVE._Name
+            Case KEEPALIVE_ACK._Type : LookupTypeName = KEEPALIVE_ACK._Name
+            Case ENABLE_EVENTS_AND_REPORTS._Type : LookupTypeName = ENABLE_EVENTS_AND_REPORTS._Name
+            Case ERROR_MESSAGE._Type : LookupTypeName = ERROR_MESSAGE._Name
+            Case GET_SUPPORTED_VERSION._Type : LookupTypeName = GET_SUPPORTED_VERSION._Name
+            Case GET_SUPPORTED_VERSION_RESPONSE._Type : LookupTypeName = GET_SUPPORTED_VERSION_RESPONSE._Name
             Case Else : LookupTypeName = Nothing
         End Select
     End Function
