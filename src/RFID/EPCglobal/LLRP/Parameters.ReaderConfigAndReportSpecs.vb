@@ -91,7 +91,7 @@ Public Class KeepaliveSpec
     Protected Friend Const _Name As String = "KeepaliveSpec"
     Protected Friend Const _Type As UInt16 = 220
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
 
     Public KeepaliveTriggerType As KeepaliveTriggerType
     Public TimeInterval As UInt32
@@ -156,7 +156,7 @@ Public Class AntennaProperties
     Protected Friend Const _Type As UInt16 = 221
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Antenna_Connected'
     Public AntennaConnected As Boolean
     Public Reserved As Byte
@@ -227,7 +227,7 @@ Public Class AntennaConfiguration
     Protected Friend Const _Type As UInt16 = 222
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Antenna_ID'
     Public AntennaID As UInt16
     'SubParameters'
@@ -324,7 +324,7 @@ Public Class RFReceiver
     Protected Friend Const _Type As UInt16 = 223
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Receiver_Sensitivity'
     Public ReceiverSensitivity As UInt16 'Max Receiver Sensitivity is Defined via Get_Reader_Capabilities for this Reader.In addition —to the max receiver sensitivity, any reader supports a range of gains that can be used to reduce the actual sensitivity at the —antenna.This gain is specified in dB and lowest numerically valid value of 1, corresponding to no gain.'
 
@@ -380,7 +380,7 @@ Public Class RFTransmitter
     Protected Friend Const _Type As UInt16 = 224
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Hop_Table_ID'
     Public HopTableID As UInt16
     'Channel_Index'
@@ -448,7 +448,7 @@ Public Class GPIPortCurrentState
     Protected Friend Const _Type As UInt16 = 225
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'GPI_Port_Num
     Public GPIPortNum As UInt16
     'GPI_Config
@@ -526,7 +526,7 @@ Public Class EventsAndReports
     Protected Friend Const _Type As UInt16 = 226
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Hold_Events_and_Reports_Upon_Reconnect'
     Public HoldEventsAndReportsUponReconnect As Boolean
 
@@ -592,7 +592,7 @@ Public Class ROReportSpec
     Protected Friend Const _Type As UInt16 = 237
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'RO_Report_Trigger
     Public ROReportTrigger As ROReportTriggerType
 
@@ -672,7 +672,7 @@ Public Class TagReportContentSelector
     Protected Friend Const _Type As UInt16 = 238
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Enable_ROSpec_ID
     Public EnableROSpecID As Boolean
     'Enable_Spec_Index
@@ -799,7 +799,7 @@ Public Class AccessReportSpec
     Protected Friend Const _Type As UInt16 = 239
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Access_Report_Trigger
     Public AccessReportTrigger As AccessReportTriggerType
 
