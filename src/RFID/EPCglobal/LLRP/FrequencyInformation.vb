@@ -56,8 +56,8 @@ Namespace RFID.EPCglobal.LLRP
             Dim ByteContainingHopping As Byte = br.ReadByte()
             ' Hopping is the top bit; the low seven bits go to Reserved so they survive a round
             ' trip. Example: byte 0x85 gives Hopping True and Reserved 5.
-            Hopping = Misc.TestBit(ByteContainingHopping, &H7US)
-            Reserved = (ByteContainingHopping >> &H0US) And &H7FUS
+            Hopping = Misc.TestBit(ByteContainingHopping, 7)
+            Reserved = (ByteContainingHopping >> 0) And &H7FUS
 
             ' Subtracts the one flag byte already read, so DataSize 20 leaves 19 bytes for
             ' sub-parameters.
@@ -68,9 +68,9 @@ Namespace RFID.EPCglobal.LLRP
         Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
 
             Dim ByteContainingHopping As Byte = 0
-            Misc.SetBit(ByteContainingHopping, &H7US, Hopping)
+            Misc.SetBit(ByteContainingHopping, 7, Hopping)
             ' Reserved is masked to seven bits so it cannot overwrite the Hopping bit.
-            ByteContainingHopping = ByteContainingHopping Or ((Reserved And &H7FUS) << &H0US)
+            ByteContainingHopping = ByteContainingHopping Or ((Reserved And &H7FUS) << 0)
             bw.Write(ByteContainingHopping)
 
             bw.Write(SubParameters)

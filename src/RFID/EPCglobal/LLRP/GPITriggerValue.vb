@@ -71,8 +71,8 @@ Namespace RFID.EPCglobal.LLRP
             Dim ByteContainingGpiEvent As Byte = br.ReadByte()
             ' GPIEvent is the top bit and Reserved the low seven. Example: byte 0x80 gives
             ' GPIEvent True and Reserved 0.
-            GPIEvent = Misc.TestBit(ByteContainingGpiEvent, &H7US)
-            Reserved = (ByteContainingGpiEvent >> &H0US) And &H7FUS
+            GPIEvent = Misc.TestBit(ByteContainingGpiEvent, 7)
+            Reserved = (ByteContainingGpiEvent >> 0) And &H7FUS
 
             Timeout = br.ReadUInt32()
         End Sub
@@ -82,9 +82,9 @@ Namespace RFID.EPCglobal.LLRP
             bw.Write(GPIPortNum)
 
             Dim ByteContainingGpiEvent As Byte = 0
-            Misc.SetBit(ByteContainingGpiEvent, &H7US, GPIEvent)
+            Misc.SetBit(ByteContainingGpiEvent, 7, GPIEvent)
             ' Masking keeps Reserved out of the GPIEvent bit.
-            ByteContainingGpiEvent = ByteContainingGpiEvent Or ((Reserved And &H7FUS) << &H0US)
+            ByteContainingGpiEvent = ByteContainingGpiEvent Or ((Reserved And &H7FUS) << 0)
             bw.Write(ByteContainingGpiEvent)
 
             bw.Write(Timeout)
