@@ -49,8 +49,7 @@ Namespace RFID.EPCglobal.LLRP
         Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UShort)
             ' Nothing comes before the sub-parameters, so the whole data size goes to the factory.
             ' The sibling classes subtract their fixed fields first.
-            Dim RemainingDataSize = DataSize
-            SubParameters = ParameterFactory.ParseAll(br, RemainingDataSize)
+            SubParameters = ParameterFactory.ParseAll(br, DataSize)
         End Sub
 
         Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
