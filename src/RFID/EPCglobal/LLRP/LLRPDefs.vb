@@ -44,7 +44,7 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Public ReadOnly Property Length() As UInt16
          Get
-            Length = CType(HeaderSize + DataSize, UInt16)
+            Length = HeaderSize + DataSize
          End Get
       End Property
 
@@ -60,7 +60,7 @@ Namespace RFID.EPCglobal.LLRP
        Public Sub ParseFrom(ByVal br As BinaryReader)
           Dim ParamLength As UInt16
           ParseHeaderFrom(br, ParamLength)
-          Dim ActualDataSize As UInt16 = CType(ParamLength - HeaderSize, UInt16)
+          Dim ActualDataSize As UInt16 = ParamLength - HeaderSize
           ParseDataFrom(br, ActualDataSize)
        End Sub
 
@@ -191,13 +191,13 @@ Namespace RFID.EPCglobal.LLRP
          Dim avail As Long = br.BytesRemaining
          If avail < 1 Then Throw New Exception("Insufficient available data")
 
-         Dim tmp As Byte = br.ReadByte()
+         Dim HeaderByte As Byte = br.ReadByte()
 
-         Dim py_Reserved As Byte = CType(tmp >> 7, Byte) And CType(1, Byte)
-         If py_Reserved <> mTVBit Then Throw New Exception(String.Format("Parameter has incorrect tv bit of {0} (expecting {1})", py_Reserved, mTVBit))
+         Dim TVBit As Byte = (HeaderByte >> 7) And CType(1, Byte)
+         If TVBit <> mTVBit Then Throw New Exception(String.Format("Parameter has incorrect tv bit of {0} (expecting {1})", TVBit, mTVBit))
 
-         Dim py_Type As Byte = CType(tmp >> 0, Byte) And CType(127, Byte)
-         If py_Type <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", py_Type, Type))
+         Dim HeaderType As Byte = (HeaderByte >> 0) And CType(127, Byte)
+         If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
          ' avail was measured before the type byte was consumed, so it is compared against the
          ' full Length including that byte.
@@ -211,10 +211,10 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
-         Dim tmp As Byte = 0
-         tmp = CType(tmp Or mTVBit << 7, Byte)
-         tmp = CType(tmp Or (CType(Type, UInt16) And 127US) << 0, Byte)
-         bw.Write(tmp)
+         Dim HeaderByte As Byte = 0
+         HeaderByte = HeaderByte Or mTVBit << 7
+         HeaderByte = CType(HeaderByte Or (Type And 127US) << 0, Byte)
+         bw.Write(HeaderByte)
 
       End Sub
 
@@ -224,12 +224,12 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Friend Shared Function IsTVParameter(ByVal br As BinaryReader) As Boolean
          If br.BytesRemaining < 1 Then Throw New Exception("Insufficient available data")
-         Return ((CType(br.PeekByte() >> 7, Byte) And CType(1, Byte)) = mTVBit)
+         Return (((br.PeekByte() >> 7) And CType(1, Byte)) = mTVBit)
       End Function
 
       Protected Friend Shared Function PeekParameterType(ByVal br As BinaryReader) As Byte
          If br.BytesRemaining < 1 Then Throw New Exception("Insufficient available data")
-         Return (CType(br.PeekByte() >> 0, Byte) And CType(2 ^ 7 - 1, Byte))
+         Return ((br.PeekByte() >> 0) And CType(2 ^ 7 - 1, Byte))
       End Function
 
    End Class
@@ -255,19 +255,19 @@ Namespace RFID.EPCglobal.LLRP
          ' in the first 2.
          If avail < 4 Then Throw New Exception("Insufficient available data")
 
-         Dim tmp As UInt16 = br.ReadUInt16()
+         Dim HeaderWord As UInt16 = br.ReadUInt16()
 
-         Dim py_Reserved As Byte = CType(tmp >> 10, Byte) And CType(63, Byte)
-         If py_Reserved <> mReserved Then Throw New Exception(String.Format("Parameter has non-zero reserved bits of {0} (expecting {1})", py_Reserved, mReserved))
+         Dim ReservedBits As Byte = CType(HeaderWord >> 10, Byte) And CType(63, Byte)
+         If ReservedBits <> mReserved Then Throw New Exception(String.Format("Parameter has non-zero reserved bits of {0} (expecting {1})", ReservedBits, mReserved))
 
-         Dim py_Type As UInt16 = CType(tmp >> 0, UInt16) And CType(1023, UInt16)
-         If py_Type <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", py_Type, Type))
+         Dim HeaderType As UInt16 = (HeaderWord >> 0) And CType(1023, UInt16)
+         If HeaderType <> Type Then Throw New Exception(String.Format("Parameter has incorrect type of {0} (expecting {1})", HeaderType, Type))
 
-         Dim py_Length As UInt16 = br.ReadUInt16()
-         ' avail was taken before the header was read, and py_Length includes the header, so both
+         Dim HeaderLength As UInt16 = br.ReadUInt16()
+         ' avail was taken before the header was read, and HeaderLength includes the header, so both
          ' sides measure from the same point.
-         If avail < py_Length Then Throw New Exception(String.Format("Insufficient available data {0} (expecting {1})", avail, py_Length))
-         ParamLength = py_Length
+         If avail < HeaderLength Then Throw New Exception(String.Format("Insufficient available data {0} (expecting {1})", avail, HeaderLength))
+         ParamLength = HeaderLength
       End Sub
 
       ''' <summary>
@@ -277,10 +277,10 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
 
-         Dim tmp As UInt16 = 0
-         tmp = CType(tmp Or mReserved << 10, UInt16)
-         tmp = CType(tmp Or (CType(Type, UInt16) And 1023US) << 0, UInt16)
-         bw.Write(tmp)
+         Dim HeaderWord As UInt16 = 0
+         HeaderWord = HeaderWord Or mReserved << 10
+         HeaderWord = HeaderWord Or (Type And 1023US) << 0
+         bw.Write(HeaderWord)
          bw.Write(Length)
       End Sub
 
@@ -290,12 +290,12 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Friend Function IsTLVParameter(ByVal br As BinaryReader) As Boolean
          If br.BytesRemaining < 4 Then Throw New Exception("Insufficient available data")
-         Return ((CType(br.PeekUInt16() >> 10, UInt16) And CType(63, UInt16)) = mReserved)
+         Return (((br.PeekUInt16() >> 10) And CType(63, UInt16)) = mReserved)
       End Function
 
       Protected Friend Shared Function PeekParameterType(ByVal br As BinaryReader) As UInt16
          If br.BytesRemaining < 4 Then Throw New Exception("Insufficient available data")
-         Return (CType(br.PeekUInt16() >> 0, UInt16) And CType(2 ^ 10 - 1, UInt16))
+         Return ((br.PeekUInt16() >> 0) And CType(2 ^ 10 - 1, UInt16))
       End Function
 
    End Class
@@ -462,7 +462,7 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Public Overrides ReadOnly Property DataSize() As UInt16
          Get
-            Return CType(CType(12 + Misc.SizeOf(ReaderFirmwareVersion), UInt16) + Misc.SizeOf(SubParameters), UInt16)
+            Return CType(12 + Misc.SizeOf(ReaderFirmwareVersion), UInt16) + Misc.SizeOf(SubParameters)
          End Get
       End Property
 
@@ -481,12 +481,12 @@ Namespace RFID.EPCglobal.LLRP
          Dim StartPosition As Long = br.Position
 
          MaxNumberOfAntennaSupported = br.ReadUInt16()
-         Dim tmp As UInt16 = br.ReadUInt16()
-         CanSetAntennaProperties = Misc.TestBit(tmp, 15)
-         HasUTCClockCapability = Misc.TestBit(tmp, 14)
+         Dim Flags As UInt16 = br.ReadUInt16()
+         CanSetAntennaProperties = Misc.TestBit(Flags, 15)
+         HasUTCClockCapability = Misc.TestBit(Flags, 14)
          ' The low 14 bits are kept in Reserved so that re-encoding reproduces the original flags
          ' word.
-         Reserved = CType(tmp >> 0, UInt16) And CType(2 ^ 14 - 1, UInt16)
+         Reserved = (Flags >> 0) And CType(2 ^ 14 - 1, UInt16)
          DeviceManufacturerName = br.ReadUInt32()
          ModelName = br.ReadUInt32()
          ReaderFirmwareVersion = br.ReadString()
@@ -505,13 +505,13 @@ Namespace RFID.EPCglobal.LLRP
       ''' </summary>
       Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
          bw.Write(MaxNumberOfAntennaSupported)
-         Dim tmp As UInt16 = 0
+         Dim Flags As UInt16 = 0
          ' Bit 15 and bit 14 hold the flags, and the remaining 14 bits come from Reserved masked
          ' to 16383 (2^14 - 1).
-         Misc.SetBit(tmp, 15, CanSetAntennaProperties)
-         Misc.SetBit(tmp, 14, HasUTCClockCapability)
-         tmp = CType(tmp Or (Reserved And 16383US) << 0, UInt16)
-         bw.Write(tmp)
+         Misc.SetBit(Flags, 15, CanSetAntennaProperties)
+         Misc.SetBit(Flags, 14, HasUTCClockCapability)
+         Flags = Flags Or (Reserved And 16383US) << 0
+         bw.Write(Flags)
          bw.Write(DeviceManufacturerName)
          bw.Write(ModelName)
          bw.Write(ReaderFirmwareVersion)
@@ -830,15 +830,15 @@ Namespace RFID.EPCglobal.LLRP
       ''' match EncodeDataInto.
       ''' </summary>
       Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt16)
-         Dim tmp As Byte = br.ReadByte()
-         CanDoRFSurvey = Misc.TestBit(tmp, 7)
-         CanReportBufferFillWarning = Misc.TestBit(tmp, 6)
-         SupportsClientRequestOpSpec = Misc.TestBit(tmp, 5)
-         CanDoTagInventoryStateAwareSingulation = Misc.TestBit(tmp, 4)
-         SupportsEventAndReportHolding = Misc.TestBit(tmp, 3)
+         Dim Flags As Byte = br.ReadByte()
+         CanDoRFSurvey = Misc.TestBit(Flags, 7)
+         CanReportBufferFillWarning = Misc.TestBit(Flags, 6)
+         SupportsClientRequestOpSpec = Misc.TestBit(Flags, 5)
+         CanDoTagInventoryStateAwareSingulation = Misc.TestBit(Flags, 4)
+         SupportsEventAndReportHolding = Misc.TestBit(Flags, 3)
          ' The reserved bits are kept so that a parse followed by an encode reproduces the
          ' original flags byte.
-         Reserved = CType(tmp >> 0, Byte) And CType(2 ^ 3 - 1, Byte)
+         Reserved = (Flags >> 0) And CType(2 ^ 3 - 1, Byte)
          MaxNumPriority = br.ReadByte()
          ClientRequestOpSpecTimeout = br.ReadUInt16()
          MaxNumROSpecs = br.ReadUInt32()
@@ -849,15 +849,15 @@ Namespace RFID.EPCglobal.LLRP
       End Sub
 
       Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
-         Dim tmp As Byte = 0
-         Misc.SetBit(tmp, 7, CanDoRFSurvey)
-         Misc.SetBit(tmp, 6, CanReportBufferFillWarning)
-         Misc.SetBit(tmp, 5, SupportsClientRequestOpSpec)
-         Misc.SetBit(tmp, 4, CanDoTagInventoryStateAwareSingulation)
-         Misc.SetBit(tmp, 3, SupportsEventAndReportHolding)
+         Dim Flags As Byte = 0
+         Misc.SetBit(Flags, 7, CanDoRFSurvey)
+         Misc.SetBit(Flags, 6, CanReportBufferFillWarning)
+         Misc.SetBit(Flags, 5, SupportsClientRequestOpSpec)
+         Misc.SetBit(Flags, 4, CanDoTagInventoryStateAwareSingulation)
+         Misc.SetBit(Flags, 3, SupportsEventAndReportHolding)
          ' Reserved is masked to its 3 bits so that it cannot overwrite the flag bits set above.
-         tmp = CType(tmp Or (Reserved And CType(7, Byte)) << 0, Byte)
-         bw.Write(tmp)
+         Flags = Flags Or (Reserved And CType(7, Byte)) << 0
+         bw.Write(Flags)
          bw.Write(MaxNumPriority)
          bw.Write(ClientRequestOpSpecTimeout)
          bw.Write(MaxNumROSpecs)

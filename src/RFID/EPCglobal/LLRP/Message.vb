@@ -37,59 +37,59 @@ Public NotInheritable Class MessageFactory
         LookupTypeName = LookupTypeName(CUShort(Type))
     End Function
     ''' <summary>
-    ''' These numbers are literals kept apart from each class's _Type constant, so a change there
-    ''' must be repeated here. Unlisted types, CUSTOM_MESSAGE among them, return Nothing.
+    ''' Each case is the message class's own _Type. Unlisted types, CUSTOM_MESSAGE among them, return
+    ''' Nothing.
     ''' </summary>
     Public Shared Function LookupTypeName(ByVal Type As UShort) As String
         Select Case Type
 
             'LLRP 1.0.1 Messages
             'System Information
-            Case 1 : LookupTypeName = GET_READER_CAPABILITIES._Name
-            Case 11 : LookupTypeName = GET_READER_CAPABILITIES_RESPONSE._Name
-            Case 20 : LookupTypeName = ADD_ROSPEC._Name
-            Case 30 : LookupTypeName = ADD_ROSPEC_RESPONSE._Name
-            Case 21 : LookupTypeName = DELETE_ROSPEC._Name
-            Case 31 : LookupTypeName = DELETE_ROSPEC_RESPONSE._Name
-            Case 22 : LookupTypeName = START_ROSPEC._Name
-            Case 32 : LookupTypeName = START_ROSPEC_RESPONSE._Name
-            Case 23 : LookupTypeName = STOP_ROSPEC._Name
-            Case 33 : LookupTypeName = STOP_ROSPEC_RESPONSE._Name
-            Case 24 : LookupTypeName = ENABLE_ROSPEC._Name
-            Case 34 : LookupTypeName = ENABLE_ROSPEC_RESPONSE._Name
-            Case 25 : LookupTypeName = DISABLE_ROSPEC._Name
-            Case 35 : LookupTypeName = DISABLE_ROSPEC_RESPONSE._Name
-            Case 26 : LookupTypeName = GET_ROSPECS._Name
-            Case 36 : LookupTypeName = GET_ROSPECS_RESPONSE._Name
-            Case 40 : LookupTypeName = ADD_ACCESSSPEC._Name
-            Case 50 : LookupTypeName = ADD_ACCESSSPEC_RESPONSE._Name
-            Case 41 : LookupTypeName = DELETE_ACCESSSPEC._Name
-            Case 51 : LookupTypeName = DELETE_ACCESSSPEC_RESPONSE._Name
-            Case 42 : LookupTypeName = ENABLE_ACCESSSPEC._Name
-            Case 52 : LookupTypeName = ENABLE_ACCESSSPEC_RESPONSE._Name
-            Case 43 : LookupTypeName = DISABLE_ACCESSSPEC._Name
-            Case 53 : LookupTypeName = DISABLE_ACCESSSPEC_RESPONSE._Name
-            Case 44 : LookupTypeName = GET_ACCESSSPECS._Name
-            Case 54 : LookupTypeName = GET_ACCESSSPECS_RESPONSE._Name
-            Case 45 : LookupTypeName = CLIENT_REQUEST_OP._Name
-            Case 55 : LookupTypeName = CLIENT_REQUEST_OP_RESPONSE._Name
+            Case GET_READER_CAPABILITIES._Type : LookupTypeName = GET_READER_CAPABILITIES._Name
+            Case GET_READER_CAPABILITIES_RESPONSE._Type : LookupTypeName = GET_READER_CAPABILITIES_RESPONSE._Name
+            Case ADD_ROSPEC._Type : LookupTypeName = ADD_ROSPEC._Name
+            Case ADD_ROSPEC_RESPONSE._Type : LookupTypeName = ADD_ROSPEC_RESPONSE._Name
+            Case DELETE_ROSPEC._Type : LookupTypeName = DELETE_ROSPEC._Name
+            Case DELETE_ROSPEC_RESPONSE._Type : LookupTypeName = DELETE_ROSPEC_RESPONSE._Name
+            Case START_ROSPEC._Type : LookupTypeName = START_ROSPEC._Name
+            Case START_ROSPEC_RESPONSE._Type : LookupTypeName = START_ROSPEC_RESPONSE._Name
+            Case STOP_ROSPEC._Type : LookupTypeName = STOP_ROSPEC._Name
+            Case STOP_ROSPEC_RESPONSE._Type : LookupTypeName = STOP_ROSPEC_RESPONSE._Name
+            Case ENABLE_ROSPEC._Type : LookupTypeName = ENABLE_ROSPEC._Name
+            Case ENABLE_ROSPEC_RESPONSE._Type : LookupTypeName = ENABLE_ROSPEC_RESPONSE._Name
+            Case DISABLE_ROSPEC._Type : LookupTypeName = DISABLE_ROSPEC._Name
+            Case DISABLE_ROSPEC_RESPONSE._Type : LookupTypeName = DISABLE_ROSPEC_RESPONSE._Name
+            Case GET_ROSPECS._Type : LookupTypeName = GET_ROSPECS._Name
+            Case GET_ROSPECS_RESPONSE._Type : LookupTypeName = GET_ROSPECS_RESPONSE._Name
+            Case ADD_ACCESSSPEC._Type : LookupTypeName = ADD_ACCESSSPEC._Name
+            Case ADD_ACCESSSPEC_RESPONSE._Type : LookupTypeName = ADD_ACCESSSPEC_RESPONSE._Name
+            Case DELETE_ACCESSSPEC._Type : LookupTypeName = DELETE_ACCESSSPEC._Name
+            Case DELETE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = DELETE_ACCESSSPEC_RESPONSE._Name
+            Case ENABLE_ACCESSSPEC._Type : LookupTypeName = ENABLE_ACCESSSPEC._Name
+            Case ENABLE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = ENABLE_ACCESSSPEC_RESPONSE._Name
+            Case DISABLE_ACCESSSPEC._Type : LookupTypeName = DISABLE_ACCESSSPEC._Name
+            Case DISABLE_ACCESSSPEC_RESPONSE._Type : LookupTypeName = DISABLE_ACCESSSPEC_RESPONSE._Name
+            Case GET_ACCESSSPECS._Type : LookupTypeName = GET_ACCESSSPECS._Name
+            Case GET_ACCESSSPECS_RESPONSE._Type : LookupTypeName = GET_ACCESSSPECS_RESPONSE._Name
+            Case CLIENT_REQUEST_OP._Type : LookupTypeName = CLIENT_REQUEST_OP._Name
+            Case CLIENT_REQUEST_OP_RESPONSE._Type : LookupTypeName = CLIENT_REQUEST_OP_RESPONSE._Name
             'Reader Config
-            Case 2 : LookupTypeName = GET_READER_CONFIG._Name
-            Case 12 : LookupTypeName = GET_READER_CONFIG_RESPONSE._Name
-            Case 3 : LookupTypeName = SET_READER_CONFIG._Name
-            Case 13 : LookupTypeName = SET_READER_CONFIG_RESPONSE._Name
-            Case 14 : LookupTypeName = CLOSE_CONNECTION._Name
-            Case 4 : LookupTypeName = CLOSE_CONNECTION_RESPONSE._Name
+            Case GET_READER_CONFIG._Type : LookupTypeName = GET_READER_CONFIG._Name
+            Case GET_READER_CONFIG_RESPONSE._Type : LookupTypeName = GET_READER_CONFIG_RESPONSE._Name
+            Case SET_READER_CONFIG._Type : LookupTypeName = SET_READER_CONFIG._Name
+            Case SET_READER_CONFIG_RESPONSE._Type : LookupTypeName = SET_READER_CONFIG_RESPONSE._Name
+            Case CLOSE_CONNECTION._Type : LookupTypeName = CLOSE_CONNECTION._Name
+            Case CLOSE_CONNECTION_RESPONSE._Type : LookupTypeName = CLOSE_CONNECTION_RESPONSE._Name
             'Reporting
-            Case 60 : LookupTypeName = GET_REPORT._Name
-            Case 61 : LookupTypeName = RO_ACCESS_REPORT._Name
-            Case 63 : LookupTypeName = READER_EVENT_NOTIFICATION._Name
-            Case 62 : LookupTypeName = KEEPALIVE._Name
-            Case 72 : LookupTypeName = KEEPALIVE_ACK._Name
-            Case 64 : LookupTypeName = ENABLE_EVENTS_AND_REPORTS._Name
-            Case 100 : LookupTypeName = ERROR_MESSAGE._Name
-            Case 46 : LookupTypeName = GET_SUPPORTED_VERSION._Name
-            Case 56 : LookupTypeName = GET_SUPPORTED_VERSION_RESPONSE._Name
+            Case GET_REPORT._Type : LookupTypeName = GET_REPORT._Name
+            Case RO_ACCESS_REPORT._Type : LookupTypeName = RO_ACCESS_REPORT._Name
+            Case READER_EVENT_NOTIFICATION._Type : LookupTypeName = READER_EVENT_NOTIFICATION._Name
+            Case KEEPALIVE._Type : LookupTypeName = KEEPALIVE._Name
+            Case KEEPALIVE_ACK._Type : LookupTypeName = KEEPALIVE_ACK._Name
+            Case ENABLE_EVENTS_AND_REPORTS._Type : LookupTypeName = ENABLE_EVENTS_AND_REPORTS._Name
+            Case ERROR_MESSAGE._Type : LookupTypeName = ERROR_MESSAGE._Name
+            Case GET_SUPPORTED_VERSION._Type : LookupTypeName = GET_SUPPORTED_VERSION._Name
+            Case GET_SUPPORTED_VERSION_RESPONSE._Type : LookupTypeName = GET_SUPPORTED_VERSION_RESPONSE._Name
             Case Else : LookupTypeName = Nothing
         End Select
     End Function
@@ -99,8 +99,8 @@ Public NotInheritable Class MessageFactory
         ' Only the low 10 bits of the first word are examined here. The reader must still be at
         ' the message start afterwards, because each constructor below re-reads and checks the
         ' full header through ParseFrom.
-        Dim t As UInt16 = Message.PeekMessageType(b)
-        Select Case t
+        Dim Type As UInt16 = Message.PeekMessageType(b)
+        Select Case Type
             'LLRP 1.0.1 Messages
             'System Information
             Case GET_READER_CAPABILITIES._Type : m = New GET_READER_CAPABILITIES(b)
@@ -163,16 +163,16 @@ Public NotInheritable Class MessageFactory
     Private Shared Function ParseCustomMessage(ByVal b As BinaryReader) As CUSTOM_MESSAGE
         ' Default to UNKNOWN_CUSTOM_MESSAGE if there's no
         ' custom parser registered.
-        Dim m As CUSTOM_MESSAGE = Nothing
+        Dim CustomMessage As CUSTOM_MESSAGE = Nothing
         ' The registered parser is tried first. A Nothing result falls through to the default.
         If mParseCustomMessageDelegate IsNot Nothing Then
-            m = mParseCustomMessageDelegate(b)
+            CustomMessage = mParseCustomMessageDelegate(b)
         End If
-        If m Is Nothing Then
-            m = New UNKNOWN_CUSTOM_MESSAGE(b)
+        If CustomMessage Is Nothing Then
+            CustomMessage = New UNKNOWN_CUSTOM_MESSAGE(b)
         End If
 
-        Return m
+        Return CustomMessage
     End Function
 End Class
 
@@ -288,12 +288,12 @@ End Class
         Inherits System.IO.StringWriter
         Public Sub New(ByVal sb As System.Text.StringBuilder, ByVal e As System.Text.Encoding)
             MyBase.New(sb)
-            ENCODING_INSTANCE = e
+            mEncoding = e
         End Sub
-        Private ENCODING_INSTANCE As System.Text.Encoding
+        Private mEncoding As System.Text.Encoding
         Public Overrides ReadOnly Property Encoding() As System.Text.Encoding
             Get
-                Return ENCODING_INSTANCE
+                Return mEncoding
             End Get
         End Property
     End Class
@@ -330,12 +330,12 @@ End Class
         If BytesRemaining < HeaderSize Then Throw New Exception("Parse Error: not enough bytes!")
 
         'read & parse header
-        Dim tmp16 As UInt16 = br.ReadUInt16() '2 bytes  
+        Dim HeaderWord As UInt16 = br.ReadUInt16() '2 bytes  
         ' Bits 13 to 15 of the first word hold the reserved field. Any nonzero value is rejected.
-        Dim Reserved As Byte = CType((tmp16 >> 13) And &H7, Byte) '1 byte  0: 1 bit
+        Dim Reserved As Byte = CType((HeaderWord >> 13) And &H7, Byte) '1 byte  0: 1 bit
         If Reserved <> 0 Then Throw New Exception(String.Format("Parse Error: Non-Default Reserved field ({0} instead of {1}) found!", Reserved, 0))
-        Dim Version As Byte = CType((tmp16 >> 10) And &H7, Byte)  '1 byte  1: 3 bits
-        Dim Type As UInt16 = CUShort(tmp16 >> 0 And &H3FF)        '2 byte  4: 10 bits
+        Dim Version As Byte = CType((HeaderWord >> 10) And &H7, Byte)  '1 byte  1: 3 bits
+        Dim Type As UInt16 = CUShort(HeaderWord >> 0 And &H3FF)        '2 byte  4: 10 bits
         ' A reader positioned on a different message type fails here, not later in the body parse.
         If Type <> Me.Type Then Throw New Exception(String.Format("Parse Error: Wrong Message Type ({0} instead of {1})!", Type, Me.Type))
 
@@ -357,13 +357,13 @@ End Class
     ''' 1.
     ''' </summary>
     Protected Sub EncodeHeaderInto(ByVal bw As BinaryWriter)
-        Dim tmp16 As UInt16 = 0
-        tmp16 = tmp16 Or ((mReserved And &H7US) << 13) 'Big Endian  '1 byte  0: 1 bit
-        tmp16 = tmp16 Or ((mVersion And &H7US) << 10)  'Big Endian  '1 byte  1: 3 bits
-        tmp16 = tmp16 Or ((Type And &H3FFUS) << 0)    'Big Endian  '1 byte  4: 10 bits
-        bw.Write(CType(tmp16, UInt16))                              '2 bytes  
-        bw.Write(CType(Length, UInt32))                             '4 bytes
-        bw.Write(CType(mMessageID, UInt32))                         '4 bytes
+        Dim HeaderWord As UInt16 = 0
+        HeaderWord = HeaderWord Or ((mReserved And &H7US) << 13) 'Big Endian  '1 byte  0: 1 bit
+        HeaderWord = HeaderWord Or ((mVersion And &H7US) << 10)  'Big Endian  '1 byte  1: 3 bits
+        HeaderWord = HeaderWord Or ((Type And &H3FFUS) << 0)    'Big Endian  '1 byte  4: 10 bits
+        bw.Write(HeaderWord)                              '2 bytes  
+        bw.Write(Length)                             '4 bytes
+        bw.Write(mMessageID)                         '4 bytes
     End Sub
 
     Protected Friend Shared Function PeekMessageType(ByVal br As BinaryReader) As UInt16
@@ -375,18 +375,18 @@ End Class
     ''' </summary>
     Protected Friend Shared Sub PeekMessageInfo(ByVal br As BinaryReader, ByRef Reserved As Byte, ByRef Version As Byte, ByRef Type As UInt16, ByRef Length As UInt32, ByRef MessageID As UInt32)
         If br.BytesRemaining < HeaderSize Then Throw New Exception("Parse Error: not enough bytes!")
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
 
         'peek and parse header
-        Dim tmp16 As UInt16 = br.ReadUInt16() '2 bytes
-        Reserved = CType((tmp16 >> 13) And &H7, Byte) '1 byte  0: 1 bit
-        Version = CType((tmp16 >> 10) And &H7, Byte)  '1 byte  1: 3 bits
-        Type = CType(tmp16 >> 0 And &H3FF, UInt16)    '2 byte  4: 10 bit
+        Dim HeaderWord As UInt16 = br.ReadUInt16() '2 bytes
+        Reserved = CType((HeaderWord >> 13) And &H7, Byte) '1 byte  0: 1 bit
+        Version = CType((HeaderWord >> 10) And &H7, Byte)  '1 byte  1: 3 bits
+        Type = CType(HeaderWord >> 0 And &H3FF, UInt16)    '2 byte  4: 10 bit
 
         Length = br.ReadUInt32()
         MessageID = br.ReadUInt32()
 
-        br.Position = p
+        br.Position = StartPosition
     End Sub
 
     Protected Friend Shared Function ParseParameters(ByVal br As BinaryReader, ByVal Count As Int64) As List(Of Parameter)
@@ -513,26 +513,26 @@ Public Class GET_READER_CAPABILITIES : Inherits Message
     End Property
     Public Overrides ReadOnly Property DataSize() As UInt32
         Get
-            Dim tSubParams As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
+            Dim SubParametersSize As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
 
-            DataSize = CType(1 + tSubParams, UInt16)
+            DataSize = CType(1 + SubParametersSize, UInt16)
         End Get
     End Property
     Protected Friend Sub New(ByVal br As BinaryReader)
         ParseFrom(br)
     End Sub
     ''' <summary>
-    ''' n is the number of bytes left for sub-parameters after the fixed field. For example, a
+    ''' SubParametersSize is the number of bytes left for sub-parameters after the fixed field. For example, a
     ''' DataSize of 9 leaves 8 bytes for ParseAll.
     ''' </summary>
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt32)
         'parse fixed fields enumeration
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
         RequestedData = CType(br.ReadByte, GetReaderCapabilitiesRequestedData)
         '"numRemainingBytes"? (required in parse functions....more of a c-pointer way of doing things...old style)
-        Dim n As UInt32 = CType(DataSize - (br.Position - p), UInt32)
+        Dim SubParametersSize As UInt32 = CType(DataSize - (br.Position - StartPosition), UInt32)
         'parse sub-parameters.....until all of the bytes are read
-        SubParameters = ParameterFactory.ParseAll(br, n)
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
 
     End Sub
     Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
@@ -572,9 +572,9 @@ Public Class GET_READER_CAPABILITIES_RESPONSE : Inherits Message
     End Property
     Public Overrides ReadOnly Property DataSize() As UInt32
         Get
-            Dim tSubParams As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
+            Dim SubParametersSize As Int32 = Misc.SizeOf(Of Parameter)(SubParameters)
 
-            DataSize = CType(Misc.SizeOf(LLRPStatus) + tSubParams, UInt16)
+            DataSize = CType(Misc.SizeOf(LLRPStatus) + SubParametersSize, UInt16)
         End Get
     End Property
     Protected Friend Sub New(ByVal br As BinaryReader)
@@ -586,11 +586,11 @@ Public Class GET_READER_CAPABILITIES_RESPONSE : Inherits Message
     ''' </summary>
     Protected Overrides Sub ParseDataFrom(ByVal br As BinaryReader, ByVal DataSize As UInt32)
         'parse sub-parameters.....until all of the bytes are read
-        Dim p As Int64 = br.Position
+        Dim StartPosition As Int64 = br.Position
         LLRPStatus = New LLRPStatus(br)
         '"numRemainingBytes"? (required in parse functions....more of a c-pointer way of doing things...old style)
-        Dim n As UInt32 = CType(DataSize - (br.Position - p), UInt32)
-        SubParameters = ParameterFactory.ParseAll(br, n)
+        Dim SubParametersSize As UInt32 = CType(DataSize - (br.Position - StartPosition), UInt32)
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
     Protected Overrides Sub EncodeDataInto(ByVal bw As BinaryWriter)
         'write out sub-parameters

@@ -91,7 +91,7 @@ Public Class KeepaliveSpec
     Protected Friend Const _Name As String = "KeepaliveSpec"
     Protected Friend Const _Type As UInt16 = 220
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
 
     Public KeepaliveTriggerType As KeepaliveTriggerType
     Public TimeInterval As UInt32
@@ -156,7 +156,7 @@ Public Class AntennaProperties
     Protected Friend Const _Type As UInt16 = 221
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Antenna_Connected'
     Public AntennaConnected As Boolean
     Public Reserved As Byte
@@ -227,7 +227,7 @@ Public Class AntennaConfiguration
     Protected Friend Const _Type As UInt16 = 222
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Antenna_ID'
     Public AntennaID As UInt16
     'SubParameters'
@@ -279,21 +279,21 @@ Public Class AntennaConfiguration
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
 
         AntennaID = br.ReadUInt16()
-        ' Bytes left for sub-parameters are DataSize minus what has been read since ss, which is 2
+        ' Bytes left for sub-parameters are DataSize minus what has been read since StartPosition, which is 2
         ' here. For example, DataSize 14 leaves 12. If DataSize were below 2 the difference would
         ' be negative and CUShort would throw.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        Dim subs = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        Dim SubParams = ParameterFactory.ParseAll(br, SubParametersSize)
         Dim idx As Integer = 0
         ' Sub-parameters are taken in stream order: at most one RFReceiver, then at most one
         ' RFTransmitter, then any number of inventory settings. idx advances past each group, so
         ' the order here must match the order EncodeDataInto writes.
-        RFReceiver = AddParameters(Of RFReceiver)(subs, idx, 0, 1) : idx += RFReceiver.Count
-        RFTransmitter = AddParameters(Of RFTransmitter)(subs, idx, 0, 1) : idx += RFTransmitter.Count
-        AirProtocolInventoryCommandSettings = AddParameters(Of AirProtocolInventoryCommandSettings)(subs, idx, 0, Int32.MaxValue) : idx += AirProtocolInventoryCommandSettings.Count
+        RFReceiver = AddParameters(Of RFReceiver)(SubParams, idx, 0, 1) : idx += RFReceiver.Count
+        RFTransmitter = AddParameters(Of RFTransmitter)(SubParams, idx, 0, 1) : idx += RFTransmitter.Count
+        AirProtocolInventoryCommandSettings = AddParameters(Of AirProtocolInventoryCommandSettings)(SubParams, idx, 0, Int32.MaxValue) : idx += AirProtocolInventoryCommandSettings.Count
     End Sub
 
     ''' <summary>
@@ -324,7 +324,7 @@ Public Class RFReceiver
     Protected Friend Const _Type As UInt16 = 223
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Receiver_Sensitivity'
     Public ReceiverSensitivity As UInt16 'Max Receiver Sensitivity is Defined via Get_Reader_Capabilities for this Reader.In addition —to the max receiver sensitivity, any reader supports a range of gains that can be used to reduce the actual sensitivity at the —antenna.This gain is specified in dB and lowest numerically valid value of 1, corresponding to no gain.'
 
@@ -380,7 +380,7 @@ Public Class RFTransmitter
     Protected Friend Const _Type As UInt16 = 224
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Hop_Table_ID'
     Public HopTableID As UInt16
     'Channel_Index'
@@ -448,7 +448,7 @@ Public Class GPIPortCurrentState
     Protected Friend Const _Type As UInt16 = 225
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'GPI_Port_Num
     Public GPIPortNum As UInt16
     'GPI_Config
@@ -526,7 +526,7 @@ Public Class EventsAndReports
     Protected Friend Const _Type As UInt16 = 226
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Hold_Events_and_Reports_Upon_Reconnect'
     Public HoldEventsAndReportsUponReconnect As Boolean
 
@@ -592,7 +592,7 @@ Public Class ROReportSpec
     Protected Friend Const _Type As UInt16 = 237
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'RO_Report_Trigger
     Public ROReportTrigger As ROReportTriggerType
 
@@ -639,14 +639,14 @@ Public Class ROReportSpec
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
 
         ROReportTrigger = br.ReadByte()
         N = br.ReadUInt16()
         ' DataSize minus the 3 bytes just read (trigger and N) gives the length of the
         ' sub-parameter list. For example, DataSize 3 leaves 0, an empty list.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        SubParameters = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
 
     Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -672,7 +672,7 @@ Public Class TagReportContentSelector
     Protected Friend Const _Type As UInt16 = 238
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Enable_ROSpec_ID
     Public EnableROSpecID As Boolean
     'Enable_Spec_Index
@@ -731,7 +731,7 @@ Public Class TagReportContentSelector
     End Sub
 
     Protected Overrides Sub ParseDataFrom(br As BinaryReader, DataSize As UInt16)
-        Dim ss = br.Position
+        Dim StartPosition = br.Position
         ' The ten flags are packed into one 16-bit word from bit 15 down to bit 6, in declaration
         ' order. The low 6 bits are Reserved. For example, only EnableROSpecID set gives &H8000,
         ' and all ten set gives &HFFC0.
@@ -749,8 +749,8 @@ Public Class TagReportContentSelector
         ' The reserved bits are kept so that decoding and re-encoding returns the same word.
         Reserved = (b >> 0) And &H3F
         ' What is left after the 2-byte flag word belongs to the generic sub-parameter list.
-        Dim ll = CUShort(DataSize - (br.Position - ss))
-        SubParameters = ParameterFactory.ParseAll(br, ll)
+        Dim SubParametersSize = CUShort(DataSize - (br.Position - StartPosition))
+        SubParameters = ParameterFactory.ParseAll(br, SubParametersSize)
     End Sub
 
     Protected Overrides Sub EncodeDataInto(bw As BinaryWriter)
@@ -799,7 +799,7 @@ Public Class AccessReportSpec
     Protected Friend Const _Type As UInt16 = 239
 
 
-    'Parameter ParametersestInfo From LLRP 1.0.1
+    'Fields as LLRP 1.0.1 defines them
     'Access_Report_Trigger
     Public AccessReportTrigger As AccessReportTriggerType
 
