@@ -72,7 +72,7 @@ Namespace RFID.EPCglobal.TDS
         Protected Sub New()
         End Sub
 
-        Protected Sub InitNonEPCTag(ByVal NumBits As Integer, ByVal UserData() As UShort)
+        Protected Sub InitUserMemoryTag(ByVal NumBits As Integer, ByVal UserData() As UShort)
             MyBase.InitUserEncoding(NumBits, UserData)
         End Sub
 
@@ -122,7 +122,7 @@ Namespace RFID.EPCglobal.TDS
         ''' </summary>
         ''' <param name="Factory">factory to unregister</param>
         ''' <remarks></remarks>
-        Public Shared Sub UnregisterNonEPCTagFactory(ByVal Factory As UserMemoryTagSubFactory)
+        Public Shared Sub Unregister(ByVal Factory As UserMemoryTagSubFactory)
             ' Removing a factory that was never registered does nothing.
             mUserMemoryTagFactories.Remove(Factory)
         End Sub
