@@ -359,15 +359,14 @@ Public Class SGTIN96
         If (RxMatch.Success = True) Then
             ' The pattern admits exactly four colons, so index 4 is the body. Its dot-separated
             ' parts are filter, company prefix, item reference and serial.
-            Dim Params As String = Uri.Split(":"c)(4)
-            Dim [ParamArray] As String() = Params.Split("."c)
-            FilterValue = CByte([ParamArray](0))
+            Dim BodyFields As String() = Uri.Split(":"c)(4).Split("."c)
+            FilterValue = CByte(BodyFields(0))
             ' The partition comes from the digit count of the prefix text, read before CULng drops
             ' its leading zeros. For example, "0614141" has 7 digits and gives partition 5.
-            PartitionValue = LookupPartitionValue([ParamArray](1).Length)
-            CompanyPrefix = CULng([ParamArray](1))
-            ItemReference = CULng([ParamArray](2))
-            SerialNumber = CULng([ParamArray](3))
+            PartitionValue = LookupPartitionValue(BodyFields(1).Length)
+            CompanyPrefix = CULng(BodyFields(1))
+            ItemReference = CULng(BodyFields(2))
+            SerialNumber = CULng(BodyFields(3))
         Else
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If
@@ -792,14 +791,13 @@ Public Class SSCC96
         Dim RxMatch As Match = Regex.Match(Uri, SSCC96.UriEPCTagEncodingRegexPattern)
         If (RxMatch.Success = True) Then
             ' Index 4 is the body; its dot-separated parts are filter, company prefix and serial.
-            Dim Params As String = Uri.Split(":"c)(4)
-            Dim [ParamArray] As String() = Params.Split("."c)
-            FilterValue = CByte([ParamArray](0))
+            Dim BodyFields As String() = Uri.Split(":"c)(4).Split("."c)
+            FilterValue = CByte(BodyFields(0))
             ' The partition comes from the prefix text length, taken before CULng drops its
             ' leading zeros.
-            PartitionValue = LookupPartitionValue([ParamArray](1).Length)
-            CompanyPrefix = CULng([ParamArray](1))
-            SerialNumber = CULng([ParamArray](2))
+            PartitionValue = LookupPartitionValue(BodyFields(1).Length)
+            CompanyPrefix = CULng(BodyFields(1))
+            SerialNumber = CULng(BodyFields(2))
         Else
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If

@@ -329,20 +329,20 @@ Namespace RFID.EPCglobal.TDS
         ''' </summary>
         ''' <returns>Tag data as numeric values in text format.</returns>
         Public Overrides Function GetGS1IdString() As String
-            Dim _CompanyPrefixLength As Integer = Me.CompanyPrefixLength
+            Dim CompanyPrefixLen As Integer = Me.CompanyPrefixLength
             ' The prefix and asset type digits always add up to 12. For example, a 7-digit prefix
             ' leaves 5 asset type digits.
-            Dim _AssetTypeLength As Integer = GRAI96.TotalDataDigits - Me.CompanyPrefixLength
+            Dim AssetTypeLen As Integer = GRAI96.TotalDataDigits - Me.CompanyPrefixLength
             Dim dataString As String = ""
 
             ' The digit count from the partition is added to the format string, so the width of
             ' the prefix text follows the partition.
-            dataString = Me.CompanyPrefix.ToString(DecryptString(49506) & _CompanyPrefixLength.ToString) & "."
+            dataString = Me.CompanyPrefix.ToString(DecryptString(49506) & CompanyPrefixLen.ToString) & "."
 
             ' Under partition 0 the asset type has no digits. The middle part is then empty, as in
             ' "123456789012..5", and ParseEPCTagUri reads that empty part as 0.
-            If _AssetTypeLength > 0 Then
-                dataString &= Me.AssetType.ToString(DecryptString(49506) & _AssetTypeLength.ToString)
+            If AssetTypeLen > 0 Then
+                dataString &= Me.AssetType.ToString(DecryptString(49506) & AssetTypeLen.ToString)
             End If
 
             ' The serial is written without a format, so it has no leading zeros, as the serial
@@ -419,30 +419,30 @@ Namespace RFID.EPCglobal.TDS
 
             ' Index 4 is the body only in the "urn:epc:tag:grai-96:body" form, which has four
             ' colons before the body.
-            Dim _uriPartsArray As String() = Uri.Split(New Char() {":"c})
+            Dim UriParts As String() = Uri.Split(New Char() {":"c})
             ' The body splits into filter, prefix, asset type and serial. The asset type part is
             ' empty when the prefix has 12 digits.
-            Dim _uriPartsArrayBody As String() = _uriPartsArray(4).Split(New Char() {"."c})
+            Dim BodyParts As String() = UriParts(4).Split(New Char() {"."c})
 
-            Dim s_FILTER_VALUE As Byte = CByte(_uriPartsArrayBody(0))
+            Dim FilterValue As Byte = CByte(BodyParts(0))
             ' The partition comes from the number of prefix digits, not from a digit in the URI.
             ' For example, 12 digits give partition 0 and 6 digits give partition 6.
-            Dim s_PARTITION_VALUE As Byte = GRAI96.LookupPartitionValue(_uriPartsArrayBody(1).Length)
-            Dim s_COMPANY_PREFIX As ULong = CULng(_uriPartsArrayBody(1))
-            Dim s_ASSET_TYPE As ULong
-            If _uriPartsArrayBody(2) = "" Then
-                s_ASSET_TYPE = 0
+            Dim PartitionValue As Byte = GRAI96.LookupPartitionValue(BodyParts(1).Length)
+            Dim CompanyPrefix As ULong = CULng(BodyParts(1))
+            Dim AssetType As ULong
+            If BodyParts(2) = "" Then
+                AssetType = 0
             Else
-                s_ASSET_TYPE = CULng(_uriPartsArrayBody(2))
+                AssetType = CULng(BodyParts(2))
             End If
             ' The serial pattern allows up to 12 digits, which can exceed MaxSerialNumber
             ' (274877906943). The pattern alone does not bound this value.
-            Dim s_SERIAL_NUMBER As ULong = CULng(_uriPartsArrayBody(3))
+            Dim SerialNumber As ULong = CULng(BodyParts(3))
 
             ' The ranges of the parsed values are checked by the property setters that the
             ' constructor calls.
-            Return New GRAI96(s_FILTER_VALUE, s_PARTITION_VALUE, s_COMPANY_PREFIX,
-                                s_ASSET_TYPE, s_SERIAL_NUMBER)
+            Return New GRAI96(FilterValue, PartitionValue, CompanyPrefix,
+                                AssetType, SerialNumber)
         End Function
 
         ''' <summary>

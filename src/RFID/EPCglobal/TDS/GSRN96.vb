@@ -330,15 +330,15 @@ Namespace RFID.EPCglobal.TDS
         ''' </summary>
         ''' <returns>Tag data as numeric values in text format.</returns>
         Public Overrides Function GetGS1IdString() As String
-            Dim _CompanyPrefixLength As Integer = Me.CompanyPrefixLength
+            Dim CompanyPrefixLen As Integer = Me.CompanyPrefixLength
             ' The prefix and service reference digits always add up to 17. For example, a 12-digit
             ' prefix leaves 5 digits, and a 6-digit prefix leaves 11.
-            Dim _ServiceReferenceLength As Integer = GSRN96.TotalDataDigits - Me.CompanyPrefixLength
+            Dim ServiceReferenceLen As Integer = GSRN96.TotalDataDigits - Me.CompanyPrefixLength
 
             ' The service reference always has at least 5 digits, so this method does not need the
             ' empty-part case that GRAI96 handles.
-            Return Me.CompanyPrefix.ToString(DecryptString(49506) & _CompanyPrefixLength.ToString) & "." &
-                   Me.ServiceReference.ToString(DecryptString(49506) & _ServiceReferenceLength.ToString)
+            Return Me.CompanyPrefix.ToString(DecryptString(49506) & CompanyPrefixLen.ToString) & "." &
+                   Me.ServiceReference.ToString(DecryptString(49506) & ServiceReferenceLen.ToString)
         End Function
 
         ''' <summary>
@@ -408,21 +408,21 @@ Namespace RFID.EPCglobal.TDS
 
             ' Index 4 is the body only in the "urn:epc:tag:gsrn-96:body" form, which has four
             ' colons before the body.
-            Dim _uriPartsArray As String() = Uri.Split(New Char() {":"c})
+            Dim UriParts As String() = Uri.Split(New Char() {":"c})
             ' The body splits into exactly three parts: filter, prefix and service reference.
-            Dim _uriPartsArrayBody As String() = _uriPartsArray(4).Split(New Char() {"."c})
+            Dim BodyParts As String() = UriParts(4).Split(New Char() {"."c})
 
-            Dim s_FILTER_VALUE As Byte = CByte(_uriPartsArrayBody(0))
+            Dim FilterValue As Byte = CByte(BodyParts(0))
             ' The partition comes from the number of prefix digits. For example, 12 digits give
             ' partition 0 and 6 digits give partition 6.
-            Dim s_PARTITION_VALUE As Byte = GSRN96.LookupPartitionValue(_uriPartsArrayBody(1).Length)
-            Dim s_COMPANY_PREFIX As ULong = CULng(_uriPartsArrayBody(1))
+            Dim PartitionValue As Byte = GSRN96.LookupPartitionValue(BodyParts(1).Length)
+            Dim CompanyPrefix As ULong = CULng(BodyParts(1))
             ' In UriEPCTagBodyRegexPattern the service reference length is tied to the prefix
             ' length, so the two always add up to 17 digits.
-            Dim s_SERVICE_REFERENCE As ULong = CULng(_uriPartsArrayBody(2))
+            Dim ServiceReference As ULong = CULng(BodyParts(2))
 
-            Dim result As EPCTag = New GSRN96(s_FILTER_VALUE, s_PARTITION_VALUE,
-                                                s_COMPANY_PREFIX, s_SERVICE_REFERENCE)
+            Dim result As EPCTag = New GSRN96(FilterValue, PartitionValue,
+                                                CompanyPrefix, ServiceReference)
 
             Return result
         End Function
