@@ -99,9 +99,9 @@ Namespace RFID.EPCglobal.TDS
       Get
         Dim Result As Integer = 0
         For I = mBitData.Length - 2 To 0 Step -1
-          Result += Count2(mBitData(I))
+          Result += CountBits(mBitData(I))
         Next
-        Return Result + Count2(CUShort(mBitData(mBitData.Length - 1) And mLastWordMask))
+        Return Result + CountBits(CUShort(mBitData(mBitData.Length - 1) And mLastWordMask))
       End Get
     End Property
 
@@ -233,8 +233,8 @@ Namespace RFID.EPCglobal.TDS
       ' Example with 20 bits: mShiftBits is 12. Bit 0 maps to word 1, bit 12. Bit 19 maps to word
       ' 0, bit 15.
       Dim WordNum As Integer = (mNumBits - 1 - BitNum) \ 16
-      Dim BitNum2 As Integer = (BitNum + mShiftBits) Mod 16
-      Dim BitMask As UInt16 = CUShort(1 << (BitNum2 And 15))
+      Dim BitInWord As Integer = (BitNum + mShiftBits) Mod 16
+      Dim BitMask As UInt16 = CUShort(1 << (BitInWord And 15))
       mBitData(WordNum) = mBitData(WordNum) Xor BitMask
     End Sub
 
@@ -257,8 +257,8 @@ Namespace RFID.EPCglobal.TDS
         Throw New IndexOutOfRangeException
       End If
       Dim WordNum As Integer = (mNumBits - 1 - BitNum) \ 16
-      Dim BitNum2 As Integer = (BitNum + mShiftBits) Mod 16
-      Dim BitMask As UInt16 = CUShort(1 << (BitNum2 And 15))
+      Dim BitInWord As Integer = (BitNum + mShiftBits) Mod 16
+      Dim BitMask As UInt16 = CUShort(1 << (BitInWord And 15))
       mBitData(WordNum) = mBitData(WordNum) And Not BitMask
     End Sub
 
@@ -282,8 +282,8 @@ Namespace RFID.EPCglobal.TDS
         Throw New IndexOutOfRangeException
       End If
       Dim WordNum As Integer = (mNumBits - 1 - BitNum) \ 16
-      Dim BitNum2 As Integer = (BitNum + mShiftBits) Mod 16
-      Dim BitMask As UInt16 = CUShort(1 << (BitNum2 And 15))
+      Dim BitInWord As Integer = (BitNum + mShiftBits) Mod 16
+      Dim BitMask As UInt16 = CUShort(1 << (BitInWord And 15))
       mBitData(WordNum) = mBitData(WordNum) Or BitMask
     End Sub
 
@@ -302,8 +302,8 @@ Namespace RFID.EPCglobal.TDS
         Throw New IndexOutOfRangeException
       End If
       Dim WordNum As Integer = (mNumBits - 1 - BitNum) \ 16
-      Dim BitNum2 As Integer = (BitNum + mShiftBits) Mod 16
-      Dim BitMask As UInt16 = CUShort(1 << (BitNum2 And 15))
+      Dim BitInWord As Integer = (BitNum + mShiftBits) Mod 16
+      Dim BitMask As UInt16 = CUShort(1 << (BitInWord And 15))
       Return ((mBitData(WordNum) And BitMask) <> 0)
     End Function
 
@@ -335,9 +335,9 @@ Namespace RFID.EPCglobal.TDS
       Dim NumBytes As Integer = (LastBit - FirstBit + 1) \ BitsPerByte
       Dim ByteArray(NumBytes - 1) As Byte
       For ByteNum = 0 To NumBytes - 1
-        Dim BitNum2 As Integer = LastBit - ByteNum * BitsPerByte
-        Dim BitNum1 As Integer = BitNum2 - BitsPerByte + 1
-        ByteArray(ByteNum) = CByte(GetBits(BitNum2, BitNum1))
+        Dim HighBit As Integer = LastBit - ByteNum * BitsPerByte
+        Dim LowBit As Integer = HighBit - BitsPerByte + 1
+        ByteArray(ByteNum) = CByte(GetBits(HighBit, LowBit))
       Next
       Return ByteArray
     End Function
@@ -379,9 +379,9 @@ Namespace RFID.EPCglobal.TDS
       ReDim Preserve ByteArray(NumBits \ BitsPerByte - 1)
       Dim NumBytes As Integer = ByteArray.Length
       For ByteNum = 0 To NumBytes - 1
-        Dim BitNum2 As Integer = LastBit - ByteNum * BitsPerByte
-        Dim BitNum1 As Integer = BitNum2 - BitsPerByte + 1
-        SetBits(BitNum2, BitNum1, ByteArray(ByteNum))
+        Dim HighBit As Integer = LastBit - ByteNum * BitsPerByte
+        Dim LowBit As Integer = HighBit - BitsPerByte + 1
+        SetBits(HighBit, LowBit, ByteArray(ByteNum))
       Next
       ' Example: bits 11 to 0 with 8 bits per byte write one byte to bits 11..4 and clear bits
       ' 3..0.
@@ -545,11 +545,11 @@ Namespace RFID.EPCglobal.TDS
     ''' <summary>
     ''' Hamming Weight(The number of nonzero digits within a numeral)
     ''' </summary>
-    Private Shared Function Count2(I As UInt16) As Integer
+    Private Shared Function CountBits(Value As UInt16) As Integer
       Dim Result As Integer = 0
       For J = 0 To 16 - 1
         Dim BitMask As UInt16 = CUShort(1 << (J And 15))
-        If (I And BitMask) <> 0 Then
+        If (Value And BitMask) <> 0 Then
           Result += 1
         End If
       Next
