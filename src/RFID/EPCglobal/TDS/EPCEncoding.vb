@@ -188,20 +188,20 @@ Namespace RFID.EPCglobal.TDS
                 Dim RawFields() As String = UriParts(3).Split("."c)
                 Dim EPCBits As Integer = Integer.Parse(RawFields(0))
                 ' Substring(1) drops the leading 'x'.
-                Dim EPCBitSet As EPCBitSet = EPCBitSet.ParseHex(RawFields(1).Substring(1))
+                Dim DataBits As EPCBitSet = EPCBitSet.ParseHex(RawFields(1).Substring(1))
                 ' The PC word count comes from the parsed hex, not from EPCBits. If the stated bit
                 ' size needs a different number of 16-bit words, the constructor throws.
-                Dim PControl As UInt16 = Functions.EncodeProtocolControl(EPCBitSet.NumWords, False, 0)
-                Dim EPCData() As UInt16 = EPCBitSet.GetWords()
+                Dim PControl As UInt16 = Functions.EncodeProtocolControl(DataBits.NumWords, False, 0)
+                Dim EPCData() As UInt16 = DataBits.GetWords()
                 Return New EPCEncoding(EPCBits, PControl, EPCData)
             ElseIf Regex.IsMatch(Uri, EPCEncoding.UriRawRegexPatternNonEPC) Then
                 Dim UriParts() As String = Uri.Split(":"c)
                 Dim RawFields() As String = UriParts(3).Split("."c)
                 Dim EPCBits As Integer = Integer.Parse(RawFields(0))
                 Dim AFI As Byte = Convert.ToByte(RawFields(1).Substring(1), 16)
-                Dim EPCBitSet As EPCBitSet = EPCBitSet.ParseHex(RawFields(2).Substring(1))
-                Dim PControl As UInt16 = Functions.EncodeProtocolControl(EPCBitSet.NumWords, True, AFI)
-                Dim EPCData() As UInt16 = EPCBitSet.GetWords()
+                Dim DataBits As EPCBitSet = EPCBitSet.ParseHex(RawFields(2).Substring(1))
+                Dim PControl As UInt16 = Functions.EncodeProtocolControl(DataBits.NumWords, True, AFI)
+                Dim EPCData() As UInt16 = DataBits.GetWords()
                 Return New EPCEncoding(EPCBits, PControl, EPCData)
             Else
                 Throw New EPCUriInvalidException("", Uri)

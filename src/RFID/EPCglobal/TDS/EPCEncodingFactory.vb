@@ -124,12 +124,12 @@ Namespace RFID.EPCglobal.TDS
 
         Public Shared Function TryConvertTagHexToEPCEncoding(TagHex As String) As EPCEncoding
             Try
-                Dim EPCMem As EPCEncoding = Nothing
-                ' The result of TryParseHex is ignored. EPCMem stays Nothing on failure, so
+                Dim EPCEnc As EPCEncoding = Nothing
+                ' The result of TryParseHex is ignored. EPCEnc stays Nothing on failure, so
                 ' Nothing signals an unparseable string.
-                EPCEncodingFactory.TryParseHex(TagHex, EPCMem)
+                EPCEncodingFactory.TryParseHex(TagHex, EPCEnc)
 
-                Return EPCMem
+                Return EPCEnc
             Catch ex As Exception
 
                 Return Nothing
@@ -143,9 +143,9 @@ Namespace RFID.EPCglobal.TDS
                 ' the hex parser.
                 Dim TagHexStr As String = Gen2PC.ToString("x4") + " " + EPCData.AsString("x4", "")
 
-                Dim EPCMem As EPCEncoding = Nothing
-                EPCEncodingFactory.TryParseHex(TagHexStr, EPCMem)
-                Return EPCMem
+                Dim EPCEnc As EPCEncoding = Nothing
+                EPCEncodingFactory.TryParseHex(TagHexStr, EPCEnc)
+                Return EPCEnc
             Catch
                 Return Nothing
             End Try
@@ -153,11 +153,11 @@ Namespace RFID.EPCglobal.TDS
 
         Public Shared Function ParseRawUri(Uri As String) As EPCEncoding
             Dim EPCEnc As EPCEncoding
-            Dim EPCEncScheme As EPCEncoding = Nothing
+            Dim RawEPCEnc As EPCEncoding = Nothing
             ' Two stages: first a generic EPCEncoding from the URI, then Create narrows it to the
             ' specific type.
-            If EPCEncoding.TryParseRawUri(Uri, EPCEncScheme) Then
-                EPCEnc = EPCEncodingFactory.Create(EPCEncScheme)
+            If EPCEncoding.TryParseRawUri(Uri, RawEPCEnc) Then
+                EPCEnc = EPCEncodingFactory.Create(RawEPCEnc)
             Else
                 Throw New ArgumentException(String.Format("{0} is not a URI EPC", Uri))
             End If
@@ -178,13 +178,13 @@ Namespace RFID.EPCglobal.TDS
         ''' EPCglobal tag URIs are tried before non-EPC ones.
         ''' </summary>
         Public Shared Function ParseTagUri(Uri As String) As EPCEncoding
-            Dim EPCTag1 As EPCTag = Nothing
-            If EPCTagFactory.TryParseUri(Uri, EPCTag1) Then
-                Return EPCTag1
+            Dim ParsedEPCTag As EPCTag = Nothing
+            If EPCTagFactory.TryParseUri(Uri, ParsedEPCTag) Then
+                Return ParsedEPCTag
             Else
-                Dim EPCNonTag1 As NonEPCTag = Nothing
-                If NonEPCTagFactory.TryParseUri(Uri, EPCNonTag1) Then
-                    Return EPCNonTag1
+                Dim ParsedNonEPCTag As NonEPCTag = Nothing
+                If NonEPCTagFactory.TryParseUri(Uri, ParsedNonEPCTag) Then
+                    Return ParsedNonEPCTag
                 Else
                     Throw New ArgumentException(String.Format("{0} is not a URI EPC", Uri))
                 End If

@@ -48,10 +48,10 @@ Namespace RFID.EPCglobal.TDS
             InitEPCMemory(Gen2PC, EPCData)
         End Sub
 
-        Public Sub New(EPCEncoding As EPCMemory)
+        Public Sub New(EPCMem As EPCMemory)
             ' Copying goes through InitEPCMemory, so the copy is checked the same way as new
             ' input.
-            InitEPCMemory(EPCEncoding.mProtocolControl, EPCEncoding.mEPCData)
+            InitEPCMemory(EPCMem.mProtocolControl, EPCMem.mEPCData)
         End Sub
 
 
@@ -123,9 +123,9 @@ Namespace RFID.EPCglobal.TDS
         End Property
 
         Public Function GetEPCDataAsBytes() As Byte()
-            Dim reader As New Utility.ByteWriter
-            reader.Write(GetEPCData)
-            Return reader.Data
+            Dim writer As New Utility.ByteWriter
+            writer.Write(GetEPCData)
+            Return writer.Data
         End Function
 
         Public Function GetEPCData() As UInt16()
@@ -134,10 +134,10 @@ Namespace RFID.EPCglobal.TDS
         End Function
 
         Public Function GetFullDataAsBytes() As Byte()
-            Dim reader As New Utility.ByteWriter
-            reader.Write(mProtocolControl)
-            reader.Write(mEPCData)
-            Return reader.Data
+            Dim writer As New Utility.ByteWriter
+            writer.Write(mProtocolControl)
+            writer.Write(mEPCData)
+            Return writer.Data
         End Function
 
         Public Function GetFullData() As UInt16()
@@ -225,11 +225,11 @@ Namespace RFID.EPCglobal.TDS
 
         Public Shared Function ParseBinary(Str As String) As EPCMemory
             If Regex.IsMatch(Str, BinRegexPattern) Then
-                Dim epcEncoding As EPCBitSet = EPCBitSet.ParseBinary(Str)
+                Dim bits As EPCBitSet = EPCBitSet.ParseBinary(Str)
                 ' Parsed text carries no PC, so one is built from the bit set's word count with
                 ' False and 0 as the other arguments.
-                Dim gen2PC As UInt16 = Functions.EncodeProtocolControl(epcEncoding.NumWords, False, 0)
-                Return New EPCMemory(gen2PC, epcEncoding.GetWords)
+                Dim gen2PC As UInt16 = Functions.EncodeProtocolControl(bits.NumWords, False, 0)
+                Return New EPCMemory(gen2PC, bits.GetWords)
             Else
                 Throw New ArgumentException("Invalid Binary String")
             End If
@@ -251,9 +251,9 @@ Namespace RFID.EPCglobal.TDS
             ' The short pattern has no separator, so it is tried first and any string with one
             ' falls through to the long form.
             If Regex.IsMatch(HexString, HexRegexPatternShort) Then
-                Dim epcEncoding As EPCBitSet = EPCBitSet.ParseHex(HexString)
-                Dim gen2PC As UInt16 = Functions.EncodeProtocolControl(epcEncoding.NumWords, False, 0)
-                Return New EPCMemory(gen2PC, epcEncoding.GetWords)
+                Dim bits As EPCBitSet = EPCBitSet.ParseHex(HexString)
+                Dim gen2PC As UInt16 = Functions.EncodeProtocolControl(bits.NumWords, False, 0)
+                Return New EPCMemory(gen2PC, bits.GetWords)
             ElseIf Regex.IsMatch(HexString, HexRegexPatternLong) Then
                 ' The long pattern allows exactly one separator (a dot, the space of GetHexStringFull
                 ' or a dash), so the split always yields the PC part and the data part.
