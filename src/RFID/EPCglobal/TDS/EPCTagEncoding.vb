@@ -180,9 +180,9 @@ Namespace RFID.EPCglobal.TDS
 			' AFI goes into bits 7 to 0 only when the NSI toggle bit is set; otherwise those bits
 			' are 0. For example, 6 words with NSI set and AFI &HA2 give &H3000 Or &H100 Or &HA2 =
 			' &H31A2.
-			Dim afi1 As UInt16 = CUShort(IIf(NSIToggleBit, AFI, 0)) << 0
+			Dim afiBits As UInt16 = CUShort(IIf(NSIToggleBit, AFI, 0)) << 0
 
-			Return CType(epc Or umi Or xpcw1 Or nsi Or afi1, UInt16)
+			Return CType(epc Or umi Or xpcw1 Or nsi Or afiBits, UInt16)
 		End Function
 
 		Public Function GetNumWordsFromPC(ByVal PC As UInt16) As Integer

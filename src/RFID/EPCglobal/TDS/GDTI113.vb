@@ -350,13 +350,13 @@ Namespace RFID.EPCglobal.TDS
         End Function
 
         Public Shared Function DecodeSerialNumber(ByVal EncodedSerialNumber As ULong) As String
-            Dim Temp = EncodedSerialNumber.ToString()
+            Dim EncodedDigits = EncodedSerialNumber.ToString()
             ' Rejects any value whose first digit is not the 1 added by EncodeSerialNumber. A
             ' value of exactly 1 leaves an empty serial and fails the next check.
-            If String.IsNullOrEmpty(Temp) OrElse Temp.StartsWith("1") = False Then
+            If String.IsNullOrEmpty(EncodedDigits) OrElse EncodedDigits.StartsWith("1") = False Then
                 Throw New EPCFieldInvalidException(EncodingScheme, "Serial Number Indicator Digit", EncodedSerialNumber)
             End If
-            Dim SerialNumber = Temp.Substring(1)
+            Dim SerialNumber = EncodedDigits.Substring(1)
             If IsValidSerialNumber(SerialNumber) = False Then
                 Throw New EPCFieldInvalidException(EncodingScheme, "Serial Number", SerialNumber)
             End If

@@ -265,9 +265,9 @@ Public Class GIAI202
     End Function
 
     Public Function DecodeIndividualAssetReference(ByVal EncodedIndividualAssetReference() As Byte) As String
-        Dim tempIndividualAssetReference As String
+        Dim DecodedReference As String
         Try
-            tempIndividualAssetReference = DecodeGS1Alphanum(EncodedIndividualAssetReference)
+            DecodedReference = DecodeGS1Alphanum(EncodedIndividualAssetReference)
         Catch ex As Exception
             ' Any decoding failure is rewrapped with the raw bytes, so callers see one exception
             ' type for an unreadable field.
@@ -276,11 +276,11 @@ Public Class GIAI202
 
         ' Decoded text must also meet the length and character rules, so an empty result is
         ' rejected just like a decoding failure.
-        If Not Me.IsValidIndividualAssetReference(tempIndividualAssetReference) Then    ' See if IndividualAssetReference is within the valid range.
+        If Not Me.IsValidIndividualAssetReference(DecodedReference) Then    ' See if IndividualAssetReference is within the valid range.
             ' Invalid characters or length was out of range.
-            Throw New EPCFieldInvalidException(EncodingScheme, "IndividualAssetReference", tempIndividualAssetReference)
+            Throw New EPCFieldInvalidException(EncodingScheme, "IndividualAssetReference", DecodedReference)
         Else
-            Return tempIndividualAssetReference
+            Return DecodedReference
         End If
     End Function
 #End Region

@@ -395,18 +395,18 @@ Namespace RFID.EPCglobal.TDS
             End Function
 
             Public Overrides Function GetGS1IdString() As String
-                Dim CPrefixLength As Integer = Me.CompanyPrefixLength
-                Dim AssetTLength As Integer = TotalDataDigits - Me.CompanyPrefixLength
+                Dim CompanyPrefixLen As Integer = Me.CompanyPrefixLength
+                Dim AssetTypeLen As Integer = TotalDataDigits - Me.CompanyPrefixLength
 
                 ' Leading zeros pad the prefix to its partition's length, so the digit count, and
                 ' with it the partition, survives parsing this text again. For example, prefix
                 ' 614141 at partition 5 prints as "0614141".
-                Dim getgs1idstr As String = Me.CompanyPrefix.ToString("D" & CPrefixLength.ToString) & "."
+                Dim GS1Id As String = Me.CompanyPrefix.ToString("D" & CompanyPrefixLen.ToString) & "."
                 ' With a 12-digit prefix nothing is written here, which gives "prefix..serial" as
                 ' the parser expects.
-                If (AssetTLength > 0) Then getgs1idstr &= Me.AssetType.ToString("D" & AssetTLength.ToString)
-                getgs1idstr &= "." & Me.SerialNumber
-                Return getgs1idstr
+                If (AssetTypeLen > 0) Then GS1Id &= Me.AssetType.ToString("D" & AssetTypeLen.ToString)
+                GS1Id &= "." & Me.SerialNumber
+                Return GS1Id
             End Function
 
 

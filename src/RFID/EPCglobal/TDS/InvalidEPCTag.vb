@@ -16,12 +16,12 @@ Namespace RFID.EPCglobal.TDS
         ''' This holds the exception that made the tag invalid. It stays Nothing when no exception
         ''' was given.
         ''' </summary>
-        Private _ex As Exception
+        Private mException As Exception
 
         Public Sub New(NumBits As Integer, Header As Byte)
             MyBase.New(NumBits, Header)
 
-            Me._ex = Nothing
+            Me.mException = Nothing
         End Sub
 
         ''' <summary>
@@ -29,7 +29,7 @@ Namespace RFID.EPCglobal.TDS
         ''' </summary>
         Public ReadOnly Property ExMsg As String
             Get
-                Return If(Me._ex IsNot Nothing, Me._ex.Message, Nothing)
+                Return If(Me.mException IsNot Nothing, Me.mException.Message, Nothing)
             End Get
         End Property
 
@@ -159,9 +159,9 @@ Namespace RFID.EPCglobal.TDS
         Protected Friend Sub New(NumBits As Integer, Gen2PC As UShort, EPCData As UShort(), ByVal ex As Exception)
             ' The exception is stored only after InitEPCTag returns, so ExMsg reads Nothing for
             ' the whole time initialization runs.
-            Me._ex = Nothing
+            Me.mException = Nothing
             Me.InitEPCTag(NumBits, Gen2PC, EPCData)
-            Me._ex = ex
+            Me.mException = ex
         End Sub
 
         Protected Overrides ReadOnly Property _EncodingScheme() As String
