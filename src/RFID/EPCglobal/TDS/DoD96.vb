@@ -123,10 +123,10 @@ Public Class DoD96
     Public Property FilterValue As Byte
         Get
             Return CByte(
-                Me.GetEPCField("Filter", 87, 84, &H0UL, &HFUL))
+                Me.GetEPCField("Filter", 87, 84, MinFilterValue, MaxFilterValue))
         End Get
         Set(ByVal value As Byte)
-            Me.SetEPCField("Filter", 87, 84, &H0UL, &HFUL, CULng(value))
+            Me.SetEPCField("Filter", 87, 84, MinFilterValue, MaxFilterValue, CULng(value))
         End Set
     End Property
 
@@ -149,10 +149,10 @@ Public Class DoD96
     Public Property SerialNumber As ULong
         Get
             ' The serial is the lowest 36 bits.
-            Return Me.GetEPCField("Serial_Number", 35, 0, &H0UL, MaxSerialNumber)
+            Return Me.GetEPCField("Serial_Number", 35, 0, MinSerialNumber, MaxSerialNumber)
         End Get
         Set(ByVal value As ULong)
-            Me.SetEPCField("Serial_Number", 35, 0, &H0UL, MaxSerialNumber, value)
+            Me.SetEPCField("Serial_Number", 35, 0, MinSerialNumber, MaxSerialNumber, value)
         End Set
     End Property
 
@@ -219,8 +219,8 @@ Public Class DoD96
     Public Shared Function IsValidGovtManagedIdentifier(ByVal GovtManagedIdentifier As String) As Boolean
         ' Length is checked before trimming, so a five-character code with one padding space still
         ' passes.
-        If GovtManagedIdentifier.Length < 5 Then Return False
-        If GovtManagedIdentifier.Length > 6 Then Return False
+        If GovtManagedIdentifier.Length < CAGECodeLength Then Return False
+        If GovtManagedIdentifier.Length > MaxGovtManagedIdentifierLength Then Return False
 
         Return IsValidCAGECode(GovtManagedIdentifier.Trim())
     End Function
@@ -243,12 +243,12 @@ Public Class DoD96
                 Nothing, "Missing decoding.")
         End If
         ' Exactly six bytes are accepted: one pad character plus the five-character code.
-        If CAGECodeEncoding.Length < 6 Then
+        If CAGECodeEncoding.Length < MaxGovtManagedIdentifierLength Then
             Throw New EPCFieldInvalidException(
                 "usdod-96", "Govt_Managed_Identifier",
                 CAGECodeEncoding, "Incomplete decoding.")
         End If
-        If CAGECodeEncoding.Length > 6 Then
+        If CAGECodeEncoding.Length > MaxGovtManagedIdentifierLength Then
             Throw New EPCFieldInvalidException(
                 "usdod-96", "Govt_Managed_Identifier",
                 CAGECodeEncoding, "Extended decoding.")
@@ -270,7 +270,7 @@ Public Class DoD96
         End If
 
         ' This skips the pad character and keeps the five-character code.
-        Dim CAGECode As String = CAGECodePad.Substring(1, 5)
+        Dim CAGECode As String = CAGECodePad.Substring(1, CAGECodeLength)
         If Not IsValidCAGECode(CAGECode) Then
             Throw New EPCFieldInvalidException(
                 "usdod-96", "Govt_Managed_Identifier",
@@ -302,12 +302,12 @@ Public Class DoD96
     End Property
     Protected Overrides ReadOnly Property _UriEPCTagType As String
         Get
-            Return "usdod-96"
+            Return UriEPCTagType
         End Get
     End Property
     Protected Overrides ReadOnly Property _UriPureIdType As String
         Get
-            Return "usdod"
+            Return UriPureIdType
         End Get
     End Property
 End Class

@@ -274,7 +274,7 @@ Namespace RFID.EPCglobal.TDS
 
 		Protected Overrides ReadOnly Property _EncodingScheme() As String
 			Get
-				Return "Non-EPC"
+				Return TagEncodingName
 			End Get
 		End Property
 
@@ -481,10 +481,10 @@ Namespace RFID.EPCglobal.TDS
 
 		Public Property FilterValue() As Byte
 			Get
-				Return GetEPCField("Filter", 186, 184, 0, 7)
+				Return GetEPCField("Filter", 186, 184, MinFilterValue, MaxFilterValue)
 			End Get
 			Set(ByVal value As Byte)
-				SetEPCField("Filter", 186, 184, 0, 7, value)
+				SetEPCField("Filter", 186, 184, MinFilterValue, MaxFilterValue, value)
 			End Set
 		End Property
 
@@ -492,7 +492,7 @@ Namespace RFID.EPCglobal.TDS
 			Get
 				' The partition occupies bits 183 to 181 and must be 0 to 6, the range of the size
 				' tables.
-				Return GetEPCField("Partition", 183, 181, 0, 6)
+				Return GetEPCField("Partition", 183, 181, MinPartitionValue, MaxPartitionValue)
 			End Get
 			Protected Set(ByVal value As Byte)
 				' Changing the partition moves the boundary between the prefix and reference
@@ -502,7 +502,7 @@ Namespace RFID.EPCglobal.TDS
 				If value = PartitionValue Then Return
 				Me.CompanyPrefix = 0
 				Me.LocationReference = 0
-				SetEPCField("Partition", 183, 181, 0, 6, value)
+				SetEPCField("Partition", 183, 181, MinPartitionValue, MaxPartitionValue, value)
 			End Set
 		End Property
 
@@ -510,10 +510,10 @@ Namespace RFID.EPCglobal.TDS
 			Get
 				' The prefix starts at bit 180 and runs down CompanyPrefixNumBits bits. For
 				' partition 5 that is 24 bits, 180 to 157, enough for its maximum of 9,999,999.
-				Return GetEPCField("Company Prefix", 180, 181 - CompanyPrefixNumBits(), 0, MaxCompanyPrefix)
+				Return GetEPCField("Company Prefix", 180, 181 - CompanyPrefixNumBits(), MinCompanyPrefix, MaxCompanyPrefix)
 			End Get
 			Set(ByVal value As ULong)
-				SetEPCField("Company Prefix", 180, 181 - CompanyPrefixNumBits(), 0, MaxCompanyPrefix, value)
+				SetEPCField("Company Prefix", 180, 181 - CompanyPrefixNumBits(), MinCompanyPrefix, MaxCompanyPrefix, value)
 			End Set
 		End Property
 
@@ -521,10 +521,10 @@ Namespace RFID.EPCglobal.TDS
 			Get
 				' The reference fills the rest of the 41 data bits down to bit 140. For partition
 				' 5 it is bits 156 to 140, 17 bits; for partition 0 it is the single bit 140.
-				Return GetEPCField("Location Reference", 180 - CompanyPrefixNumBits(), 140, 0, MaxLocationReference)
+				Return GetEPCField("Location Reference", 180 - CompanyPrefixNumBits(), 140, MinLocationReference, MaxLocationReference)
 			End Get
 			Set(ByVal value As ULong)
-				SetEPCField("Location Reference", 180 - CompanyPrefixNumBits(), 140, 0, MaxLocationReference, value)
+				SetEPCField("Location Reference", 180 - CompanyPrefixNumBits(), 140, MinLocationReference, MaxLocationReference, value)
 			End Set
 		End Property
 

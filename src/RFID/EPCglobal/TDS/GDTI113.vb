@@ -114,16 +114,16 @@ Namespace RFID.EPCglobal.TDS
             Get
                 ' Filter uses bits 104..102 and partition 101..99. The serial field below is bits
                 ' 57..0.
-                Return CByte(Me.GetEPCField("Filter Value", 104, 102, 0, 7))
+                Return CByte(Me.GetEPCField("Filter Value", 104, 102, MinFilterValue, MaxFilterValue))
             End Get
             Set(ByVal value As Byte)
-                Me.SetEPCField("Filter Value", 104, 102, 0, 7, value)
+                Me.SetEPCField("Filter Value", 104, 102, MinFilterValue, MaxFilterValue, value)
             End Set
         End Property
 
         Public Property PartitionValue As Byte
             Get
-                Return CByte(Me.GetEPCField("Partition Value", 101, 99, 0, 6))
+                Return CByte(Me.GetEPCField("Partition Value", 101, 99, MinPartitionValue, MaxPartitionValue))
             End Get
             Protected Set(ByVal value As Byte)
                 ' The old fields are zeroed under the old partition before the new one is written.
@@ -139,7 +139,7 @@ Namespace RFID.EPCglobal.TDS
                     '
                     Me.CompanyPrefix = 0
                     Me.DocumentType = 0
-                    Me.SetEPCField("Partition Value", 101, 99, 0, 6, value)
+                    Me.SetEPCField("Partition Value", 101, 99, MinPartitionValue, MaxPartitionValue, value)
                 End If
             End Set
         End Property
@@ -407,7 +407,7 @@ Namespace RFID.EPCglobal.TDS
         Protected Shared Sub VerifyPartitionValueIsInRange(ByVal PartitionValue As Integer)
             ' The range 0..6 matches the seven table entries. Checking before indexing raises a
             ' field exception rather than an index error.
-            If PartitionValue < 0 Or PartitionValue > 6 Then
+            If PartitionValue < MinPartitionValue Or PartitionValue > MaxPartitionValue Then
                 Throw New EPCFieldOutOfRangeException(EncodingScheme, "Partition Value", PartitionValue, MinPartitionValue, MaxPartitionValue)
             End If
         End Sub

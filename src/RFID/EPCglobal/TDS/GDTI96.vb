@@ -107,16 +107,16 @@ Namespace RFID.EPCglobal.TDS
         Public Property FilterValue() As Byte
             Get
                 ' Filter uses bits 87..85 and partition 84..82.
-                Return CByte(GetEPCField("Filter Value", 87, 85, &H0, &H7))
+                Return CByte(GetEPCField("Filter Value", 87, 85, MinFilterValue, MaxFilterValue))
             End Get
             Set(ByVal value As Byte)
-                SetEPCField("Filter Value", 87, 85, &H0, &H7, value)
+                SetEPCField("Filter Value", 87, 85, MinFilterValue, MaxFilterValue, value)
             End Set
         End Property
 
         Public Property PartitionValue As Byte
             Get
-                Return CByte(GetEPCField("Partition Value", 84, 82, 0, 6))
+                Return CByte(GetEPCField("Partition Value", 84, 82, MinPartitionValue, MaxPartitionValue))
             End Get
             Protected Set(ByVal value As Byte)
                 ' Zeroing runs under the old partition first. Both fields always span bits 81..41,
@@ -130,7 +130,7 @@ Namespace RFID.EPCglobal.TDS
                     '
                     Me.CompanyPrefix = 0
                     Me.DocumentType = 0
-                    SetEPCField("Partition Value", 84, 82, 0, 6, value)
+                    SetEPCField("Partition Value", 84, 82, MinPartitionValue, MaxPartitionValue, value)
                 End If
             End Set
         End Property
@@ -157,10 +157,10 @@ Namespace RFID.EPCglobal.TDS
 
         Public Property SerialNumber As ULong
             Get
-                Return GetEPCField("Serial Number", 40, 0, 0, MaxSerialNumber)
+                Return GetEPCField("Serial Number", 40, 0, MinSerialNumber, MaxSerialNumber)
             End Get
             Set(ByVal value As ULong)
-                SetEPCField("Serial Number", 40, 0, 0, MaxSerialNumber, value)
+                SetEPCField("Serial Number", 40, 0, MinSerialNumber, MaxSerialNumber, value)
             End Set
         End Property
 
@@ -357,7 +357,7 @@ Namespace RFID.EPCglobal.TDS
         Protected Shared Sub VerifyPartitionValueIsInRange(ByVal PartitionValue As Integer)
             ' The range 0..6 matches the seven table entries, so a field exception is raised
             ' before any index error.
-            If PartitionValue < 0 Or PartitionValue > 6 Then
+            If PartitionValue < MinPartitionValue Or PartitionValue > MaxPartitionValue Then
                 Throw New EPCFieldOutOfRangeException(EncodingScheme, "Partition Value", PartitionValue, MinPartitionValue, MaxPartitionValue)
             End If
         End Sub

@@ -76,7 +76,7 @@ Namespace RFID.EPCglobal.TDS
             ''' <param name="ObjectClass">The numeric Object Class</param>
             ''' <param name="SerialNumber">The numeric Serial Number</param>
             Public Sub New(ByVal GeneralManagerNumber As ULong, ByVal ObjectClass As ULong, ByVal SerialNumber As ULong)
-                MyBase.New(96, GID96.HeaderValue)
+                MyBase.New(GID96.EncodingLength, GID96.HeaderValue)
                 Me.GeneralManagerNumber = GeneralManagerNumber
                 Me.ObjectClass = ObjectClass
                 Me.SerialNumber = SerialNumber
@@ -88,10 +88,10 @@ Namespace RFID.EPCglobal.TDS
                 Get
                     ' The field is bits 87..60: 28 bits under the 8-bit header, above 24 bits of
                     ' object class and 36 bits of serial.
-                    Return GetEPCField("GeneralManagerNumber", 28 + GID96.ObjectClassBits + GID96.SerialNumberBits - 1, GID96.SerialNumberBits + GID96.ObjectClassBits, MinGeneralManagerNumber, MaxGeneralManagerNumber)
+                    Return GetEPCField("GeneralManagerNumber", GID96.GeneralManagerNumberBits + GID96.ObjectClassBits + GID96.SerialNumberBits - 1, GID96.SerialNumberBits + GID96.ObjectClassBits, MinGeneralManagerNumber, MaxGeneralManagerNumber)
                 End Get
                 Set(ByVal value As ULong)
-                    SetEPCField("GeneralManagerNumber", 28 + GID96.ObjectClassBits + GID96.SerialNumberBits - 1, GID96.SerialNumberBits + GID96.ObjectClassBits, MinGeneralManagerNumber, MaxGeneralManagerNumber, value)
+                    SetEPCField("GeneralManagerNumber", GID96.GeneralManagerNumberBits + GID96.ObjectClassBits + GID96.SerialNumberBits - 1, GID96.SerialNumberBits + GID96.ObjectClassBits, MinGeneralManagerNumber, MaxGeneralManagerNumber, value)
                 End Set
             End Property
 
@@ -479,7 +479,7 @@ Namespace RFID.EPCglobal.TDS
                 Return TotalDataDigits - CompanyPrefixLengthTable(PartitionValue)
             End Function
             Public Shared Function IsValidSerialNumber(ByVal SerialNumber As String) As Boolean
-                Return EPCTag.IsValidGS1Alphanum(SerialNumber) AndAlso (1 <= SerialNumber.Length And (SerialNumber.Length <= 16))
+                Return EPCTag.IsValidGS1Alphanum(SerialNumber) AndAlso (MinSerialNumberLength <= SerialNumber.Length And (SerialNumber.Length <= MaxSerialNumberLength))
             End Function
             ''' <summary>
             ''' Input is trimmed before it is validated. Surrounding spaces are dropped from the
@@ -499,7 +499,7 @@ Namespace RFID.EPCglobal.TDS
                 Dim EncodedSerial() As Byte = EPCglobal.TDS.EPCTag.EncodeGS1Alphanum(SerialNumber)
                 ' This pads the array to 16 bytes. ReDim Preserve fills the added elements with 0,
                 ' so a 3-character serial is followed by 13 zero bytes.
-                ReDim Preserve EncodedSerial(15)
+                ReDim Preserve EncodedSerial(MaxSerialNumberLength - 1)
                 Return EncodedSerial
             End Function
 
@@ -548,8 +548,8 @@ Namespace RFID.EPCglobal.TDS
             End Function
             Protected Shared Sub VerifyPartitionValueIsInRange(ByVal PartitionValue As Int32)
                 ' The 3-bit partition field can hold 7, but the tables have entries only for 0..6.
-                If (PartitionValue < 0 Or PartitionValue > 6) Then
-                    Throw New EPCFieldOutOfRangeException(EncodingScheme, "PartitionValue", PartitionValue, CType(0, Byte), CType(6, Byte))
+                If (PartitionValue < MinPartitionValue Or PartitionValue > MaxPartitionValue) Then
+                    Throw New EPCFieldOutOfRangeException(EncodingScheme, "PartitionValue", PartitionValue, MinPartitionValue, MaxPartitionValue)
                 End If
             End Sub
 

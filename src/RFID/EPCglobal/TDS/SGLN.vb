@@ -478,8 +478,8 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         ' Rejecting values outside 0..6 here means a bad partition raises
         ' EPCFieldOutOfRangeException. Without this check, the table lookups would raise an index
         ' error instead.
-        If (PartitionValue < 0 Or 6 < PartitionValue) Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, CByte(0), CByte(6))
+        If (PartitionValue < MinPartitionValue Or MaxPartitionValue < PartitionValue) Then
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
         End If
     End Sub
 
@@ -943,8 +943,8 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
     End Function
 
     Protected Shared Sub VerifyPartitionValueIsInRange(ByVal PartitionValue As Integer)
-        If (PartitionValue < 0 Or 6 < PartitionValue) Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, CByte(0), CByte(6))
+        If (PartitionValue < MinPartitionValue Or MaxPartitionValue < PartitionValue) Then
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
         End If
     End Sub
 
