@@ -96,26 +96,26 @@ Namespace RFID.EPCglobal.TDS
       ' Any exception from a scheme constructor is caught below and returned as an InvalidEPCTag,
       ' so bad payloads never throw out of this method.
       Try
-        ' These decimal values are the same headers as the hex values in GetEncodingScheme and
-        ' GetEncodingLength (48 = &H30); a new scheme needs a branch in all three.
+        ' These are the same headers as in GetEncodingScheme and GetEncodingLength; a new scheme
+        ' needs a branch in all three.
         Select Case SchemeByte
           ' Only the generic tags receive NumBits; each scheme class is built from the PC word and
           ' data alone.
-          Case 0 : Return New UnprogrammedEPCTag(NumBits, Gen2PC, EPCData)     ' Allow zero header. This is not compliant, but is useful.
-          Case 44 : Return New GDTI96(Gen2PC, EPCData)
-          Case 45 : Return New GSRN96(Gen2PC, EPCData)
-          Case 47 : Return New DoD96(Gen2PC, EPCData)
-          Case 48 : Return New SGTIN96(Gen2PC, EPCData)
-          Case 49 : Return New SSCC96(Gen2PC, EPCData)
-          Case 50 : Return New SGLN96(Gen2PC, EPCData)
-          Case 51 : Return New GRAI96(Gen2PC, EPCData)
-          Case 52 : Return New GIAI96(Gen2PC, EPCData)
-          Case 53 : Return New GID96(Gen2PC, EPCData)
-          Case 54 : Return New SGTIN198(Gen2PC, EPCData)
-          Case 55 : Return New GRAI170(Gen2PC, EPCData)
-          Case 56 : Return New GIAI202(Gen2PC, EPCData)
-          Case 57 : Return New SGLN195(Gen2PC, EPCData)
-          Case 58 : Return New GDTI113(Gen2PC, EPCData)
+          Case UnprogrammedEPCTag.HeaderValue : Return New UnprogrammedEPCTag(NumBits, Gen2PC, EPCData)     ' Allow zero header. This is not compliant, but is useful.
+          Case GDTI96.HeaderValue : Return New GDTI96(Gen2PC, EPCData)
+          Case GSRN96.HeaderValue : Return New GSRN96(Gen2PC, EPCData)
+          Case DoD96.HeaderValue : Return New DoD96(Gen2PC, EPCData)
+          Case SGTIN96.HeaderValue : Return New SGTIN96(Gen2PC, EPCData)
+          Case SSCC96.HeaderValue : Return New SSCC96(Gen2PC, EPCData)
+          Case SGLN96.HeaderValue : Return New SGLN96(Gen2PC, EPCData)
+          Case GRAI96.HeaderValue : Return New GRAI96(Gen2PC, EPCData)
+          Case GIAI96.HeaderValue : Return New GIAI96(Gen2PC, EPCData)
+          Case GID96.HeaderValue : Return New GID96(Gen2PC, EPCData)
+          Case SGTIN198.HeaderValue : Return New SGTIN198(Gen2PC, EPCData)
+          Case GRAI170.HeaderValue : Return New GRAI170(Gen2PC, EPCData)
+          Case GIAI202.HeaderValue : Return New GIAI202(Gen2PC, EPCData)
+          Case SGLN195.HeaderValue : Return New SGLN195(Gen2PC, EPCData)
+          Case GDTI113.HeaderValue : Return New GDTI113(Gen2PC, EPCData)
           ' Headers with no branch, such as 46, give an UndefinedEPCTag rather than an exception.
           Case Else : Return New UndefinedEPCTag(NumBits, Gen2PC, EPCData)
         End Select
@@ -237,21 +237,21 @@ Namespace RFID.EPCglobal.TDS
     ''' header value, use the <see cref="GetEncodingLength"/> method.</remarks>
     Public Shared Function GetEncodingScheme(ByVal Header As Byte) As String
       Select Case Header
-        Case &H33 : Return Localization._1030462
-        Case &H34 : Return Localization._1030457
-        Case &H35 : Return Localization._1030459
-        Case &H36 : Return Localization._1030469
-        Case &H37 : Return Localization._1030467
-        Case &H38 : Return Localization._1030470
-        Case &H39 : Return Localization._1030466
-        Case &H3A : Return Localization._1030458
-        Case &H0 : Return Localization._1030455
-        Case &H2C : Return Localization._1030461
-        Case &H2D : Return Localization._1030464
-        Case &H2F : Return Localization._1030369
-        Case &H30 : Return Localization._1030465
-        Case &H31 : Return Localization._1030463
-        Case &H32 : Return Localization._1030460
+        Case GRAI96.HeaderValue : Return Localization._1030462
+        Case GIAI96.HeaderValue : Return Localization._1030457
+        Case GID96.HeaderValue : Return Localization._1030459
+        Case SGTIN198.HeaderValue : Return Localization._1030469
+        Case GRAI170.HeaderValue : Return Localization._1030467
+        Case GIAI202.HeaderValue : Return Localization._1030470
+        Case SGLN195.HeaderValue : Return Localization._1030466
+        Case GDTI113.HeaderValue : Return Localization._1030458
+        Case UnprogrammedEPCTag.HeaderValue : Return Localization._1030455
+        Case GDTI96.HeaderValue : Return Localization._1030461
+        Case GSRN96.HeaderValue : Return Localization._1030464
+        Case DoD96.HeaderValue : Return Localization._1030369
+        Case SGTIN96.HeaderValue : Return Localization._1030465
+        Case SSCC96.HeaderValue : Return Localization._1030463
+        Case SGLN96.HeaderValue : Return Localization._1030460
         ' The fallback name for undefined headers is not among the names from GetEncodingSchemes.
         Case Else : Return Localization._1030471
       End Select
@@ -269,23 +269,23 @@ Namespace RFID.EPCglobal.TDS
       ' Each length matches the scheme class that Create picks for the header; for example, &H36 =
       ' 54 goes to SGTIN198, giving 198 bits, and every *96 class gives 96.
       Select Case Header
-        Case &H33 : Return 96
-        Case &H34 : Return 96
-        Case &H35 : Return 96
-        Case &H36 : Return 198
-        Case &H37 : Return 170
-        Case &H38 : Return 202
-        Case &H39 : Return 195
-        Case &H3A : Return 113
+        Case GRAI96.HeaderValue : Return GRAI96.EncodingLength
+        Case GIAI96.HeaderValue : Return GIAI96.EncodingLength
+        Case GID96.HeaderValue : Return GID96.EncodingLength
+        Case SGTIN198.HeaderValue : Return SGTIN198.EncodingLength
+        Case GRAI170.HeaderValue : Return GRAI170.EncodingLength
+        Case GIAI202.HeaderValue : Return GIAI202.EncodingLength
+        Case SGLN195.HeaderValue : Return SGLN195.EncodingLength
+        Case GDTI113.HeaderValue : Return GDTI113.EncodingLength
         ' The zero header maps to UnprogrammedEPCTag, which has no fixed length, so it shares -1
         ' with undefined headers.
-        Case &H0 : Return -1
-        Case &H2C : Return 96
-        Case &H2D : Return 96
-        Case &H2F : Return 96
-        Case &H30 : Return 96
-        Case &H31 : Return 96
-        Case &H32 : Return 96
+        Case UnprogrammedEPCTag.HeaderValue : Return -1
+        Case GDTI96.HeaderValue : Return GDTI96.EncodingLength
+        Case GSRN96.HeaderValue : Return GSRN96.EncodingLength
+        Case DoD96.HeaderValue : Return DoD96.EncodingLength
+        Case SGTIN96.HeaderValue : Return SGTIN96.EncodingLength
+        Case SSCC96.HeaderValue : Return SSCC96.EncodingLength
+        Case SGLN96.HeaderValue : Return SGLN96.EncodingLength
         Case Else : Return -1
       End Select
     End Function
@@ -293,7 +293,7 @@ Namespace RFID.EPCglobal.TDS
     Public Shared Function IsDefinedHeaderByte(ByVal Header As Byte) As Boolean
       ' Zero has to be tested on its own because its length is -1. With that test, "defined" means
       ' Create has a branch for the header other than UndefinedEPCTag.
-      Return Header = 0 OrElse GetEncodingLength(Header) >= 0
+      Return Header = UnprogrammedEPCTag.HeaderValue OrElse GetEncodingLength(Header) >= 0
     End Function
   End Class
 End Namespace
