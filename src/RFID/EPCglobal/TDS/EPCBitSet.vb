@@ -101,7 +101,7 @@ Namespace RFID.EPCglobal.TDS
         For I = mBitData.Length - 2 To 0 Step -1
           Result += CountBits(mBitData(I))
         Next
-        Return Result + CountBits(CUShort(mBitData(mBitData.Length - 1) And mLastWordMask))
+        Return Result + CountBits(mBitData(mBitData.Length - 1) And mLastWordMask)
       End Get
     End Property
 
@@ -171,9 +171,9 @@ Namespace RFID.EPCglobal.TDS
           ' Words are processed in ascending order so that word I + 1 is still unshifted when its
           ' top bits are carried into word I.
           For I = 0 To mBitData.Length - 1
-            mBitData(I) = CUShort(mBitData(I) << (ShiftBits And 15))
+            mBitData(I) = mBitData(I) << (ShiftBits And 15)
             If I < mBitData.Length - 1 Then
-              mBitData(I) = mBitData(I) Or CUShort(mBitData(I + 1) >> (16 - ShiftBits))
+              mBitData(I) = mBitData(I) Or (mBitData(I + 1) >> (16 - ShiftBits))
             End If
           Next
         End If
@@ -204,9 +204,9 @@ Namespace RFID.EPCglobal.TDS
           ' Words are processed in descending order so that word I - 1 is still unshifted when its
           ' low bits are carried into word I.
           For I = mBitData.Length - 1 To 0 Step -1
-            mBitData(I) = CUShort(mBitData(I) >> (ShiftBits And 15))
+            mBitData(I) = mBitData(I) >> (ShiftBits And 15)
             If I > 0 Then
-              mBitData(I) = mBitData(I) Or CUShort(mBitData(I - 1) << (16 - ShiftBits))
+              mBitData(I) = mBitData(I) Or (mBitData(I - 1) << (16 - ShiftBits))
             End If
           Next
         End If
@@ -220,9 +220,9 @@ Namespace RFID.EPCglobal.TDS
 
     Public Sub Flip()
       For I = mBitData.Length - 2 To 0 Step -1
-        mBitData(I) = CUShort(mBitData(I) Xor &HFFFFUS)
+        mBitData(I) = mBitData(I) Xor &HFFFFUS
       Next
-      mBitData(mBitData.Length - 1) = CUShort(mBitData(mBitData.Length - 1) Xor mLastWordMask)
+      mBitData(mBitData.Length - 1) = mBitData(mBitData.Length - 1) Xor mLastWordMask
     End Sub
 
 

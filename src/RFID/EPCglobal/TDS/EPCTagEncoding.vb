@@ -182,7 +182,7 @@ Namespace RFID.EPCglobal.TDS
 			' &H31A2.
 			Dim afiBits As UInt16 = CUShort(IIf(NSIToggleBit, AFI, 0)) << 0
 
-			Return CType(epc Or umi Or xpcw1 Or nsi Or afiBits, UInt16)
+			Return epc Or umi Or xpcw1 Or nsi Or afiBits
 		End Function
 
 		Public Function GetNumWordsFromPC(ByVal PC As UInt16) As Integer
@@ -191,15 +191,15 @@ Namespace RFID.EPCglobal.TDS
 		End Function
 
 		Public Function GetUMIBitFromPC(ByVal PC As UInt16) As Boolean
-			Return CInt((PC >> 10) And &H1) <> 0
+			Return ((PC >> 10) And &H1) <> 0
 		End Function
 
 		Public Function GetXPCW1IndBitFromPC(ByVal PC As UInt16) As Boolean
-			Return CInt((PC >> 9) And &H1) <> 0
+			Return ((PC >> 9) And &H1) <> 0
 		End Function
 
 		Public Function GetNSIToggleBitFromPC(ByVal PC As UInt16) As Boolean
-			Return CInt((PC >> 8) And &H1) <> 0
+			Return ((PC >> 8) And &H1) <> 0
 		End Function
 
 		Public Function GetAFIFromPC(ByVal PC As UInt16) As Byte
@@ -760,7 +760,7 @@ Namespace RFID.EPCglobal.TDS
 			' NullReferenceException here.
 			ExtensionComponent = ExtensionComponent.Trim
 			If Not IsValidExtensionComponent(ExtensionComponent) Then Throw New EPCFieldInvalidException(EncodingScheme, "Extension Component", ExtensionComponent)
-			Dim encoded As Byte() = CType(EncodeGS1Alphanum(ExtensionComponent), Byte())
+			Dim encoded As Byte() = EncodeGS1Alphanum(ExtensionComponent)
 			' Pads the encoding to exactly 20 bytes with zeros so it always spans the whole
 			' 140-bit field.
 			ReDim Preserve encoded(MaxExtensionComponentLength - 1)

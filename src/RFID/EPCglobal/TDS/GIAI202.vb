@@ -221,7 +221,7 @@ Public Class GIAI202
     End Function
 
     Public Shared Function GetMaxIndividualAssetReference(ByVal PartitionValue As Integer) As ULong
-        Return CType(1UL << GetIndividualAssetReferenceNumBits(PartitionValue), ULong) - 1UL
+        Return (1UL << GetIndividualAssetReferenceNumBits(PartitionValue)) - 1UL
     End Function
 
     Public Shared Function GetIndividualAssetReferenceNumBits(ByVal PartitionValue As Integer) As Integer

@@ -228,7 +228,7 @@ Public Class GIAI96
     Public Shared Function GetMaxIndividualAssetReference(ByVal PartitionValue As Integer) As ULong
         ' Partition 0 gives 42 bits and 4398046511103. Partition 6 gives 62 bits, which still fits
         ' a ULong shift.
-        Return CType(1UL << GetIndividualAssetReferenceNumBits(PartitionValue), ULong) - 1UL
+        Return (1UL << GetIndividualAssetReferenceNumBits(PartitionValue)) - 1UL
     End Function
 
     Public Shared Function GetIndividualAssetReferenceNumBits(ByVal PartitionValue As Integer) As Integer

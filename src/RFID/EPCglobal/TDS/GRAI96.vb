@@ -218,7 +218,7 @@ Namespace RFID.EPCglobal.TDS
                 ' The low bit is 82 minus the field width. For partition 0 the field is 40 bits
                 ' wide and uses bits 81..42. For partition 6 it is 20 bits wide and uses bits
                 ' 81..62.
-                Return CULng(GetEPCField(DecryptString(49444), 81, 82 - CInt(Me.CompanyPrefixNumBits), MinCompanyPrefix, MaxCompanyPrefix))
+                Return GetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix, value)
@@ -233,7 +233,7 @@ Namespace RFID.EPCglobal.TDS
                 ' The field starts just below the Company Prefix and always ends at bit 38. Its
                 ' width is 44 minus the prefix width: 4 bits for partition 0 and 24 bits for
                 ' partition 6.
-                Return CULng(GetEPCField(DecryptString(51806), 81 - Me.CompanyPrefixNumBits, 38, MinAssetType, MaxAssetType))
+                Return GetEPCField(DecryptString(51806), 81 - Me.CompanyPrefixNumBits, 38, MinAssetType, MaxAssetType)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(51806), 81 - Me.CompanyPrefixNumBits, 38, MinAssetType, MaxAssetType, value)
@@ -246,7 +246,7 @@ Namespace RFID.EPCglobal.TDS
         Public Property SerialNumber() As ULong
             Get
                 ' Bits 37..0 give 38 bits. MaxSerialNumber, 274877906943, equals 2^38 - 1.
-                Return CULng(GetEPCField(DecryptString(44950), 37, 0, MinSerialNumber, MaxSerialNumber))
+                Return GetEPCField(DecryptString(44950), 37, 0, MinSerialNumber, MaxSerialNumber)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(44950), 37, 0, MinSerialNumber, MaxSerialNumber, value)
@@ -457,7 +457,7 @@ Namespace RFID.EPCglobal.TDS
             ' Math.Pow returns a Double, and every power up to 10^12 is exact in a Double. A
             ' 12-digit prefix gives a maximum of 999999999999, which fits in 40 bits, whose limit
             ' is 1099511627775.
-            Return CULng(Math.Pow(10, CInt(GRAI96.GetCompanyPrefixLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GRAI96.GetCompanyPrefixLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>
@@ -500,7 +500,7 @@ Namespace RFID.EPCglobal.TDS
         Public Overloads Shared Function GetMaxAssetType(PartitionValue As Integer) As ULong
 
             ' Under partition 0 the asset type has 0 digits, so 10^0 - 1 makes the maximum 0.
-            Return CULng(Math.Pow(10, CInt(GRAI96.GetAssetTypeLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GRAI96.GetAssetTypeLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>

@@ -219,7 +219,7 @@ Namespace RFID.EPCglobal.TDS
             Get
                 ' The low bit is 82 minus the field width. For partition 0 the prefix uses bits
                 ' 81..42.
-                Return CULng(GetEPCField(DecryptString(49444), 81, 82 - CInt(Me.CompanyPrefixNumBits), MinCompanyPrefix, MaxCompanyPrefix))
+                Return GetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix, value)
@@ -235,7 +235,7 @@ Namespace RFID.EPCglobal.TDS
                 ' 0 gives 18 bits, whose limit of 262143 covers the 5-digit maximum of 99999.
                 ' Partition 6 gives 38 bits, whose limit of 274877906943 covers the 11-digit
                 ' maximum of 99999999999.
-                Return CULng(GetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference))
+                Return GetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference, value)
@@ -248,7 +248,7 @@ Namespace RFID.EPCglobal.TDS
         Public Property Unallocated() As ULong
             Get
                 ' The field is 24 bits wide, but its maximum is 0, so only 0 can be stored in it.
-                Return CULng(GetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated))
+                Return GetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated)
             End Get
             Protected Set(value As ULong)
                 SetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated, value)
@@ -437,7 +437,7 @@ Namespace RFID.EPCglobal.TDS
         Public Overloads Shared Function GetMaxCompanyPrefix(PartitionValue As Integer) As ULong
 
             ' Math.Pow returns a Double, and every power up to 10^12 is exact in a Double.
-            Return CULng(Math.Pow(10, CInt(GSRN96.GetCompanyPrefixLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GSRN96.GetCompanyPrefixLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>
@@ -481,7 +481,7 @@ Namespace RFID.EPCglobal.TDS
 
             ' Service reference lengths run from 5 to 11 digits, so 10^11 is the largest power
             ' used.
-            Return CULng(Math.Pow(10, CInt(GSRN96.GetServiceReferenceLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GSRN96.GetServiceReferenceLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>

@@ -873,7 +873,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         If (Not IsValidSerialNumber(SerialNumber)) Then
             Throw New EPCFieldInvalidException(EncodingScheme, LocalizedStrings.SerialNumber, SerialNumber)
         End If
-        Dim encodedSerialNumber() As Byte = CType(EncodeGS1Alphanum(SerialNumber), Byte())
+        Dim encodedSerialNumber() As Byte = EncodeGS1Alphanum(SerialNumber)
         ' Pads with zero bytes to exactly MaxSerialNumberLength (20) entries, so all 140 bits of
         ' the field are written.
         ReDim Preserve encodedSerialNumber(MaxSerialNumberLength - 1)
