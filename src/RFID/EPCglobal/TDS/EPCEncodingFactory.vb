@@ -14,8 +14,7 @@ Namespace RFID.EPCglobal.TDS
         ''' EPCMemory carries no explicit bit size, so the size is taken from the PC.
         ''' </summary>
         Public Shared Function Create(EPCMem As EPCMemory) As EPCEncoding
-            Dim EPCEnc As EPCEncoding = EPCEncodingFactory.Create(EPCMem.ProtocolControl, EPCMem.GetEPCData)
-            Return EPCEnc
+            Return EPCEncodingFactory.Create(EPCMem.ProtocolControl, EPCMem.GetEPCData)
         End Function
 
         ''' <summary>

@@ -371,9 +371,8 @@ Public Class SGTIN96
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If
 
-        Dim ReturnValue As EPCTag = New SGTIN96(FilterValue, PartitionValue, _
+        Return New SGTIN96(FilterValue, PartitionValue, _
             CompanyPrefix, ItemReference, SerialNumber)
-        Return ReturnValue
     End Function
 
 #Region "Static Members"
@@ -802,9 +801,8 @@ Public Class SSCC96
             Throw New EPCUriInvalidException(EncodingScheme, Uri)
         End If
 
-        Dim ReturnValue As EPCTag = New SSCC96(FilterValue, PartitionValue, _
+        Return New SSCC96(FilterValue, PartitionValue, _
             CompanyPrefix, SerialNumber)
-        Return ReturnValue
     End Function
 
 #Region "Static Members"

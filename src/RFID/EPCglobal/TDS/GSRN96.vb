@@ -421,10 +421,8 @@ Namespace RFID.EPCglobal.TDS
             ' length, so the two always add up to 17 digits.
             Dim ServiceReference As ULong = CULng(BodyParts(2))
 
-            Dim result As EPCTag = New GSRN96(FilterValue, PartitionValue,
-                                                CompanyPrefix, ServiceReference)
-
-            Return result
+            Return New GSRN96(FilterValue, PartitionValue,
+                              CompanyPrefix, ServiceReference)
         End Function
 
         ''' <summary>
