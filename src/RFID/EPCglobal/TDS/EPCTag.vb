@@ -3,8 +3,8 @@ Namespace RFID.EPCglobal.TDS
     Partial Public Class EPCTag
 
         Public Const UriSegDelimiter As String = ":"
-        Public Const HeaderSperator As String = "."
-        Public Const RegionSeperator As String = "."
+        Public Const FilterSeparator As String = "."
+        Public Const FieldSeparator As String = "."
         Public Const ENCODING_SCHEME_SEPARATOR As String = "."
         Public Const PURE_IDENTITY_URI_FIELD_SEPARATOR As String = "."
 

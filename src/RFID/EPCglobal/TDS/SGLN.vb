@@ -264,7 +264,7 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
 #Region " Instance Methods "
 
     Public Overrides Function GetEncodingString() As String
-        Return FilterValue.ToString & HeaderSperator & _
+        Return FilterValue.ToString & FilterSeparator & _
                GetGS1IdString()
     End Function
 
@@ -277,13 +277,13 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         locationReferenceStrLen = TotalDataDigits - Me.CompanyPrefixLength
         ' The "D" format left-pads with zeros to the partition's digit counts. For example,
         ' partition 5 with prefix 1234567 and location 89 gives "1234567", separator, "00089".
-        Dim returnString As String = Me.CompanyPrefix.ToString("D" & companyPrefixStrLen.ToString) & RegionSeperator
+        Dim returnString As String = Me.CompanyPrefix.ToString("D" & companyPrefixStrLen.ToString) & FieldSeparator
         ' At partition 0 the prefix takes all 12 digits and the location reference has no digits.
         ' The segment is then left empty, but both separators stay, e.g. "<12 digits><sep><sep>0".
         If (locationReferenceStrLen > 0) Then
             returnString = returnString & Me.LocationReference.ToString("D" & locationReferenceStrLen.ToString)
         End If
-        returnString = returnString & RegionSeperator & Me.ExtensionComponent.ToString
+        returnString = returnString & FieldSeparator & Me.ExtensionComponent.ToString
         Return returnString
     End Function
 
@@ -732,7 +732,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
 #Region " Instance Methods "
 
     Public Overrides Function GetEncodingString() As String
-        Return FilterValue.ToString & HeaderSperator & _
+        Return FilterValue.ToString & FilterSeparator & _
                GetGS1IdString()
     End Function
 
@@ -743,8 +743,8 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         Dim companyPrefixStrLen As Integer, itemReferenceStrLen As Integer
         companyPrefixStrLen = Me.CompanyPrefixLength
         itemReferenceStrLen = TotalDataDigits - Me.CompanyPrefixLength
-        Return Me.CompanyPrefix.ToString("D" & companyPrefixStrLen.ToString) & RegionSeperator & _
-               Me.ItemReference.ToString("D" & itemReferenceStrLen.ToString) & RegionSeperator & _
+        Return Me.CompanyPrefix.ToString("D" & companyPrefixStrLen.ToString) & FieldSeparator & _
+               Me.ItemReference.ToString("D" & itemReferenceStrLen.ToString) & FieldSeparator & _
                Me.SerialNumber
     End Function
 
