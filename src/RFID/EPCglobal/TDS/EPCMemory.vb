@@ -10,7 +10,7 @@ Namespace RFID.EPCglobal.TDS
     ''' Protocol Control Bit values from 0x0000 to 0x7FFF are EPCglobal tags. All others, PC bits
     ''' from 0x8000 up are ISO 15961 or ISO 15962 tags [pg. 8].
     ''' </remarks>
-    ''' <seealso cref="EPCBitSet">TallowSet</seealso>
+    ''' <seealso cref="EPCBitSet">EPCBitSet</seealso>
     <CLSCompliant(False)>
     <System.Diagnostics.DebuggerDisplay("{ToString(),nq}")>
     Public Class EPCMemory
