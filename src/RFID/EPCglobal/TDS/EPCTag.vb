@@ -11,7 +11,7 @@ Namespace RFID.EPCglobal.TDS
         ''' <summary>
         ''' Field labels used in the exceptions.
         ''' </summary>
-        Friend NotInheritable Class LocalizedStrings
+        Friend NotInheritable Class FieldLabels
             Public Const FilterValue As String = "Filter Value"
             Public Const PartitionValue As String = "Partition Value"
             Public Const CompanyPrefix As String = "Company Prefix"

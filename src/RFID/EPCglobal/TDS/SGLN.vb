@@ -108,14 +108,14 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
     Public Property FilterValue() As Byte
         Get
             ' Bits 95..88 hold the 8-bit header, so the 3-bit filter sits directly below it.
-            Return CByte(GetEPCField(LocalizedStrings.FilterValue, _
+            Return CByte(GetEPCField(FieldLabels.FilterValue, _
                                      87, _
                                      85, _
                                      MinFilterValue, _
                                      MaxFilterValue))
         End Get
         Set(ByVal Value As Byte)
-            SetEPCField(LocalizedStrings.FilterValue, _
+            SetEPCField(FieldLabels.FilterValue, _
                         87, _
                         85, _
                         MinFilterValue, _
@@ -127,7 +127,7 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
 
     Public Property PartitionValue() As Byte
         Get
-            Return CByte(GetEPCField(LocalizedStrings.PartitionValue, _
+            Return CByte(GetEPCField(FieldLabels.PartitionValue, _
                                      84, _
                                      82, _
                                      MinPartitionValue, _
@@ -148,7 +148,7 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
                 Me.CompanyPrefix = 0
                 Me.LocationReference = 0
 
-                SetEPCField(LocalizedStrings.PartitionValue, _
+                SetEPCField(FieldLabels.PartitionValue, _
                             84, _
                             82, _
                             MinPartitionValue, _
@@ -162,14 +162,14 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         Get
             ' The prefix starts just below the partition bits at 81 and is CompanyPrefixNumBits
             ' wide. At partition 0 that is bits 81..42.
-            Return GetEPCField(LocalizedStrings.CompanyPrefix, _
+            Return GetEPCField(FieldLabels.CompanyPrefix, _
                                81, _
                                82 - Me.CompanyPrefixNumBits, _
                                MinCompanyPrefix, _
                                MaxCompanyPrefix)
         End Get
         Set(ByVal Value As ULong)
-            SetEPCField(LocalizedStrings.CompanyPrefix, _
+            SetEPCField(FieldLabels.CompanyPrefix, _
                         81, _
                         82 - Me.CompanyPrefixNumBits, _
                         MinCompanyPrefix, _
@@ -182,14 +182,14 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         Get
             ' The reference fills the rest of bits 81..41. At partition 0 that is a single bit,
             ' 41.
-            Return GetEPCField(LocalizedStrings.LocationReference, _
+            Return GetEPCField(FieldLabels.LocationReference, _
                                81 - CompanyPrefixNumBits, _
                                41, _
                                MinLocationReference, _
                                MaxLocationReference)
         End Get
         Set(ByVal Value As ULong)
-            SetEPCField(LocalizedStrings.LocationReference, _
+            SetEPCField(FieldLabels.LocationReference, _
                         81 - CompanyPrefixNumBits, _
                         41, _
                         MinLocationReference, _
@@ -203,14 +203,14 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         Get
             ' Bits 40..0 are 41 bits. 2^41 = 2,199,023,255,552, which covers
             ' MaxExtensionComponent.
-            Return GetEPCField(LocalizedStrings.ExtensionComponent, _
+            Return GetEPCField(FieldLabels.ExtensionComponent, _
                                40, _
                                0, _
                                MinExtensionComponent, _
                                MaxExtensionComponent)
         End Get
         Set(ByVal Value As ULong)
-            SetEPCField(LocalizedStrings.ExtensionComponent, _
+            SetEPCField(FieldLabels.ExtensionComponent, _
                         40, _
                         0, _
                         MinExtensionComponent, _
@@ -479,7 +479,7 @@ Public Class SGLN96 : Inherits EPCTag : Implements IComparable(Of SGLN96), IEqua
         ' EPCFieldOutOfRangeException. Without this check, the table lookups would raise an index
         ' error instead.
         If (PartitionValue < MinPartitionValue Or MaxPartitionValue < PartitionValue) Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, FieldLabels.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
         End If
     End Sub
 
@@ -577,14 +577,14 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
     Public Property FilterValue() As Byte
         Get
             ' Bits 197..190 hold the 8-bit header, so the 3-bit filter sits directly below it.
-            Return CByte(GetEPCField(LocalizedStrings.FilterValue, _
+            Return CByte(GetEPCField(FieldLabels.FilterValue, _
                                      189, _
                                      187, _
                                      MinFilterValue, _
                                      MaxFilterValue))
         End Get
         Set(ByVal Value As Byte)
-            SetEPCField(LocalizedStrings.FilterValue, _
+            SetEPCField(FieldLabels.FilterValue, _
                         189, _
                         187, _
                         MinFilterValue, _
@@ -596,7 +596,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
 
     Public Property PartitionValue() As Byte
         Get
-            Return CByte(GetEPCField(LocalizedStrings.PartitionValue, _
+            Return CByte(GetEPCField(FieldLabels.PartitionValue, _
                                      186, _
                                      184, _
                                      MinPartitionValue, _
@@ -617,7 +617,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
                 Me.CompanyPrefix = 0
                 Me.ItemReference = 0
 
-                SetEPCField(LocalizedStrings.PartitionValue, _
+                SetEPCField(FieldLabels.PartitionValue, _
                             186, _
                             184, _
                             MinPartitionValue, _
@@ -631,14 +631,14 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         Get
             ' The prefix starts just below the partition bits at 183 and is CompanyPrefixNumBits
             ' wide. At partition 0 that is bits 183..144.
-            Return GetEPCField(LocalizedStrings.CompanyPrefix, _
+            Return GetEPCField(FieldLabels.CompanyPrefix, _
                                183, _
                                184 - Me.CompanyPrefixNumBits, _
                                MinCompanyPrefix, _
                                MaxCompanyPrefix)
         End Get
         Set(ByVal Value As ULong)
-            SetEPCField(LocalizedStrings.CompanyPrefix, _
+            SetEPCField(FieldLabels.CompanyPrefix, _
                         183, _
                         184 - Me.CompanyPrefixNumBits, _
                         MinCompanyPrefix, _
@@ -651,14 +651,14 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         Get
             ' The item reference fills the rest of bits 183..140. At partition 0 that is 4 bits,
             ' 143..140.
-            Return GetEPCField(LocalizedStrings.ItemReference, _
+            Return GetEPCField(FieldLabels.ItemReference, _
                                183 - CompanyPrefixNumBits, _
                                140, _
                                MinItemReference, _
                                MaxItemReference)
         End Get
         Set(ByVal Value As ULong)
-            SetEPCField(LocalizedStrings.ItemReference, _
+            SetEPCField(FieldLabels.ItemReference, _
                         183 - CompanyPrefixNumBits, _
                         140, _
                         MinItemReference, _
@@ -670,14 +670,14 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
     Public Property SerialNumber() As String
         Get
             ' Bits 139..0 are 140 bits, which is 20 characters at 7 bits each.
-            Return GetEPCField(LocalizedStrings.SerialNumber, _
+            Return GetEPCField(FieldLabels.SerialNumber, _
                                139, _
                                0, _
                                7, _
                                AddressOf DecodeSerialNumber)
         End Get
         Set(ByVal Value As String)
-            SetEPCField(LocalizedStrings.SerialNumber, _
+            SetEPCField(FieldLabels.SerialNumber, _
                         139, _
                         0, _
                         7, _
@@ -871,7 +871,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         ' "A1". A Nothing argument fails here with NullReferenceException.
         SerialNumber = SerialNumber.Trim()
         If (Not IsValidSerialNumber(SerialNumber)) Then
-            Throw New EPCFieldInvalidException(EncodingScheme, LocalizedStrings.SerialNumber, SerialNumber)
+            Throw New EPCFieldInvalidException(EncodingScheme, FieldLabels.SerialNumber, SerialNumber)
         End If
         Dim encodedSerialNumber() As Byte = EncodeGS1Alphanum(SerialNumber)
         ' Pads with zero bytes to exactly MaxSerialNumberLength (20) entries, so all 140 bits of
@@ -887,12 +887,12 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
         Try
             decodedValue = DecodeGS1Alphanum(EncodedSerialNumber)
         Catch ex As Exception
-            Throw New EPCFieldInvalidException(EncodingScheme, LocalizedStrings.SerialNumberEncoding, EncodedSerialNumber)
+            Throw New EPCFieldInvalidException(EncodingScheme, FieldLabels.SerialNumberEncoding, EncodedSerialNumber)
         End Try
         ' A decoded string is still checked against the alphabet and the 1..20 length. An empty
         ' decode is rejected.
         If (Not IsValidSerialNumber(decodedValue)) Then
-            Throw New EPCFieldInvalidException(EncodingScheme, LocalizedStrings.SerialNumber, decodedValue)
+            Throw New EPCFieldInvalidException(EncodingScheme, FieldLabels.SerialNumber, decodedValue)
         End If
         Return decodedValue
     End Function
@@ -944,7 +944,7 @@ Public Class SGTIN198 : Inherits EPCTag : Implements IComparable(Of SGTIN198), I
 
     Protected Shared Sub VerifyPartitionValueIsInRange(ByVal PartitionValue As Integer)
         If (PartitionValue < MinPartitionValue Or MaxPartitionValue < PartitionValue) Then
-            Throw New EPCFieldOutOfRangeException(EncodingScheme, LocalizedStrings.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
+            Throw New EPCFieldOutOfRangeException(EncodingScheme, FieldLabels.PartitionValue, PartitionValue, MinPartitionValue, MaxPartitionValue)
         End If
     End Sub
 
