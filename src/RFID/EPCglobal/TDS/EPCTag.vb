@@ -3,15 +3,15 @@ Namespace RFID.EPCglobal.TDS
     Partial Public Class EPCTag
 
         Public Const UriSegDelimiter As String = ":"
-        Public Const HeaderSperator As String = "."
-        Public Const RegionSeperator As String = "."
+        Public Const FilterSeparator As String = "."
+        Public Const FieldSeparator As String = "."
         Public Const ENCODING_SCHEME_SEPARATOR As String = "."
         Public Const PURE_IDENTITY_URI_FIELD_SEPARATOR As String = "."
 
         ''' <summary>
         ''' Field labels used in the exceptions.
         ''' </summary>
-        Friend NotInheritable Class LocalizedStrings
+        Friend NotInheritable Class FieldLabels
             Public Const FilterValue As String = "Filter Value"
             Public Const PartitionValue As String = "Partition Value"
             Public Const CompanyPrefix As String = "Company Prefix"

@@ -219,7 +219,7 @@ Namespace RFID.EPCglobal.TDS
             Get
                 ' The low bit is 82 minus the field width. For partition 0 the prefix uses bits
                 ' 81..42.
-                Return CULng(GetEPCField(DecryptString(49444), 81, 82 - CInt(Me.CompanyPrefixNumBits), MinCompanyPrefix, MaxCompanyPrefix))
+                Return GetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(49444), 81, 82 - Me.CompanyPrefixNumBits, MinCompanyPrefix, MaxCompanyPrefix, value)
@@ -235,7 +235,7 @@ Namespace RFID.EPCglobal.TDS
                 ' 0 gives 18 bits, whose limit of 262143 covers the 5-digit maximum of 99999.
                 ' Partition 6 gives 38 bits, whose limit of 274877906943 covers the 11-digit
                 ' maximum of 99999999999.
-                Return CULng(GetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference))
+                Return GetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference)
             End Get
             Set(value As ULong)
                 SetEPCField(DecryptString(52588), 81 - Me.CompanyPrefixNumBits, 24, MinServiceReference, MaxServiceReference, value)
@@ -248,7 +248,7 @@ Namespace RFID.EPCglobal.TDS
         Public Property Unallocated() As ULong
             Get
                 ' The field is 24 bits wide, but its maximum is 0, so only 0 can be stored in it.
-                Return CULng(GetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated))
+                Return GetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated)
             End Get
             Protected Set(value As ULong)
                 SetEPCField(DecryptString(52626), 23, 0, MinUnallocated, MaxUnallocated, value)
@@ -330,15 +330,15 @@ Namespace RFID.EPCglobal.TDS
         ''' </summary>
         ''' <returns>Tag data as numeric values in text format.</returns>
         Public Overrides Function GetGS1IdString() As String
-            Dim _CompanyPrefixLength As Integer = Me.CompanyPrefixLength
+            Dim CompanyPrefixLen As Integer = Me.CompanyPrefixLength
             ' The prefix and service reference digits always add up to 17. For example, a 12-digit
             ' prefix leaves 5 digits, and a 6-digit prefix leaves 11.
-            Dim _ServiceReferenceLength As Integer = GSRN96.TotalDataDigits - Me.CompanyPrefixLength
+            Dim ServiceReferenceLen As Integer = GSRN96.TotalDataDigits - Me.CompanyPrefixLength
 
             ' The service reference always has at least 5 digits, so this method does not need the
             ' empty-part case that GRAI96 handles.
-            Return Me.CompanyPrefix.ToString(DecryptString(49506) & _CompanyPrefixLength.ToString) & "." &
-                   Me.ServiceReference.ToString(DecryptString(49506) & _ServiceReferenceLength.ToString)
+            Return Me.CompanyPrefix.ToString(DecryptString(49506) & CompanyPrefixLen.ToString) & "." &
+                   Me.ServiceReference.ToString(DecryptString(49506) & ServiceReferenceLen.ToString)
         End Function
 
         ''' <summary>
@@ -408,23 +408,21 @@ Namespace RFID.EPCglobal.TDS
 
             ' Index 4 is the body only in the "urn:epc:tag:gsrn-96:body" form, which has four
             ' colons before the body.
-            Dim _uriPartsArray As String() = Uri.Split(New Char() {":"c})
+            Dim UriParts As String() = Uri.Split(New Char() {":"c})
             ' The body splits into exactly three parts: filter, prefix and service reference.
-            Dim _uriPartsArrayBody As String() = _uriPartsArray(4).Split(New Char() {"."c})
+            Dim BodyParts As String() = UriParts(4).Split(New Char() {"."c})
 
-            Dim s_FILTER_VALUE As Byte = CByte(_uriPartsArrayBody(0))
+            Dim FilterValue As Byte = CByte(BodyParts(0))
             ' The partition comes from the number of prefix digits. For example, 12 digits give
             ' partition 0 and 6 digits give partition 6.
-            Dim s_PARTITION_VALUE As Byte = GSRN96.LookupPartitionValue(_uriPartsArrayBody(1).Length)
-            Dim s_COMPANY_PREFIX As ULong = CULng(_uriPartsArrayBody(1))
+            Dim PartitionValue As Byte = GSRN96.LookupPartitionValue(BodyParts(1).Length)
+            Dim CompanyPrefix As ULong = CULng(BodyParts(1))
             ' In UriEPCTagBodyRegexPattern the service reference length is tied to the prefix
             ' length, so the two always add up to 17 digits.
-            Dim s_SERVICE_REFERENCE As ULong = CULng(_uriPartsArrayBody(2))
+            Dim ServiceReference As ULong = CULng(BodyParts(2))
 
-            Dim result As EPCTag = New GSRN96(s_FILTER_VALUE, s_PARTITION_VALUE,
-                                                s_COMPANY_PREFIX, s_SERVICE_REFERENCE)
-
-            Return result
+            Return New GSRN96(FilterValue, PartitionValue,
+                              CompanyPrefix, ServiceReference)
         End Function
 
         ''' <summary>
@@ -437,7 +435,7 @@ Namespace RFID.EPCglobal.TDS
         Public Overloads Shared Function GetMaxCompanyPrefix(PartitionValue As Integer) As ULong
 
             ' Math.Pow returns a Double, and every power up to 10^12 is exact in a Double.
-            Return CULng(Math.Pow(10, CInt(GSRN96.GetCompanyPrefixLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GSRN96.GetCompanyPrefixLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>
@@ -481,7 +479,7 @@ Namespace RFID.EPCglobal.TDS
 
             ' Service reference lengths run from 5 to 11 digits, so 10^11 is the largest power
             ' used.
-            Return CULng(Math.Pow(10, CInt(GSRN96.GetServiceReferenceLength(PartitionValue)))) - 1UL
+            Return CULng(Math.Pow(10, GSRN96.GetServiceReferenceLength(PartitionValue))) - 1UL
         End Function
 
         ''' <summary>
